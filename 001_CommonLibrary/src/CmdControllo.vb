@@ -1,0 +1,8 @@
+Public Enum CmdControllo As Byte
+    Chiudi = 0
+    ClearAllEchoes
+    ClearEchoFpu
+    AttivazioneDplTotaliTransazione
+    EndTransaction
+    ReloadMainScreen
+End Enum

@@ -1,0 +1,5 @@
+Public Enum EnumTipo
+    Echoes
+    Comando
+    Controllo
+End Enum

@@ -1,0 +1,6 @@
+Public Enum MessageWindowStyle
+    ErrorStile
+    MessageStile
+    RichiestaConferma
+    WarningStile
+End Enum

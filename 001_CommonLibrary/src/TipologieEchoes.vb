@@ -1,0 +1,4 @@
+Public Enum TipologieEchoes
+    ContatorePezzi
+    TotaleTransazione
+End Enum

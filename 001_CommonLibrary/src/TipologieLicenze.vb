@@ -1,0 +1,8 @@
+Public Enum TipologieLicenze
+    NonValida = -2
+    NonAttiva = -1
+    Demo
+    Light
+    Professional
+    MagazinoLight
+End Enum

@@ -1,0 +1,881 @@
+namespace SaleEngineLibrary
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using StruttureDati;
+    using vrcorelib;
+    using vrdbInterface;
+    using CommonLibrary;
+    using System.Text;
+    using VisualRetail.DriverPeriferiche.Tastiere;
+
+    public partial class TransactionActivity
+    {
+        private void EffettuaPagamentoConCartaPrepagata(string codcarta)
+        {
+            IDMsg idmsg;
+            string text = string.Empty;
+            idmsg = this.ElaboraSequenzaNumerica(out text);
+            // A code passed in, for example from a scan, takes priority over digits typed on the
+            // keypad. Blank or whitespace-only codes fall back to the keypad text.
+            if (!string.IsNullOrEmpty(codcarta) && !string.IsNullOrWhiteSpace(codcarta))
+            {
+                text = codcarta;
+            }
+            CartePrepagate cartePrepagate = new CartePrepagate();
+            Dictionary<string, object[]> dictionary = new Dictionary<string, object[]>();
+            Dictionary<string, object[]> dictionary2 = new Dictionary<string, object[]>();
+            // The pending quantity and price are reset before use, because _PrezzoImpostato is
+            // reused here as the card payment amount.
+            this._qtaImpostata = new decimal(0U);
+            this._PrezzoImpostato = new decimal(0U);
+            if (text == string.Empty)
+            {
+                idmsg = (IDMsg)99998U;
+            }
+            // The same card code can be used only once per receipt. A second swipe of a card
+            // already present as a CartaPrepagataSct item is refused before the database is read.
+            if (idmsg == (IDMsg)0U && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == text).Count<ItemSct>() > 0)
+            {
+                idmsg = (IDMsg)10102U;
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                this._db.LeggiCartaPrepagata(text, ref cartePrepagate, ref idmsg);
+                if (idmsg == (IDMsg)0U)
+                {
+                    List<string> list = (from s in cartePrepagate.LinkCartePrepagate_Articoli
+                                         select s.CodiceArticolo).ToList<string>();
+                    if (list.Count > 0)
+                    {
+                        // Cards linked to articles are checked on the sum of the per-article
+                        // residues, not on the card balance. A card whose residues add up to zero
+                        // or less is refused even if its overall balance is positive.
+                        if ((from s in cartePrepagate.LinkCartePrepagate_Articoli
+                             select (decimal)(double)s.Residuo).Sum() <= new decimal(0U))
+                        {
+                            idmsg = (IDMsg)10103U;
+                        }
+                        else if (this._IA.Scontrino.Articoli != null)
+                        {
+                            dictionary = this.CPLinkQtaArt(list, cartePrepagate);
+                            dictionary2 = this.CPLinkValArt(list, cartePrepagate);
+                            this._PrezzoImpostato = new decimal(0U);
+                            // The payment amount is the sum of the first element of every entry
+                            // from both the quantity-based and the value-based article maps. If no
+                            // receipt articles exist, the amount stays zero and is rejected below.
+                            this._PrezzoImpostato += (from l in dictionary.Values
+                                                      select (decimal)l[0]).Sum();
+                            this._PrezzoImpostato += (from l in dictionary2.Values
+                                                      select (decimal)l[0]).Sum();
+                        }
+                    }
+                    else if (cartePrepagate.Saldo <= new decimal(0U))
+                    {
+                        idmsg = (IDMsg)10103U;
+                    }
+                    else
+                    {
+                        // A card without linked articles pays at most the remaining balance: with
+                        // a balance of 50 and 30.00 due, it pays 30.00; with a balance of 20 and
+                        // 30.00 due, it pays 20.00.
+                        this._PrezzoImpostato = ((cartePrepagate.Saldo >= this._IA.Scontrino.RimanenzaDaPagare) ? this._IA.Scontrino.RimanenzaDaPagare : cartePrepagate.Saldo);
+                    }
+                    if (idmsg == (IDMsg)0U)
+                    {
+                        if (this._PrezzoImpostato == new decimal(0U))
+                        {
+                            idmsg = (IDMsg)205U;
+                        }
+                        else
+                        {
+                            StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
+                            PagamentoSct pagamentoSct = new PagamentoSct
+                            {
+                                CodicePagamento = "PREPAY",
+                                DescrizionePagamento = "CARTA PREPAGATA",
+                                AmmontarePagamento = this._PrezzoImpostato,
+                                TipoPagamento = (TipologiaPagamento)9
+                            };
+                            // The payment goes to the fiscal layer first. The card item is added
+                            // afterwards whatever that call returned, so any failure only surfaces
+                            // through idmsg at the end.
+                            ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = this.OperazionePagamento();
+                            idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, pagamentoSct);
+                            CartaPrepagataSct cartaPrepagataSct = new CartaPrepagataSct
+                            {
+                                CodiceCarta = cartePrepagate.Barcode,
+                                ImportoPagato = pagamentoSct.AmmontarePagamento,
+                                RagSocTitolare = (cartePrepagate.Cognome_Ragsoc + " " + cartePrepagate.Nome).Trim(),
+                                TipologiaCarta = ((list.Count == 0) ? 0 : 1),
+                                DataOraVendita = DateTime.Now,
+                                ProgressivoNelloScontrino = this._IA.Scontrino.ProgressivoSCTAttuale + 1,
+                                Validita = (FlagValidita)86
+                            };
+                            // Each linked article is stored as "code|1|value0|value1" for
+                            // quantity-based links, and as "code|0|…" for value-based links at
+                            // line 110. The second element must be a decimal, or the cast throws.
+                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary.Keys.Select((string item) => string.Concat(new object[]
+                            {
+                        item,
+                        "|1|",
+                        dictionary[item][0].ToString(),
+                        "|",
+                        ((decimal)dictionary[item][1]).ToString()
+                            })).ToList<string>());
+                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary2.Keys.Select((string item) => string.Concat(new object[]
+                            {
+                        item,
+                        "|0|",
+                        dictionary2[item][0].ToString(),
+                        "|",
+                        ((decimal)dictionary2[item][1]).ToString()
+                            })).ToList<string>());
+                            // The item is added only if an equal item is not already on the
+                            // receipt.
+                            if (!this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
+                            {
+                                this._IA.Scontrino.AddItemSct(cartaPrepagataSct);
+                            }
+                            this.VisualizzaOutput();
+                            // The state is read again after the payment because the fiscal
+                            // operation can change it. The receipt is printed only when it has
+                            // reached the state checked here.
+                            StatiScontrino statOld = this._IA.Scontrino.StatoScontrinoFiscale;
+                            if (statOld == (StatiScontrino)6)
+                            {
+                                this.StampaScontrinoFiscale();
+                            }
+                        }
+                    }
+                }
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void IniziaPrelievo()
+        {
+            this.Clear(ElencoTastiComando.CommandX);
+            // Drawer and credit sequences may start only in the three receipt states listed. Any
+            // other state is refused before the sequence is changed.
+            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            {
+                this.VisualizzaErrore((IDMsg)99997U, true);
+                return;
+            }
+            // The touch screen is sent a false flag before the sequence switches. The same call
+            // appears in all three cash sequence starters.
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            this._sequenzaAttiva = Sequenze.CashOUT;
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6004U) }, true, false);
+        }
+
+        private void IniziaVersamento()
+        {
+            this.Clear(ElencoTastiComando.CommandX);
+            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            {
+                this.VisualizzaErrore((IDMsg)99997U, true);
+                return;
+            }
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            this._sequenzaAttiva = Sequenze.CashIN;
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6005U) }, true, false);
+        }
+
+        private void IniziaRecuperoCrediti()
+        {
+            this.Clear(ElencoTastiComando.CommandX);
+            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            {
+                this.VisualizzaErrore((IDMsg)99997U, true);
+                return;
+            }
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            this._sequenzaAttiva = Sequenze.Recupero_crediti;
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6006U) }, true, false);
+        }
+
+        private void AttivaCorrezione()
+        {
+            this.Clear(ElencoTastiComando.CommandX);
+            this._sequenzaAttiva = Sequenze.Correzione;
+        }
+
+        private void AttivaReso()
+        {
+            this.Clear(ElencoTastiComando.CommandX);
+            this._sequenzaAttiva = Sequenze.Reso;
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)27U) + ":" }, true, false);
+        }
+
+        private void Moltiplica(bool Visualizza)
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            if (idmsg == (IDMsg)0U)
+            {
+                // An empty or non-positive quantity is rejected. int.Parse throws on non-numeric
+                // text or text too long for an int, and that exception is not caught here.
+                if (text == string.Empty || int.Parse(text) <= 0)
+                {
+                    idmsg = (IDMsg)6U;
+                }
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+                return;
+            }
+            this._qtaImpostata = Convert.ToDecimal(text);
+            if (Visualizza)
+            {
+                this.VisualizzaMoltiplicazione();
+            }
+        }
+
+        private void ImpostaPrezzo(bool AccettaValoreZero, bool Visualizza)
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            if (idmsg == (IDMsg)0U)
+            {
+                if (text == string.Empty || int.Parse(text) <= 0)
+                {
+                    idmsg = (IDMsg)6U;
+                }
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                // The price is keyed in cents, so "1250" becomes 12.50.
+                this._PrezzoImpostato = Convert.ToDecimal(text) / 100m;
+                if (Visualizza)
+                {
+                    this.VisualizzaImpostazionePrezzo();
+                    return;
+                }
+            }
+            else if (AccettaValoreZero && idmsg == (IDMsg)6U)
+            {
+                idmsg = (IDMsg)0U;
+            }
+            else
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void ImpostaFlagVenditaDaListino(bool VendutoDaListino)
+        {
+            this._VenditaDaListino = VendutoDaListino;
+        }
+
+        private void ImpostaPercSconto(bool Visualizza)
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            if (idmsg == (IDMsg)0U)
+            {
+                if (text == string.Empty || int.Parse(text) <= 0)
+                {
+                    idmsg = (IDMsg)6U;
+                }
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                this._PercScontoImpostata = Convert.ToDecimal(text) / 100m;
+                // Input is keyed in hundredths. "1500" becomes 15.00%, and "15" becomes 0.15,
+                // which is scaled back to 15%. A true fraction of a percent below 1 can therefore
+                // never be entered.
+                if (this._PercScontoImpostata < 1m)
+                {
+                    this._PercScontoImpostata *= 100m;
+                }
+                if (Visualizza)
+                {
+                    this.VisualizzaImpostazioneScontoPerc();
+                    return;
+                }
+            }
+            else
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void ImpostaValoreModificatore()
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            if (idmsg == (IDMsg)0U)
+            {
+                if (text == string.Empty || int.Parse(text) <= 0)
+                {
+                    idmsg = (IDMsg)6U;
+                }
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                this._ModificatoreImpostato = Convert.ToDecimal(text) / 100m;
+                // An amount modifier keyed in cents is multiplied by the pending quantity: "150"
+                // with quantity 2 gives 3.00.
+                if (this._qtaImpostata != new decimal(0U))
+                {
+                    this._ModificatoreImpostato *= this._qtaImpostata;
+                    return;
+                }
+            }
+            else
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void EffettuaModificatore()
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            Modificatori modificatori = new Modificatori();
+            if (text == string.Empty)
+            {
+                idmsg = (IDMsg)99998U;
+            }
+            else
+            {
+                InterfacciaDB.RisultatiDB risultatiDB = this._db.LeggiModificatore(text, ref modificatori, ref idmsg);
+                // This is rejected only when neither a default value nor an operator value exists.
+                // The check at line 332 also catches a value that is still zero after the later
+                // scaling.
+                if (modificatori.ValorePredefinito == new decimal(0U) && this._ModificatoreImpostato == new decimal(0U))
+                {
+                    idmsg = (IDMsg)203U;
+                }
+                // A non-zero default on the modifier record always replaces any value the operator
+                // keyed before. The multiplier quantity then scales it, so a default of 2.00 with
+                // quantity 3 gives 6.00.
+                if (modificatori.ValorePredefinito != new decimal(0U))
+                {
+                    this._ModificatoreImpostato = modificatori.ValorePredefinito;
+                    if (this._qtaImpostata != new decimal(0U))
+                    {
+                        this._ModificatoreImpostato *= this._qtaImpostata;
+                    }
+                }
+                else if (this._ModificatoreImpostato < 1m && CommonElements.TipoScontoInPercentuale((TipologiaSconto)modificatori.Tipologia))
+                {
+                    this._ModificatoreImpostato *= 100m;
+                }
+                if (this._ModificatoreImpostato == new decimal(0U))
+                {
+                    idmsg = (IDMsg)6U;
+                }
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                // While the correction sequence is active, the same modifier is sent as a
+                // correction instead of a positive operation.
+                ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
+                if (this._sequenzaAttiva == Sequenze.Correzione)
+                {
+                    tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
+                }
+                ItemSct itemSct = new ItemSct();
+                decimal num = new decimal(0);
+                TipologiaSconto tipologia = (TipologiaSconto)modificatori.Tipologia;
+                switch (tipologia)
+                {
+                    case TipologiaSconto.Sconto_a_percentuale:
+                        // Percentage discounts are truncated, not rounded, to two decimals: a
+                        // subtotal of 12.35 at 15% gives 1.8525, which becomes 185.25 and is cut
+                        // to 185, so the discount is 1.85.
+                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                        break;
+                    case (TipologiaSconto)2:
+                    case (TipologiaSconto)4:
+                        if (this._IA.Scontrino.Articoli == null || this._IA.Scontrino.Articoli.Length == 0)
+                        {
+                            idmsg = (IDMsg)37U;
+                        }
+                        else
+                        {
+                            // Item-level modifiers act only on the last article of the receipt.
+                            // VAT-exempt or zero-priced articles are refused.
+                            ArticoloSct articoloSct = this._IA.Scontrino.Articoli.Last<ArticoloSct>();
+                            if (CommonElements.EsenzioneIVA(articoloSct.AliquotaIva))
+                            {
+                                idmsg = (IDMsg)908U;
+                            }
+                            else if (articoloSct.PrezzoFinale == new decimal(0U))
+                            {
+                                idmsg = (IDMsg)909U;
+                            }
+                            else if (modificatori.Tipologia == 2)
+                            {
+                                // The same truncation applies to the last item's final price: a
+                                // price of 9.99 at 10% gives 0.999, which is cut to 0.99.
+                                num = Math.Truncate(articoloSct.PrezzoFinale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                            }
+                            else if (this._ModificatoreImpostato > articoloSct.PrezzoFinale && modificatori.Segno == "-")
+                            {
+                                idmsg = (IDMsg)909U;
+                            }
+                            else
+                            {
+                                num = this._ModificatoreImpostato;
+                            }
+                        }
+                        break;
+                    case TipologiaSconto.Sconto_a_importo:
+                        if (modificatori.Segno == "-")
+                        {
+                            // A fixed discount cannot exceed the fiscal subtotal. Surcharges have
+                            // no upper limit.
+                            if (this._ModificatoreImpostato > this._IA.Scontrino.SubTotaleFiscale)
+                            {
+                                idmsg = (IDMsg)909U;
+                            }
+                            else
+                            {
+                                num = this._ModificatoreImpostato;
+                            }
+                        }
+                        else
+                        {
+                            num = this._ModificatoreImpostato;
+                        }
+                        break;
+                }
+                if (idmsg == (IDMsg)0U)
+                {
+                    // The sign decides whether a ScontoSct or a MaggiorazioneSct is built, so a
+                    // discount is stored as a positive amount with its own item type.
+                    if (modificatori.Segno.Trim().CompareTo("-") == 0)
+                    {
+                        itemSct = new ScontoSct
+                        {
+                            CodiceSconto = modificatori.Codice,
+                            DataOraVendita = DateTime.Now,
+                            NumeroScatti = 1,
+                            TipoSconto = (TipologiaSconto)modificatori.Tipologia,
+                            DescrizioneSconto = modificatori.Descrizione,
+                            TotaleSconto = num
+                        };
+                    }
+                    else
+                    {
+                        itemSct = new MaggiorazioneSct
+                        {
+                            CodiceMaggiorazione = modificatori.Codice,
+                            DataOraVendita = DateTime.Now,
+                            NumeroScatti = 1,
+                            TipoMaggiorazione = (TipologiaSconto)modificatori.Tipologia,
+                            DescrizioneMaggiorazione = modificatori.Descrizione,
+                            TotaleMaggiorazione = num
+                        };
+                    }
+                    idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, itemSct);
+                    this.VisualizzaOutput();
+                }
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void ScontoManualeAlSubtotale(TipologiaSconto tipo)
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            // Only fixed-amount and percentage types are accepted for manual subtotal modifiers.
+            if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
+            {
+                idmsg = (IDMsg)99997U;
+            }
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            {
+                idmsg = (IDMsg)99998U;
+            }
+            else if (text == string.Empty)
+            {
+                idmsg = (IDMsg)203U;
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                ScontoSct scontoSct = new ScontoSct
+                {
+                    CodiceSconto = "MODIFICATORESUBTOT",
+                    DataOraVendita = DateTime.Now,
+                    NumeroScatti = 1,
+                    TipoSconto = tipo
+                };
+                decimal num = new decimal(0);
+                StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
+                TipologiaSconto tipologiaSconto = tipo;
+                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                {
+                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    {
+                        num = Convert.ToDecimal(text) / 100m;
+                        if (num < 1m)
+                        {
+                            num *= 100m;
+                        }
+                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U) + ": " + num.ToString() + "%");
+                        // The typed digits are divided by 100 and, if the result is below 1,
+                        // multiplied by 100 again, so the operator can key either "15" or "1500"
+                        // for 15%. The result is then truncated against the subtotal: 15% of 20.07
+                        // is 3.0105, which becomes 3.01.
+                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                    }
+                }
+                else
+                {
+                    num = Convert.ToDecimal(text) / 100m;
+                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U));
+                }
+                scontoSct.DescrizioneSconto = stringBuilder.ToString();
+                scontoSct.TotaleSconto = num;
+                ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
+                if (this._sequenzaAttiva == Sequenze.Correzione)
+                {
+                    tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
+                }
+                idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, scontoSct);
+                this.VisualizzaOutput();
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void MaggiorazioneManualeAlSubtotale(TipologiaSconto tipo)
+        {
+            string s = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out s);
+            if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
+            {
+                idmsg = (IDMsg)99997U;
+            }
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            {
+                idmsg = (IDMsg)99998U;
+            }
+            else if (s == string.Empty)
+            {
+                idmsg = (IDMsg)203U;
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                MaggiorazioneSct maggiorazioneSct = new MaggiorazioneSct
+                {
+                    CodiceMaggiorazione = "MODIFICATORESUBTOT",
+                    DataOraVendita = DateTime.Now,
+                    NumeroScatti = 1,
+                    TipoMaggiorazione = tipo
+                };
+                decimal num = new decimal(0);
+                StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
+                TipologiaSconto tipologiaSconto = tipo;
+                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                {
+                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    {
+                        num = Convert.ToDecimal(s) / 100m;
+                        if (num < 1m)
+                        {
+                            num *= 100m;
+                        }
+                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U) + ": " + num.ToString() + "%");
+                        // This uses the same two-step scaling and truncation as the manual
+                        // subtotal discount. The label text is built before num is overwritten, so
+                        // the printed percentage is the rate and not the amount.
+                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                    }
+                }
+                else
+                {
+                    num = Convert.ToDecimal(s) / 100m;
+                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U));
+                }
+                maggiorazioneSct.DescrizioneMaggiorazione = stringBuilder.ToString();
+                maggiorazioneSct.TotaleMaggiorazione = num;
+                ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
+                if (this._sequenzaAttiva == Sequenze.Correzione)
+                {
+                    tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
+                }
+                idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, maggiorazioneSct);
+                this.VisualizzaOutput();
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void EffettuaMovimentoCassetto()
+        {
+            string text = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            CausaliCassetto causaliCassetto = new CausaliCassetto();
+            // A drawer movement needs an amount keyed first through the price entry and a reason
+            // code typed now. The code must be numeric, or Convert.ToInt32 throws.
+            if (this._PrezzoImpostato == new decimal(0U))
+            {
+                idmsg = (IDMsg)203U;
+            }
+            else if (text == string.Empty)
+            {
+                idmsg = (IDMsg)99998U;
+            }
+            else
+            {
+                this._db.LeggiCausaleMovimento(Convert.ToInt32(text), ref causaliCassetto, ref idmsg);
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                // With cents disabled, a value below 1 is read as having been keyed in whole units
+                // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when the remaining
+                // amount to pay is below 0.09.
+                if (this._PrezzoImpostato < 1m && !this._tcfg.CentesimiAttivi)
+                {
+                    if (this._IA.Scontrino.RimanenzaDaPagare < 0.09m)
+                    {
+                        this._PrezzoImpostato *= 10m;
+                    }
+                    else
+                    {
+                        this._PrezzoImpostato *= 100m;
+                    }
+                }
+                // The quantity multiplier is applied after the cents scaling, so 0.05 with
+                // quantity 4 gives 20.00 when cents are off.
+                if (this._qtaImpostata != new decimal(0U))
+                {
+                    this._PrezzoImpostato *= this._qtaImpostata;
+                }
+            }
+            if (idmsg == (IDMsg)0U)
+            {
+                StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
+                MovimentoCassettoSct movimentoCassettoSct = new MovimentoCassettoSct
+                {
+                    Causale = causaliCassetto.id.ToString(),
+                    CodicePagamento = causaliCassetto.CodiceTender,
+                    AmmontarePagamento = this._PrezzoImpostato,
+                    TipoMCC = (TipologiaMCC)(byte)causaliCassetto.TipoCausale,
+                    DescrizioneCausale = causaliCassetto.AlfaCausale
+                };
+                ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = this.OperazionePagamento();
+                idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, movimentoCassettoSct);
+                this.VisualizzaOutput();
+                // A receipt is printed only for cash-in and cash-out; other operation kinds print
+                // nothing here. The print happens even if the fiscal call returned an error code.
+                switch (tipoOperazioneFiscale)
+                {
+                    case ItemActivity.TipoOperazioneFiscale.CashIN:
+                        this.StampaVersamento();
+                        break;
+                    case ItemActivity.TipoOperazioneFiscale.CashOUT:
+                        this.StampaPrelievo();
+                        break;
+                }
+            }
+            if (idmsg != (IDMsg)0U)
+            {
+                this.VisualizzaErrore(idmsg, true);
+            }
+        }
+
+        private void AttivaOperatoreDaBarCode(string CodiceOperatore)
+        {
+            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            {
+                this.VisualizzaErrore((IDMsg)99998U, true);
+                return;
+            }
+            Operatori r = this._operatore;
+            IDMsg idmsg = (IDMsg)0U;
+            Operatori operatori;
+            TransactionActivity.Sequenze sequenzaAttiva = this._sequenzaAttiva;
+            // Barcode sign-in and sign-out are allowed only when no sequence is active. With no
+            // operator in the transaction, the scan signs one in; otherwise the scan must match
+            // the current operator to sign them out.
+            if (sequenzaAttiva == Sequenze.Nessuna)
+            {
+                if (!this._operatore.AttivoInTransazione)
+                {
+                    // On a failed lookup, the current operator's code and password are cleared.
+                    if (this._db.LeggiOperatore(CodiceOperatore, ref r, ref idmsg) != InterfacciaDB.RisultatiDB.OK)
+                    {
+                        this._operatore.Codice = string.Empty;
+                        this._operatore.PWD = string.Empty;
+                        this.VisualizzaErrore(idmsg, true);
+                        return;
+                    }
+                    // A new OperatoreTransazione is built from the database record, so permissions
+                    // come from the record and not from any earlier session.
+                    this._operatore = new OperatoreTransazione
+                    {
+                        Attivo = r.Attivo,
+                        AttivoInTransazione = true,
+                        AutorizzaAnnulloSct = r.AutorizzaAnnulloSct,
+                        AutorizzaAperturaCassetto = r.AutorizzaAperturaCassetto,
+                        AutorizzaCorrezione = r.AutorizzaCorrezione,
+                        AutorizzaMaggManuali = r.AutorizzaMaggManuali,
+                        AutorizzaPrezziAlternativi = r.AutorizzaPrezziAlternativi,
+                        AutorizzaScontiManuali = r.AutorizzaScontiManuali,
+                        AutorizzaSospensioneSct = r.AutorizzaSospensioneSct,
+                        AutorizzaSupLimitiTender = r.AutorizzaSupLimitiTender,
+                        Codice = r.Codice,
+                        Descrizione = r.Descrizione,
+                        Livello = r.Livello,
+                        PWD = r.PWD
+                    };
+                    this.VisualizzaMsg(new string[]
+                    {
+                        this._messaggi.Messaggio((IDMsg)305U) + ":",
+                        this._operatore.Descrizione
+                    }, true, false);
+                    return;
+                }
+                operatori = new Operatori();
+                if (this._db.LeggiOperatore(CodiceOperatore, ref operatori, ref idmsg) == InterfacciaDB.RisultatiDB.OK)
+                {
+                    if (idmsg != (IDMsg)0U)
+                    {
+                        this.VisualizzaErrore(idmsg, true);
+                        return;
+                    }
+                    // Sign-out requires both the code and the password to match the signed-in
+                    // operator. Scanning another operator's badge is refused.
+                    if (operatori.Codice == this._operatore.Codice && operatori.PWD == this._operatore.PWD)
+                    {
+                        this._operatore.AttivoInTransazione = false;
+                        this.VisualizzaMsg(new string[]
+                        {
+                    this._messaggi.Messaggio((IDMsg)308U)}, true, false);
+                        return;
+                    }
+                    else
+                    {
+                        this.VisualizzaErrore((IDMsg)99998U, true);
+                        return;
+                    }
+                }
+            }
+            else
+            {
+                this.VisualizzaErrore((IDMsg)99997U, true);
+            }
+        }
+
+        private int RapportoVenditeArticoli(out string msgErr)
+        {
+            int num = 0;
+            msgErr = string.Empty;
+            try
+            {
+                StatisticaVendutoArticolo collectedStatistica = new StatisticaVendutoArticolo();
+                DataCollection deviceScontriniDCToRead = new DataCollection();
+                // Every report loads the working receipt collection first. Each step runs only if
+                // the previous one returned 0, and any exception becomes 99999 with the full
+                // exception text.
+                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (num == 0)
+                {
+                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                }
+                if (num == 0)
+                {
+                    this.StampaReportArticoli(collectedStatistica);
+                }
+            }
+            catch (Exception ex)
+            {
+                num = 99999;
+                msgErr = ex.ToString();
+                CommonElements.LogErrori(ex.ToString());
+            }
+            return num;
+        }
+
+        private int RapportoVenditeReparti(out string msgErr)
+        {
+            int num = 0;
+            msgErr = string.Empty;
+            try
+            {
+                StatisticaVendutoReparti collectedStatistica = new StatisticaVendutoReparti();
+                DataCollection deviceScontriniDCToRead = new DataCollection();
+                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (num == 0)
+                {
+                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                }
+                if (num == 0)
+                {
+                    this.StampaReportReparti(collectedStatistica);
+                }
+            }
+            catch (Exception ex)
+            {
+                num = 99999;
+                msgErr = ex.ToString();
+                CommonElements.LogErrori(ex.ToString());
+            }
+            return num;
+        }
+
+        private int RapportoPagamenti(out string msgErr)
+        {
+            int num = 0;
+            msgErr = string.Empty;
+            try
+            {
+                StatisticaPagamenti statisticaPagamenti = new StatisticaPagamenti();
+                DataCollection deviceScontriniDCToRead = new DataCollection();
+                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (num == 0)
+                {
+                    num = statisticaPagamenti.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                }
+                if (num == 0)
+                {
+                    decimal creditoResiduo = new decimal(0);
+                    // A failure reading the remaining credit fails the whole payments report. Any
+                    // non-zero result from the earlier steps is also reported as 99999.
+                    if (this._db.LeggiCredito(ref creditoResiduo, ref msgErr) != InterfacciaDB.RisultatiDB.OK)
+                    {
+                        num = 99999;
+                    }
+                    else
+                    {
+                        statisticaPagamenti.CreditoResiduo = creditoResiduo;
+                    }
+                }
+                if (num == 0)
+                {
+                    this.StampaReportPagamenti(statisticaPagamenti);
+                }
+                else
+                {
+                    num = 99999;
+                }
+            }
+            catch (Exception ex)
+            {
+                num = 99999;
+                msgErr = ex.ToString();
+                CommonElements.LogErrori(ex.ToString());
+            }
+            return num;
+        }
+    }
+}
