@@ -145,7 +145,7 @@ Public Class GestoreLicenze
 
     Public ReadOnly Property SNRISTORA() As String
         Get
-            Dim result As String = New String(SN.ToCharArray().Reverse().ToArray())
+            Dim result As String = New String(If(SN, String.Empty).ToCharArray().Reverse().ToArray())
             Return result
         End Get
     End Property

@@ -17,7 +17,7 @@ Public Class LicenzaDEMO
     End Sub
 
     Private Sub InitDefAdapter()
-        If ConfAdapter.Cfg.Adapter = String.Empty Then
+        If ConfAdapter.Cfg.Adapter = String.Empty AndAlso RmtLib.NomeAdapter.Count > 0 Then
             ConfAdapter.Cfg.Adapter = RmtLib.NomeAdapter(0)
             ConfAdapter.Save()
         End If

@@ -16,7 +16,7 @@ Public Class LicenzaMagazinoLight
     End Sub
 
     Private Sub InitDefAdapter()
-        If ConfAdapter.Cfg.Adapter = String.Empty Then
+        If ConfAdapter.Cfg.Adapter = String.Empty AndAlso RmtLib.NomeAdapter.Count > 0 Then
             ConfAdapter.Cfg.Adapter = RmtLib.NomeAdapter(0)
             ConfAdapter.Save()
         End If

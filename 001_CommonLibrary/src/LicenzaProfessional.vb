@@ -64,7 +64,7 @@ Public Class LicenzaProfessional
     Private Sub VerificaEInizializzaConfigPredefinita()
         ' Only an empty adapter name is replaced, with the first adapter name, and it is saved
         ' right away. A configured name is kept.
-        If ConfAdapter.Cfg.Adapter = String.Empty Then
+        If ConfAdapter.Cfg.Adapter = String.Empty AndAlso RmtLib.NomeAdapter.Count > 0 Then
             ConfAdapter.Cfg.Adapter = RmtLib.NomeAdapter(0)
             ConfAdapter.Save()
         End If

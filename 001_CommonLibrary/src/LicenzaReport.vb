@@ -14,7 +14,7 @@ Public Class LicenzaReport
     ''' </summary>
     Private FbseSN As String ' chiave di seriale del sistema
 
-    Private rms_rou0001_1 As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "\admin\rms_rou0001_1.")
+    Private rms_rou0001_1 As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "admin\rms_rou0001_1.")
 
 
 #Region " .::: Gestione della licenza :::. "
@@ -52,7 +52,7 @@ Public Class LicenzaReport
     ''' controlla le impostazioni di configurazione iniziali
     ''' </summary>
     Private Sub VerificaEInizializzaConfigPredefinita()
-        If ConfAdapter.Cfg.Adapter = String.Empty Then
+        If ConfAdapter.Cfg.Adapter = String.Empty AndAlso RmtLib.NomeAdapter.Count > 0 Then
             ConfAdapter.Cfg.Adapter = RmtLib.NomeAdapter(0)
             ConfAdapter.Save()
         End If

@@ -3,4 +3,6 @@ Public Enum MessageWindowStyle
     MessageStile
     RichiestaConferma
     WarningStile
+    MwsCritical = ErrorStile
+    MwsExclamation = WarningStile
 End Enum

@@ -14,6 +14,7 @@ Public Class VerificaPeriodica
         GENERIC_ERROR = -97
         CRIPTOKEY_ERROR = -96
         ERRORE_GENERICO = -1
+        nessunErrore = OK
     End Enum
     Public Shared Function ScriviParametri(dati As dativerificaperiodica, ByRef errMsg As String) As ERRORCODE
         Dim retCode As ERRORCODE = ERRORCODE.OK

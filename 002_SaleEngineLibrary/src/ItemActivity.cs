@@ -3,13 +3,12 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using vrdbInterface;
-using vrdbQueries;
 using System.Windows.Forms;
 using vrcorelib;
 using CommonLibrary;
 using VisualRetail.DriverPeriferiche;
 using VisualRetail.DriverPeriferiche.TOUCH;
-using SaleEngineLibrary.StruttureDati;
+using StruttureDati;
 
 
 namespace SaleEngineLibrary

@@ -5,12 +5,8 @@ using System.Text;
 using System.IO;
 using StruttureDati;
 using vrdbInterface;
-using VisualRetail.DriverPeriferiche.Protocolli;
-using VisualRetail.DriverPeriferiche.StampeSelettive;
 using VisualRetail.DriverPeriferiche.Tastiere;
 using VisualRetail.DriverPeriferiche.FPU;
-using VisualRetail.DriverPeriferiche.TICKETBAI;
-using VisualRetail.DriverPeriferiche.TSC;
 
 namespace SaleEngineLibrary
 {
@@ -87,7 +83,7 @@ namespace SaleEngineLibrary
                 DataCollection dcWork = new DataCollection();
                 // Each step runs only if the previous one returned 0. msgErr keeps the text from
                 // the first step that failed.
-                ris = CommonElements.CaricaScontriniDCWORK(out dcWork, out msgErr);
+                ris = CommonElements.CaricaScontriniDCWORK(ref dcWork, ref msgErr);
                 if(ris == 0)
                     ris = rag.CaricaDati(true, dcWork, out msgErr);
                 if (ris == 0)
@@ -117,7 +113,7 @@ namespace SaleEngineLibrary
                 DataCollection dcWork = new DataCollection();
                 // Uses the same load-then-compute chain as the summary report. Nothing is printed
                 // unless both steps return 0.
-                ris = CommonElements.CaricaScontriniDCWORK(out dcWork, out msgErr);
+                ris = CommonElements.CaricaScontriniDCWORK(ref dcWork, ref msgErr);
                 if (ris == 0)
                     ris = ris_suddivisione.CaricaDati(true, dcWork, out msgErr);
                 if (ris == 0)
@@ -316,7 +312,7 @@ namespace SaleEngineLibrary
             VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.AttivitàEseguita, (byte)VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.TipoMsg.TastoAzzeraCreditoAbilitato, BitConverter.GetBytes(false));
             VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.AperturaCassetto) }, true, false);
             // The printer driver opens the drawer, and its return code is read as an IDMsg.
-            IDMsg risCassetto = (IDMsg)_sf.Output.driverFPU.AperturaCassetto(out msg);
+            IDMsg risCassetto = (IDMsg)_sf.Output.driverFPU.AperturaCassetto(ref msg);
             if (risCassetto != IDMsg.NoError)
                 VisualizzaErrore(risCassetto, true);
         }
@@ -423,10 +419,10 @@ namespace SaleEngineLibrary
             string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory,"Vendite");
             if (!System.IO.Directory.Exists(path))
                 System.IO.Directory.CreateDirectory(path);
-            if (dc.Carica(Path.Combine(path, "dcwork.xml"), out errMsg) == 0)
+            if (dc.Carica(Path.Combine(path, "dcwork.xml"), ref errMsg) == 0)
                 _mySct.NumeroScontrinoProgressivo = dc.ElencoScontrini.Count() + 1;
             int NumScontrinoLetto = 0;
-            int ris = _sf.Output.driverFPU.NumeroUltimoScontrinoFiscale(out NumScontrinoLetto,out errMsg);
+            int ris = _sf.Output.driverFPU.NumeroUltimoScontrinoFiscale(ref NumScontrinoLetto,ref errMsg);
             if(ris == 0)
                 _mySct.NumeroScontrino = NumScontrinoLetto + 1;
             _IA.Scontrino.AddItemSct(_mySct);

@@ -18,23 +18,7 @@ namespace SaleEngineLibrary
     {
         #region VARIABILI PRIVATE
 
-        enum Sequenze { 
-            Vendita, 
-            AttivazioneOperatore, 
-            DisattivazioneOperatore, 
-            ImpostaMoltiplicazione, 
-            Correzione, 
-            ImpostaPrezzo, 
-            Sconto,
-            Maggiorazione,
-            ProductSearch,
-            CreaClientePerFattura,
-            ImpostaScontoPerc,
-            Buoni,
-            NoteFineScontrino,
-            StoricoScontrini        
-        
-        };
+
 
         #endregion 
 

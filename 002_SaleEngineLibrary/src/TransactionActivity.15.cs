@@ -100,7 +100,7 @@ namespace SaleEngineLibrary
                     }
                     VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.CRITICO, 3, BitConverter.GetBytes(flag));
                     this._sf.Output.driverDplCliente.Clear_All();
-                    idmsg = this._sf.Output.driverDplCliente.SendToDisplay(1, builder.ToString(), false);
+                    idmsg = (IDMsg)this._sf.Output.driverDplCliente.SendToDisplay(1, builder.ToString(), false);
                     // If the customer display reports an error, the cashier display and the touch
                     // screen keep their previous content.
                     if (idmsg != IDMsg.Nessun_Messaggio)

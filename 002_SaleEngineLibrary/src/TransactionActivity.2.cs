@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Data.Objects;
 using System.Linq;
 using CommonLibrary;
 using StruttureDati;
@@ -317,7 +316,7 @@ namespace SaleEngineLibrary
             //carico il file dello scontrino
             Scontrino ScontrinoDaBackUp = new Scontrino();
 
-            Scontrino.LeggiFileScontrin(m_FileScontrinoCorrente, out ScontrinoDaBackUp, out outmsg);
+            Scontrino.LeggiFileScontrin(m_FileScontrinoCorrente, ref ScontrinoDaBackUp, ref outmsg);
             // cerco l'ultimo progressivo stampato nello scontrino
             int UltimoProgressivoPrecedente = 0;
 
@@ -390,7 +389,7 @@ namespace SaleEngineLibrary
                     }
 
                     Articoli a = new Articoli();
-                    _db.LeggiArticolo(art.CodiceArticolo, out a, out idmsg);
+                    _db.LeggiArticolo(art.CodiceArticolo, ref a, ref idmsg);
 
                     // Articles that cannot be read from the database are left off every ticket.
                     if (idmsg == IDMsg.NO_ERROR)

@@ -5,17 +5,12 @@ using System.IO;
 using System.Linq;
 using vrcorelib;
 using StruttureDati;
-using SrvPaymentLibrary;
 using System.Data.SqlClient;
 using VisualRetail.DriverPeriferiche.TOUCH;
 using CommonLibrary;
-using DrvTastiereLibrary;
-using SrvDataLibrary;
-using vrcorelib.RetaggiLogici;
 using System.Text;
 using vrdbInterface;
 using vrcorelib.StruttureDati;
-using PAYMENTTERMINAL;
 using vrcorelib.StruttureDati.Rete_MASTER_SLAVE;
 using vrcorelib.StruttureDati.Rete;
 using vrcorelib.StruttureDati.Rete.MSG;
@@ -25,22 +20,8 @@ using System.Collections.Generic;
 
 namespace SaleEngineLibrary
 {
-    public class TransactionActivity
+    public partial class TransactionActivity
     {
-        private Mutex _sincRicezioneComande;
-
-
-        private FileMessaggi _messaggi ;
-        private ItemActivity _IA;
-        private InterfacciaDB _db;
-        private OperatoreTransazione _operatore;
-        private String _UltimoEAN;
-        private Boolean _NeedInit;
-        private GestoreLicenze licenza;
-        private Boolean _DivisioneConto;
-        private Boolean _SospendiDivisioneConto;
-        private ConfigurazioneRETE _Rete;
-
         #region aggiunto il 18/12/2012 per divisione conto e multitavolo.
 
         /// <summary>

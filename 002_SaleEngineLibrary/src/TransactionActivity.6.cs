@@ -5,10 +5,9 @@ using System.Linq;
 using System.Text;
 using StruttureDati;
 using vrdbInterface;
-using ZalleNor.DriverPeriferiche;
+using VisualRetail.DriverPeriferiche;
+using FPU = VisualRetail.DriverPeriferiche.FPU;
 using System.Windows.Forms;
-using BrightIdeasSoftware;
-using ZalleNor.DriverPeriferiche.Balance;
 using System.IO.Ports;
 using System.Collections;
 using System.Xml.Serialization;
@@ -616,7 +615,7 @@ namespace SaleEngineLibrary
         private void StampaVersamento()
         {
             // On the Sky driver, cash-in and cash-out slips are printed as non-fiscal documents.
-            if (_sf.Output.driverFPU.GetType() == typeof(ZalleNor.DriverPeriferiche.FPU.DriverFPUSky))
+            if (_sf.Output.driverFPU.GetType() == typeof(VisualRetail.DriverPeriferiche.FPU.DriverFPUSky))
             {
                 StampaPrelievoVersamentoNONFiscale();
                 return;
@@ -625,7 +624,7 @@ namespace SaleEngineLibrary
         }
         private void StampaPrelievo()
         {
-            if (_sf.Output.driverFPU.GetType() == typeof(ZalleNor.DriverPeriferiche.FPU.DriverFPUSky))
+            if (_sf.Output.driverFPU.GetType() == typeof(VisualRetail.DriverPeriferiche.FPU.DriverFPUSky))
             {
                 StampaPrelievoVersamentoNONFiscale();
                 return;

@@ -10,10 +10,10 @@ namespace SaleEngineLibrary
     using System.Threading;
     using vrcorelib;
     using vrdbInterface;
-    using ZalleNor.DriverPeriferiche;
-    using ZalleNor.DriverPeriferiche.Scanner;
-    using ZalleNor.DriverPeriferiche.TOUCH;
-    using ZalleNor.DriverPeriferiche.Tastiere;
+    using VisualRetail.DriverPeriferiche;
+    using VisualRetail.DriverPeriferiche.Scanner;
+    using VisualRetail.DriverPeriferiche.TOUCH;
+    using VisualRetail.DriverPeriferiche.Tastiere;
 
     public partial class TransactionActivity
     {
@@ -748,7 +748,7 @@ namespace SaleEngineLibrary
                 // flag to false in between.
                 this.AzzeraImpostazioni();
             }
-            else if (this._sf.Input.Scanner.GetType() == typeof(ZalleNor.DriverPeriferiche.Scanner.ScannerSeriale))
+            else if (this._sf.Input.Scanner.GetType() == typeof(VisualRetail.DriverPeriferiche.Scanner.ScannerSeriale))
             {
                 TouchScreen.InviaAlTouch(EnumTipo.ScannerSeriale, 2, Encoding.ASCII.GetBytes(dati));
             }

@@ -18,13 +18,9 @@ namespace SaleEngineLibrary {
   using VisualRetail.DriverPeriferiche;
   using VisualRetail.DriverPeriferiche.Stampanti;
   using VisualRetail.DriverPeriferiche.Tastiere;
-  using VisualRetail.DriverPeriferiche.BilanceElettroniche;
   using VisualRetail.DriverPeriferiche.TOUCH;
-  using Validatori;
   using vrcorelib;
   using vrcorelib.StruttureDati.Rete_MASTER_SLAVE;
-  using StruttureDati.VMagazzino;
-  using vrcorelib.wsEcommerce;
 
   public partial class TransactionActivity {
     // * TIMER --inizio-------------------------------------------------------------------------
@@ -296,7 +292,7 @@ namespace SaleEngineLibrary {
             // The tick count appended to the name keeps copies and repeated commands from
             // overwriting each other's files.
             string pathToWrite = Path.Combine(Palmare.FromAndroid.comanda.SendPath , (string.Concat(nomefile , "_" , DateTime.Now.Ticks.ToString())));
-            CPBox.ToXmlFile(cpBox[x], Path.Combine(Palmare.FromAndroid.comanda.SendPath, pathToWrite), ref error_msg);
+            CPBox.ToXmlFile(cpBox[x], Path.Combine(Palmare.FromAndroid.comanda.SendPath, pathToWrite), out error_msg);
           }
         }
         //* 3. elimino i dati in ingresso

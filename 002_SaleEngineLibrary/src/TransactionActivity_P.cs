@@ -4,7 +4,6 @@ using System.Text;
 using CommonLibrary;
 using VisualRetail.DriverPeriferiche;
 using StruttureDati;
-using VisualRetail.ErroreHandler;
 using Microsoft.Win32;
 using vrdbInterface;
 using vrcorelib;
@@ -149,7 +148,7 @@ namespace SaleEngineLibrary
                         string tmpFile = "C_PAGAM_" + lstBox[i].Alfa + "_" + (j + 1).ToString("000");
                         file = System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, tmpFile + "_" + DateTime.Now.Ticks.ToString());
 
-                        Palmare.FromAndroid.CPBox.ToXmlFile(lstBox[i], System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, file), ref ErrMsg);
+                        Palmare.FromAndroid.CPBox.ToXmlFile(lstBox[i], System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, file), out ErrMsg);
                     }
                 }
             }

@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Linq.Expressions;
 using System.Text;
-using ZalleNor;
-using ZalleNor.DriverPeriferiche;
+using VisualRetail.DriverPeriferiche;
 using System.Runtime;
-using ZalleNor.DriverPeriferiche.FPU;
-using System.Windows.Threading;
+using VisualRetail.DriverPeriferiche.FPU;
 using StruttureDati;
 
 
@@ -15,29 +13,6 @@ namespace SaleEngineLibrary
 {
     public partial class TransactionActivity
     {
-        /// <summary>
-        /// Physical layer that gives access to the fiscal printer driver used by every print
-        /// routine here.
-        /// </summary>
-        private ZalleNor.DriverPeriferiche.StratoFisico _sf;
-        private ItemActivity _IA;
-        private vrdbInterface.InterfacciaDB _db;
-
-        /// <summary>
-        /// Set after a successful credit receipt to show that state has to be set up again.
-        /// </summary>
-        private bool _NeedInit;
-
-        /// <summary>
-        /// Memorizza se è in fase di stampa
-        /// </summary>
-        private bool _InStampa;
-
-        /// <summary>
-        /// Variabile di stato che memorizza se è stato fatto un opportuno reset della stampante dopo un errore di stampa
-        /// </summary>
-        private bool _FpuNeedReset;
-
         /// <summary>
         /// Stampa la ricevuta di rimborso credito
         /// </summary>
@@ -915,7 +890,7 @@ namespace SaleEngineLibrary
 
             if ((this._IA.Scontrino.Header.TipologiaTransazione == StruttureDati.TipoTransazione.Vendita) || (this._IA.Scontrino.Header.TipologiaTransazione == StruttureDati.TipoTransazione.Reso))
             {
-                if (this._sf.Output.driverFPU.GetType() == typeof(ZalleNor.DriverPeriferiche.FPU.DriverFPUSky))
+                if (this._sf.Output.driverFPU.GetType() == typeof(VisualRetail.DriverPeriferiche.FPU.DriverFPUSky))
                 {
                     StruttureDati.ClienteSct Cliente = new StruttureDati.ClienteSct();
                     int Res = this.PreparaClienteFattura(out Cliente, out Errore);
@@ -931,7 +906,7 @@ namespace SaleEngineLibrary
                         {
                             Note.AddRange(this._IA.Scontrino.NoteSct.Testo);
                         }
-                        ((ZalleNor.DriverPeriferiche.FPU.DriverFPUSky)this._sf.Output.driverFPU).IntestazioneFattura(Note.ToArray(), Cliente.PartitaIVA,Cliente.CodiceFiscale, Cliente.RagSoc, Cliente.Indirizzo, Cliente.CAP, Cliente.Citta, Cliente.Provincia, Cliente.Nazionalita, ref Errore);
+                        ((VisualRetail.DriverPeriferiche.FPU.DriverFPUSky)this._sf.Output.driverFPU).IntestazioneFattura(Note.ToArray(), Cliente.PartitaIVA,Cliente.CodiceFiscale, Cliente.RagSoc, Cliente.Indirizzo, Cliente.CAP, Cliente.Citta, Cliente.Provincia, Cliente.Nazionalita, ref Errore);
                     }
                 }
             }

@@ -1,6 +1,6 @@
 using System;
 using System.IO;
-using Excel;
+using ExcelDataReader;
 
 namespace VRCaricaArchivi.Excell
 {

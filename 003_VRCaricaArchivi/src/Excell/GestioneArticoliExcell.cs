@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Data;
-using Excel;
+using ExcelDataReader;
 
 namespace VRCaricaArchivi.Excell
 {

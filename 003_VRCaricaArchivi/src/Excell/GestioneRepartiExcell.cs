@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using Excel;
+using ExcelDataReader;
 using System.Data;
 
 namespace VRCaricaArchivi.Excell

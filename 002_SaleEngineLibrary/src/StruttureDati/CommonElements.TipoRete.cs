@@ -1,0 +1,22 @@
+namespace StruttureDati
+{
+    public static partial class CommonElements
+    {
+        /// <summary>
+        /// Ruolo della cassa in rete (ConfigurazioneRETE.CfgRete). Tutti i nomi della cassa slave indicano lo stesso ruolo:
+        /// la cassa principale a cui rivolgersi è in DatiSlave[0].
+        /// </summary>
+        public enum TipoRete
+        {
+            /// <summary>Cassa principale o isolata.</summary>
+            Standalone = 0,
+            /// <summary>Cassa slave di una cassa principale.</summary>
+            SLAVE = 1,
+            Slave = SLAVE,
+            SlaveMode = SLAVE,
+            CassaSLAVE = SLAVE,
+            RMSC = SLAVE,
+            CassaPrincipaleConClientVenditaInRemoto = SLAVE
+        }
+    }
+}

@@ -1,0 +1,177 @@
+''' <summary>
+''' Lavori della libreria comune, attraverso le sue classi. Una sola classe: ConfAdapter è un singleton condiviso.
+''' </summary>
+Public Class CommonLibraryTest
+    Private Shared ReadOnly Base As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Shared Sub New()
+        ' Nel dominio di xunit non c'è assembly d'ingresso: il primo ConfAdapter.Cfg fallisce in Leggi()
+        ' (percorso accanto al programma) ma lascia la configurazione vuota in memoria.
+        Try
+            Dim c = ConfAdapter.Cfg
+        Catch ex As NullReferenceException
+        End Try
+    End Sub
+
+    Private Shared Sub Cancella(ParamArray nomi As String())
+        For Each n In nomi
+            Dim p = Path.Combine(Base, n)
+            If File.Exists(p) Then File.Delete(p)
+            If Directory.Exists(p) Then Directory.Delete(p, True)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LicenzaAttivataMaRifiutataDaOgniEdizione()
+        Const chiave As String = "00112233445566778899AABBCCDDEEFF"
+        Dim msg As String = Nothing
+        Directory.CreateDirectory(Path.Combine(Base, "mleic")) ' serve quando MONO_IOMAP mappa "mleic\"
+        Try
+            Assert.Equal(0, GestoreLicenze.AttivaLicenza(chiave, msg))
+            Assert.Equal(chiave, File.ReadAllText(Path.Combine(Base, "Licenza.txt")))
+            Dim pro As New LicenzaProfessional()
+            Assert.Equal(0, pro.AttivaLicenza(chiave, msg))
+            Assert.Equal(chiave, File.ReadAllText(Path.Combine(Base, "mleic\lve2.pck")))
+
+            Assert.Equal(-1, pro.ControllaLicenza(msg))
+            Assert.Equal(-1, New LicenzaLight().ControllaLicenza(msg))
+            Assert.Equal(-1, New LicenzaDEMO().ControllaLicenza(msg))
+            Assert.Equal(-1, New LicenzaMagazinoLight().ControllaLicenza(msg))
+            Assert.Equal(-1, pro.CheckLicenza(chiave, msg))
+            Assert.Equal(TipologieLicenze.NonValida, GestoreLicenze.CheckLicenza(chiave, msg))
+
+            Dim g As New GestoreLicenze()
+            Assert.Equal(TipologieLicenze.NonAttiva, g.TipoLicenza)
+            Assert.False(g.UtilizzaFiscalPrinter OrElse g.UtilizzaSleepPrinter OrElse g.ConfiguraNumeroTavoli OrElse
+                         g.TallonsRestoTicket OrElse g.MagazinoBase OrElse g.FatturaFineMese OrElse g.GestioneGrattaEVinci OrElse
+                         g.GestioneOperatori OrElse g.LicenzaRistoAttiva OrElse g.GestioneCartePrepagate)
+            Assert.Equal(0, g.NumeroTerminaliAutorizzati)
+        Finally
+            Cancella("Licenza.txt", "mleic\lve2.pck", "mleic")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LicenzeRistoraEReportInattiveColMessaggio()
+        Dim msg As String = Nothing
+        Dim risto As New LicenzaRistora("00112233")
+        Assert.Equal(-1, risto.ControllaLicenza(msg))
+        Assert.False(risto.LicenzaRistoAttiva)
+        Assert.Equal("lincenza non attivata", risto.AlfaStatoLicenzaRisto)
+        Dim rep = GestoreLicenze.ControlloLicenzeReport()
+        Assert.False(rep.LicenzaReportAttiva)
+        Assert.Equal("licenza non attiva", rep.AlfaStatoLicenzaReport)
+
+        Directory.CreateDirectory(Path.Combine(Base, "mleic"))
+        Directory.CreateDirectory(Path.Combine(Base, "admin"))
+        Try
+            Assert.Equal(0, GestoreLicenze.AttivaLicenzaRisto("0011223300000004", msg))
+            Assert.Equal(0, GestoreLicenze.AttivaLicenzaReport("0011223300000004", msg))
+            Assert.Equal(-1, risto.ControllaLicenza(msg))
+            Assert.False(risto.LicenzaRistoAttiva)
+            Assert.Equal(msg, risto.AlfaStatoLicenzaRisto)
+            rep = GestoreLicenze.ControlloLicenzeReport()
+            Assert.False(rep.LicenzaReportAttiva)
+            Assert.NotEqual("licenza non attiva", rep.AlfaStatoLicenzaReport)
+        Finally
+            Cancella("mleic\rmtdist.enc", "admin\rms_rou0001_1.", "mleic", "admin")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub VerificaPeriodicaSenzaChiaveDiRegistroScadeTraDieciAnni()
+        Dim dati As New dativerificaperiodica()
+        Dim msg As String = Nothing
+        Assert.Equal(VerificaPeriodica.ERRORCODE.FILE_NOT_EXIST, VerificaPeriodica.LeggiParametri(dati, msg))
+        Assert.Equal("La chiave di registro non esiste", msg)
+        Assert.Equal(Date.Today.AddYears(10), dati.DataScadenza)
+    End Sub
+
+    <Fact>
+    Public Sub FrameTLVArrivatiAPezziSiRicompongonoEsconoInOrdine()
+        Dim a = New EntitaBuffer(CByte(EnumTipo.Comando), periferiche.DisplayCassiere, 0, Encoding.UTF8.GetBytes("TOTALE 12,50")).ToSendTLV()
+        Dim b = New EntitaBuffer(CByte(EnumTipo.Controllo), CmdControllo.ReloadMainScreen, 1, BitConverter.GetBytes(True)).ToSendTLV()
+        Dim flusso = a.Concat(b).ToArray()
+        Dim r As New TLVRiassemblatore()
+        Dim coda As New ListaEntitaBuffer()
+        r.Add(flusso, 0, 4)
+        Assert.Null(r.GetMessate())
+        r.Add(flusso, 4, a.Length) ' resto del primo frame e inizio del secondo
+        Dim m = r.GetMessate()
+        Assert.Equal(a, m)
+        coda.Add(EntitaBuffer.ParseTLV(m))
+        Assert.Null(r.GetMessate())
+        r.Add(flusso.Skip(a.Length + 4).ToArray())
+        coda.Add(EntitaBuffer.ParseTLV(r.GetMessate()))
+
+        Dim e1 = coda.Decoda()
+        Assert.Equal({CByte(EnumTipo.Comando), CByte(periferiche.DisplayCassiere), CByte(0)}, {e1.Tipo, e1.Periferica, e1.Stato})
+        Assert.Equal("TOTALE 12,50", Encoding.UTF8.GetString(e1.Buffer.ToArray()))
+        Dim e2 = coda.Decoda()
+        Assert.Equal({CByte(EnumTipo.Controllo), CByte(CmdControllo.ReloadMainScreen), CByte(1)}, {e2.Tipo, e2.Periferica, e2.Stato})
+        Assert.True(BitConverter.ToBoolean(e2.Buffer.ToArray(), 0))
+        Assert.Null(coda.Decoda())
+        coda.Accoda(5, 8, 0, Encoding.ASCII.GetBytes("APRI"))
+        Assert.Equal(CByte(8), coda.Decoda().Periferica)
+    End Sub
+
+    <Fact>
+    Public Sub ConfAdapterScriveELeggeAdapterXml()
+        Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(dir)
+        Try
+            Dim predefinito = CType(ConfAdapter.Leggi(dir), ConfAdapter) ' nessun file: scrive il default e lo rilegge
+            Assert.Equal(String.Empty, predefinito.Adapter)
+            ConfAdapter.Cfg.Adapter = "eth0"
+            ConfAdapter.Save(dir)
+            ConfAdapter.Cfg.Adapter = "altro"
+            Dim letto = CType(ConfAdapter.Leggi(dir), ConfAdapter)
+            Assert.Equal("eth0", letto.Adapter)
+            Assert.Same(letto, ConfAdapter.Cfg)
+        Finally
+            Directory.Delete(dir, True)
+            ConfAdapter.Cfg.Adapter = String.Empty
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HexConvertEGestioneCriptaturaAndataERitorno()
+        Dim b As Byte() = {10, 255, 16}
+        Assert.Equal("0a-ff-10", HexConvert.ToStringa(b))
+        Assert.Equal("0aff10", HexConvert.ToStringa(b, False))
+        Assert.Equal(b, HexConvert.ToBytes("0a-ff-10"))
+        Assert.Equal(b, HexConvert.ToBytes("0x0AFF10"))
+
+        Dim chiave = HexConvert.ToBytes("0123456789abcdeffedcba987654321089abcdef01234567")
+        Dim dati = Encoding.ASCII.GetBytes("20301231PASSWORD")
+        Dim g As New GestioneCriptatura()
+        Dim cifrati = g.Encrypt(dati, chiave, Nothing)
+        Assert.NotEqual(dati, cifrati)
+        Assert.Equal(dati, g.Decrypt(cifrati, chiave, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub LicenzaPalmariSalvaECaricaIlNumero()
+        Dim msg As String = Nothing
+        Dim letta As LicenzaPalmari = Nothing
+        Try
+            Assert.Equal(0, LicenzaPalmari.Salva("SN", New LicenzaPalmari() With {.NumeroLicenze = 5}, msg))
+            Assert.Equal(0, LicenzaPalmari.Carica("SN", letta, msg))
+            Assert.Equal(5, letta.NumeroLicenze)
+        Finally
+            Cancella("LicenzaPalmari.txt")
+        End Try
+        Assert.Equal(0, LicenzaPalmari.Carica("SN", letta, msg))
+        Assert.Equal(0, letta.NumeroLicenze)
+    End Sub
+
+    <Fact>
+    Public Sub ValidaIpAccettaSoloQuattroNumeriFinoA255()
+        For Each ip In {"192.168.1.10", "0.0.0.0", "255.255.255.255"}
+            Assert.True(RmtLib.ValidaIp(ip), ip)
+        Next
+        For Each ip In {"256.1.1.1", "10.0.0", "1.2.3.4.5", "a.b.c.d", ""}
+            Assert.False(RmtLib.ValidaIp(ip), ip)
+        Next
+    End Sub
+End Class
