@@ -74,6 +74,7 @@ namespace SaleEngineLibrary
             _sf = new StratoFisico();                                    
             _messaggi = new FileMessaggi();
             _tcfg = new TransactionCfg(true);
+            licenza = new GestoreLicenze();
             // _Rete must exist before AttivaScontrin, which reads _Rete.CfgRete and passes _Rete
             // to ItemActivity.
             _Rete = new vrcorelib.StruttureDati.Rete_MASTER_SLAVE.ConfigurazioneRETE(licenza, _tcfg);
