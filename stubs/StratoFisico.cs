@@ -3,7 +3,6 @@
 // cliente, stampante slip). Nessun dispositivo vero: l'input arriva dalla console, l'output va
 // sulla console (e, per la stampante fiscale, nel giornale dell'emulatore).
 using System;
-using System.Threading;
 using VisualRetail.DriverPeriferiche.Display;
 using VisualRetail.DriverPeriferiche.FPU;
 using VisualRetail.DriverPeriferiche.Scanner;
@@ -27,24 +26,17 @@ namespace VisualRetail.DriverPeriferiche
     /// <item>"SCAN:" seguito dai dati letti → Input.Scanner.ReceiveData;</item>
     /// <item>"TXT:" seguito da un testo → Input.Touchscreen.ReceiveString.</item>
     /// </list>
-    /// La fine dell'input termina la lettura. Le righe vanno allo strato fisico creato per ultimo,
-    /// solo dopo che il motore ha sbloccato lo scanner la prima volta (Clear, ultimo passo del suo
-    /// avvio): così nessun evento arriva prima che i gestori siano collegati.
+    /// La lettura la avvia il programma (AttendiFineInput) quando il motore ha finito di avviarsi,
+    /// così nessun evento arriva prima che i gestori siano collegati; la fine dell'input la termina.
+    /// Le righe vanno allo strato fisico creato per ultimo.
     /// </summary>
     public class StratoFisico
     {
         #region Lettura della console
-        private static readonly object _blocco = new object();
-        private static Thread _lettore;
         private static StratoFisico _attivo;
 
-        /// <summary>Attende la fine dell'input della console (il programma resta attivo fino ad allora).</summary>
+        /// <summary>Legge la console, un evento per riga, fino alla fine dell'input (il programma resta attivo fino ad allora).</summary>
         public static void AttendiFineInput()
-        {
-            _lettore?.Join();
-        }
-
-        private static void LeggiConsole()
         {
             string riga;
             while ((riga = Console.In.ReadLine()) != null)
@@ -53,7 +45,6 @@ namespace VisualRetail.DriverPeriferiche
                 if (riga.Length == 0)
                     continue;
                 StratoFisico sf = _attivo;
-                sf.Input.Scanner.Pronto.WaitOne();
                 try
                 {
                     ElencoTastiComando tasto;
@@ -78,15 +69,7 @@ namespace VisualRetail.DriverPeriferiche
         {
             Input = new Ingressi();
             Output = new Uscite();
-            lock (_blocco)
-            {
-                _attivo = this;
-                if (_lettore == null)
-                {
-                    _lettore = new Thread(LeggiConsole) { IsBackground = true, Name = "Console periferiche" };
-                    _lettore.Start();
-                }
-            }
+            _attivo = this;
         }
 
         public Ingressi Input { get; private set; }

@@ -1,7 +1,6 @@
 // Sostituisce: il driver dello scanner di codici a barre seriale. Legge dalla console le righe
 // "SCAN:<dati>" (smistate da StratoFisico) e le consegna al motore con ReceiveData.
 using System;
-using System.Threading;
 
 namespace VisualRetail.DriverPeriferiche.Scanner
 {
@@ -13,9 +12,6 @@ namespace VisualRetail.DriverPeriferiche.Scanner
         /// <summary>Dati letti.</summary>
         public event RiceviStringa ReceiveData;
 
-        /// <summary>Segnalato al primo sblocco: da lì la console consegna le righe.</summary>
-        internal ManualResetEvent Pronto { get; } = new ManualResetEvent(false);
-
         /// <summary>Blocca le letture (dopo un errore): i codici letti vengono scartati.</summary>
         public void BloccaScanner()
         {
@@ -26,7 +22,6 @@ namespace VisualRetail.DriverPeriferiche.Scanner
         public void SbloccaScanner()
         {
             _bloccato = false;
-            Pronto.Set();
         }
 
         internal void Leggi(string dati)

@@ -18,7 +18,7 @@ namespace SaleEngineLibrary.Tests
     [Collection("Database")]
     public class CaricaArchiviTests
     {
-        static string Dati(string nome)
+        internal static string Dati(string nome)
         {
             return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dati", nome);
         }
@@ -26,7 +26,7 @@ namespace SaleEngineLibrary.Tests
         /// <summary>
         /// Apre Form1, imposta file e "Azzera db", preme Start e attende la fine; restituisce la lavagna.
         /// </summary>
-        static string Importa(string file, bool azzera)
+        internal static string Importa(string file, bool azzera)
         {
             string lavagna = null;
             Thread t = new Thread(() =>
@@ -56,7 +56,7 @@ namespace SaleEngineLibrary.Tests
             return lavagna;
         }
 
-        static List<string> Righe(string sql)
+        internal static List<string> Righe(string sql)
         {
             List<string> righe = new List<string>();
             using (SqliteConnection conn = new SqliteConnection("Data Source=" + InterfacciaDB.PathDb()))
