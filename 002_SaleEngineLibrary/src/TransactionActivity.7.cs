@@ -180,11 +180,11 @@ namespace SaleEngineLibrary
         {              
             IDMsg ret = IDMsg.Nessun_errore;
 
-            // In the error state, only no-key, keyboard disable, pax stamping and reversal, and
-            // the table and bill splitting commands get through; every other key is refused.
+            // In the error state, only no-key, Clear, keyboard disable, pax stamping and reversal,
+            // and the table and bill splitting commands get through; every other key is refused.
             if (_sequenzaAttiva == Sequenze.Errore)
             {
-                if (((t == ElencoTastiComando.Nessun_Tasto) || (t == ElencoTastiComando.Disattiva_Tastiera))
+                if (((t == ElencoTastiComando.Nessun_Tasto) || (t == ElencoTastiComando.Clear) || (t == ElencoTastiComando.Disattiva_Tastiera))
                     || (t == ElencoTastiComando.Timbra_Pax) || (t == ElencoTastiComando.Timbra_Pax_Older)
                     || (t == ElencoTastiComando.Timbra_Elenco_Esclusioni) || (t == ElencoTastiComando.Storna_Pax) || (t == ElencoTastiComando.Storna_Pax_Older)
                     || (t == ElencoTastiComando.PARTIZIONE_CONTO_PER_CONSUMAZIONE)
@@ -205,7 +205,8 @@ namespace SaleEngineLibrary
                 switch (_sequenzaAttiva)
                 {
                     // Cash in, cash out and credit recovery take only amount entry: digits, comma,
-                    // double zero, clear, delete and no-key.
+                    // double zero, clear, delete and no-key, the amount key, and the tender and
+                    // drawer-movement keys that end them.
                     case Sequenze.CashIN:
                     case Sequenze.CashOUT:
                     case Sequenze.Recupero_crediti:
@@ -228,6 +229,9 @@ namespace SaleEngineLibrary
                                 case ElencoTastiComando.Doppio_Zero:
                                 case ElencoTastiComando.Nessun_Tasto:
                                 case ElencoTastiComando.Cancella:
+                                case ElencoTastiComando.TslImpPrezzo:
+                                case ElencoTastiComando.TslContanti:
+                                case ElencoTastiComando.TslvMovimentoCassetto:
                                     {
                                         ret = IDMsg.Nessun_errore;
 

@@ -156,15 +156,23 @@ namespace StruttureDati
                 {
                     if (LetturaArchivio.TipoScontrino(sct, TipoTransazione.CashIN, TipoTransazione.CashOUT))
                         continue;
-                    List<RecordPagamento> elenco = LetturaArchivio.TipoScontrino(sct, TipoTransazione.Recupero) ? RiscossioneCrediti : Pagamenti;
+                    bool recupero = LetturaArchivio.TipoScontrino(sct, TipoTransazione.Recupero);
+                    List<RecordPagamento> elenco = recupero ? RiscossioneCrediti : Pagamenti;
+                    RecordPagamento r = null, contanti = null;
                     foreach (PagamentoSct pag in LetturaArchivio.Righe<PagamentoSct>(sct))
                     {
-                        RecordPagamento r = elenco.FirstOrDefault(p => p.CodicePagamento == pag.CodicePagamento);
+                        r = elenco.FirstOrDefault(p => p.CodicePagamento == pag.CodicePagamento);
                         if (r == null)
                             elenco.Add(r = new RecordPagamento() { CodicePagamento = pag.CodicePagamento, AlfaPagamento = pag.DescrizionePagamento ?? string.Empty });
                         r.NumeroUtilizzi++;
                         r.Valore += pag.AmmontarePagamento;
+                        if (pag.TipoPagamento == TipologiaPagamento.CONTANTI && contanti == null)
+                            contanti = r;
                     }
+                    // Il resto di una vendita si dà in contanti: l'incassato è al netto del resto
+                    // (nel recupero crediti il "resto" è l'importo stesso, tutto incassato).
+                    if (!recupero && (contanti ?? r) != null)
+                        (contanti ?? r).Valore -= LetturaArchivio.Righe<TrailerSct>(sct).Sum(t => t.Resto);
                 }
                 foreach (List<RecordPagamento> elenco in new[] { Pagamenti, RiscossioneCrediti })
                 {
@@ -242,8 +250,9 @@ namespace StruttureDati
                     }
                     else
                     {
+                        // Nel recupero crediti il "resto" è l'importo stesso: tutto resta nel cassetto.
                         contanti += LetturaArchivio.Righe<PagamentoSct>(sct).Where(p => p.TipoPagamento == TipologiaPagamento.CONTANTI).Sum(p => p.AmmontarePagamento)
-                                  - LetturaArchivio.Righe<TrailerSct>(sct).Sum(t => t.Resto);
+                                  - (LetturaArchivio.TipoScontrino(sct, TipoTransazione.Recupero) ? 0 : LetturaArchivio.Righe<TrailerSct>(sct).Sum(t => t.Resto));
                     }
                 }
                 TotaleIncasso = TotaleArticoliFiscali + TotaleArticoliEsenzione - TotaleResi - TotaleSconti + TotaleMaggiorazioni;

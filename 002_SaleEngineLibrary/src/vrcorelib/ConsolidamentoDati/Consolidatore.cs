@@ -24,11 +24,13 @@ namespace vrcorelib.ConsolidamentoDati
                     .GroupBy(a => (object)new { Tipo = a.GetType(), a.CodiceArticolo, a.PrezzoLordoUnitario, a.AliquotaIva });
                 foreach (IGrouping<object, ArticoloSct> g in gruppi)
                 {
-                    // la prima riga del gruppo diventa la riga della fattura
+                    // la prima riga del gruppo diventa la riga della fattura, da mostrare e stampare
+                    // (negli scontrini salvati è già stampata)
                     ArticoloSct riga = g.First();
                     riga.QuantitaVenduta = g.Sum(a => a.QuantitaVenduta == 0 ? 1 : a.QuantitaVenduta);
                     riga.PrezzoFinale = g.Sum(a => a.PrezzoFinale);
                     riga.LinkedItem = new List<int>();
+                    riga.Visualizzato = riga.Stampato = false;
                     articoli.Add(riga);
                 }
                 return 0;

@@ -1,0 +1,127 @@
+using System.IO;
+using Xunit;
+
+namespace SaleEngineLibrary.Tests
+{
+    /// <summary>
+    /// Una giornata alla cassa: vendita di 2 PANE e 1 ACQUA pagata 10,00 in contanti (resto 4,20), vendita di
+    /// 1 PANE e 1 ACQUA pagata 1,00 in contanti e 2,30 a credito; prelievo di 50,00, versamento di 100,00,
+    /// prelievo con causale di 25,00, recupero crediti di 1,00. Venduto 9,10: 7,50 al 10%, 1,60 al 22%.
+    /// </summary>
+    public class GiornataDiVendite : System.IDisposable
+    {
+        public readonly Cassa Cassa = new Cassa();
+
+        public GiornataDiVendite()
+        {
+            ArchiviCassa.Carica();
+            Cassa.Premi("2 TslQta 100 TslMult SCAN:8000000000011 1000 TslImpPrezzo TslContanti " +
+                "100 TslMult SCAN:8000000000011 100 TslImpPrezzo TslContanti 230 TslImpPrezzo 71 TslContanti " +
+                "TslPrelievo 5000 TslImpPrezzo TslContanti TslVersamento 10000 TslImpPrezzo TslContanti " +
+                "TslPrelievo 2500 TslImpPrezzo 71 TslvMovimentoCassetto TslRecuperoCrediti 100 TslImpPrezzo TslContanti");
+        }
+
+        public void Dispose()
+        {
+            ArchiviCassa.Pulisci();
+            Cassa.Dispose();
+        }
+    }
+
+    /// <summary>
+    /// I rapporti per codice e tasto TslMemoria: le loro somme rispetto alle vendite fatte, la chiusura
+    /// giornaliera, l'azzeramento delle statistiche, i rapporti rifiutati o falliti.
+    /// </summary>
+    [Collection("Database")]
+    public class ReportTests : IClassFixture<GiornataDiVendite>
+    {
+        readonly Cassa _giornata;
+
+        public ReportTests(GiornataDiVendite giornata)
+        {
+            _giornata = giornata.Cassa;
+        }
+
+        /// <summary>Le righe attese compaiono nel testo, in quest'ordine.</summary>
+        static void InOrdine(string testo, string righe)
+        {
+            int pos = 0;
+            foreach (string riga in righe.Split('|'))
+            {
+                pos = testo.IndexOf(riga, pos);
+                Assert.True(pos >= 0, "manca «" + riga + "» in:\n" + testo);
+            }
+        }
+
+        [Theory]
+        [InlineData("04", "PANE|PEZZI: 3|VAL.VENDITE: 7.50|ACQUA|PEZZI: 2|VAL.VENDITE: 1.60")]
+        [InlineData("05", "ALIMENTARI|PEZZI: 3|VAL.VENDITE: 7.50|BEVANDE|PEZZI: 2|VAL.VENDITE: 1.60")]
+        [InlineData("06", "CONTANTI|Utilizzi: 2|Val.Pagamento: 6.80|CREDITO|Utilizzi: 1|Val.Pagamento: 2.30|PAGAMENTI DEI CREDITI|Val.Pagamento: 1.00|CREDITO RESIDUO: 1.30")]
+        [InlineData("07", "VAL.ART.FISCALI:  9.10|VALORE INCASSATO: 9.10| - CONTANTI:         50.00| - PAGAMENTO FORNITORE:25.00| + CONTANTI:         100.00|CONTENUTO CASSETTO:32.80")]
+        [InlineData("08", "SCONTRINI FISCALI|NUM.SCONTRINI:    2|VAL.SCONTRINI:    9.10")]
+        [InlineData("02", "LETTURA GIORNALIERA|IVA 10%                             7,50|IVA 22%                             1,60|TOTALE GIORNALIERO                  9,10|CONTANTI                            6,80|BUONO                               2,30|PRELIEVO CONTANTI                  75,00|VERSAMENTO CONTANTI               100,00")]
+        [InlineData("03", "STATISTICHE ARTICOLI|3 x PANE                            7,50|2 x ACQUA                           1,60")]
+        public void RapportoSulleVenditeFatte(string codice, string righe)
+        {
+            int prima = _giornata.Giornale.Length;
+            string uscita = _giornata.Premi(codice + " TslMemoria");
+
+            InOrdine(_giornata.Giornale.Substring(prima), righe);
+            Assert.Contains("[DPL CASSIERE 1] Stampante cucina scollegata", uscita);   // il messaggio di fine rapporto
+        }
+
+        [Fact]
+        public void ChiusuraGiornalieraConIRapportiSceltiSvuotaLArchivioDiLavoro()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                File.WriteAllText(Path.Combine(cassa.Cartella, "TransactionCfg.cfg"),
+                    "StampaStatRepartiInChiusura=True\nStampaStatPagamentiInChiusura=True\nStampaStatSuddivisioneIncassiInChiusura=True\n");
+                cassa.Premi("100 TslMult SCAN:8000000000011 TslContanti");
+                cassa.Premi("01 TslMemoria");
+
+                InOrdine(cassa.Giornale, "SCONTRINO N. 0001-0001|ALIMENTARI|PAGAMENTI INCASSATI|INCASSI PER TIPO SCONTRINO|CHIUSURA GIORNALIERA N. 1|" +
+                    "IVA 10%                             2,50|IVA 22%                             0,80|TOTALE GIORNALIERO                  3,30|CONTANTI                            3,30");
+                Assert.DoesNotContain("RIEPILOGO INCASSI", cassa.Giornale);
+                Assert.False(File.Exists(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml")));
+                Assert.Contains("AzzeramentoFPU", File.ReadAllText(Directory.GetFiles(Path.Combine(cassa.Cartella, "Vendite"), "SC*.xml")[0]));
+            }
+        }
+
+        [Fact]
+        public void AzzeramentoStatisticheConLaSuaTraccia()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                cassa.Premi("100 TslMult TslContanti");
+                string uscita = cassa.Premi("99 TslMemoria 03 TslMemoria");
+
+                InOrdine(cassa.Giornale, "x PANE|STATISTICHE AZZERATE|STATISTICHE ARTICOLI");
+                Assert.DoesNotContain("PANE", cassa.Giornale.Substring(cassa.Giornale.LastIndexOf("STATISTICHE ARTICOLI")));
+                Assert.Contains("[DPL CASSIERE 1] Operazione terminata", uscita);
+                Assert.Contains("AzzeramentoStatECR", File.ReadAllText(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml")));
+            }
+        }
+
+        [Fact]
+        public void RapportoRifiutatoSconosciutoOFallito()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                // subito dopo lo scontrino il rapporto è rifiutato; il subtotale apre lo scontrino nuovo;
+                // un codice sconosciuto non stampa nulla
+                string uscita = cassa.Premi("100 TslMult TslContanti 04 TslMemoria TslClear TslVisObiettivo 42 TslMemoria");
+                Assert.Contains("[DPL CASSIERE 1] Scontrino in corso", uscita);
+                Assert.DoesNotContain("DOCUMENTO NON FISCALE", cassa.Giornale);
+
+                // archivio di lavoro illeggibile: il rapporto in chiusura fallisce e la chiusura non si fa
+                File.WriteAllText(Path.Combine(cassa.Cartella, "TransactionCfg.cfg"), "StampaStatRepartiInChiusura=True\n");
+                File.WriteAllText(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml"), "rotto");
+                uscita = cassa.Premi("01 TslMemoria");
+                Assert.Contains("[DPL CASSIERE 1] Errore della periferica", uscita);
+                Assert.DoesNotContain("CHIUSURA GIORNALIERA", cassa.Giornale);
+                Assert.True(File.Exists(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml")));
+            }
+        }
+    }
+}
