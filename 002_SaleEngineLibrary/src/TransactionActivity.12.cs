@@ -744,7 +744,7 @@ namespace SaleEngineLibrary
             }
 
             string riga1 = "Sconto prossimo articolo:";
-            string riga2 = '€' + " " + _PercScontoImpostata.ToString() + "%";
+            string riga2 = _PercScontoImpostata.ToString() + "%";
 
             if (_sf.Output.driverDplCassiere.CanaleDisplayAperto && _sf.Output.driverDplCassiere.CavoDisplayConnesso)
             {

@@ -180,11 +180,11 @@ namespace SaleEngineLibrary
         {              
             IDMsg ret = IDMsg.Nessun_errore;
 
-            // In the error state, only no-key, keyboard disable, pax stamping and reversal, and
+            // In the error state, only no-key, Clear, keyboard disable, pax stamping and reversal, and
             // the table and bill splitting commands get through; every other key is refused.
             if (_sequenzaAttiva == Sequenze.Errore)
             {
-                if (((t == ElencoTastiComando.Nessun_Tasto) || (t == ElencoTastiComando.Disattiva_Tastiera))
+                if (((t == ElencoTastiComando.Nessun_Tasto) || (t == ElencoTastiComando.Clear) || (t == ElencoTastiComando.Disattiva_Tastiera))
                     || (t == ElencoTastiComando.Timbra_Pax) || (t == ElencoTastiComando.Timbra_Pax_Older)
                     || (t == ElencoTastiComando.Timbra_Elenco_Esclusioni) || (t == ElencoTastiComando.Storna_Pax) || (t == ElencoTastiComando.Storna_Pax_Older)
                     || (t == ElencoTastiComando.PARTIZIONE_CONTO_PER_CONSUMAZIONE)

@@ -118,6 +118,8 @@ namespace StruttureDati
         CARTEBUONOPASTO = 5,
         BUONO = 6,
         VOUCHER = 7,
+        /// <summary>Bancomat (Tender.TipologiaDivisa.Bancomat).</summary>
+        BANCOMAT = 8,
         /// <summary>Carta prepagata.</summary>
         PrePay = 9,
         TITOLIPAYBOX = 10,

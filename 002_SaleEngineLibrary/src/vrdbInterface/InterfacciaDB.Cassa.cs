@@ -135,7 +135,8 @@ namespace vrdbInterface
         }
 
         /// <summary>
-        /// Saldo della carta usata nello scontrino e residui degli articoli collegati, per la stampa del riepilogo:
+        /// Saldo della carta usata nello scontrino (tolto quanto pagato nello scontrino, che si scarica alla chiusura)
+        /// e residui degli articoli collegati, per la stampa del riepilogo:
         /// chiave "codice descrizione", in giacenza i legami a quantità, in residuo quelli a valore.
         /// </summary>
         public RisultatiDB LeggiSaldiCartaPrepagata(CartaPrepagataSct carta, ref decimal saldo, ref Dictionary<string, decimal> giacenza,
@@ -145,7 +146,7 @@ namespace vrdbInterface
             RisultatiDB ris = Leggi(() => CartaCompleta(carta.CodiceCarta), ref letta, ref err, IDMsg.DATO_NON_VALIDO);
             if (ris == RisultatiDB.OK)
             {
-                saldo = letta.Saldo;
+                saldo = letta.Saldo - carta.ImportoPagato;
                 giacenza.Clear();
                 residuo.Clear();
                 foreach (LinkCartePrepagate_Articoli lnk in letta.LinkCartePrepagate_Articoli)
