@@ -489,8 +489,6 @@ namespace SaleEngineLibrary
                         this._operatore.PWD = SequenzaNumerica;
                         if (this._db.LeggiOperatore(this._operatore.Codice, this._operatore.PWD, ref operatori, ref UltimoMsg) != InterfacciaDB.RisultatiDB.DB_Ok)
                         {
-                            this._operatore.Codice = string.Empty;
-                            this._operatore.PWD = string.Empty;
                             this.VisualizzaErrore(UltimoMsg, true);
                             
                         }
