@@ -731,8 +731,8 @@ namespace SaleEngineLibrary
                                 int ppPrc = 0, lenPrc = 0;
                                 int ppQt = 0, lenQt = 0;
                                 // Weight and price barcodes must be scanned as a single unit. Any
-                                // multiplied quantity is refused here, and the loop leaves with
-                                // the error set.
+                                // multiplied quantity is refused here: the error is set and the
+                                // article is not added below.
                                 if (artSct.QuantitaVenduta != 1)
                                 {
                                     err = IDMsg.UnitaAmmessaSuProdottoPesoVariabile;
@@ -835,8 +835,9 @@ namespace SaleEngineLibrary
 
                         foreach (ScontoSct sconto in ScontiArtLst)
                             ItemToAdd.Add((ItemSct)sconto);
-                        for (int i = 0; i < ItemToAdd.Count; i++)
-                            _scontrino.AddItemSct(ItemToAdd[i]);
+                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                            for (int i = 0; i < ItemToAdd.Count; i++)
+                                _scontrino.AddItemSct(ItemToAdd[i]);
 
                         // After the sale is added, the stock is counted again, now including this
                         // item. If the rest is at or below SottoScorta, a warning entry is added
@@ -1199,8 +1200,9 @@ namespace SaleEngineLibrary
 
                             foreach (ScontoSct sconto in ScontiArtLst)
                                 ItemToAdd.Add((ItemSct)sconto);
-                            for (int i = 0; i < ItemToAdd.Count; i++)
-                                _scontrino.AddItemSct(ItemToAdd[i]);
+                            if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                                for (int i = 0; i < ItemToAdd.Count; i++)
+                                    _scontrino.AddItemSct(ItemToAdd[i]);
                         }
                     }
 

@@ -306,6 +306,8 @@ namespace SaleEngineLibrary
             string varPLU = string.Empty;
             IDMsg err = this.ElaboraSequenzaNumerica(out varPLU);
             // Input is cleared at once, so the typed digits are not reused as a PLU.
+            // Clear resets the sequence, so a correction is noted before it.
+            bool correzione = _sequenzaAttiva == Sequenze.Correzione;
             this.Clear(ElencoTastiComando.BTN_ELIMINA); //in fase di testing ho sentito la necessita di togliere la stringa numerica subito senza dover premere elimina dovuto al fatto che nel database le varianti monotasto sono identcihe a quelle di plu
 
             if (varPLU == string.Empty)
@@ -315,7 +317,7 @@ namespace SaleEngineLibrary
             {
                 ItemActivity.TipoOperazioneFiscale tipooper = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
 
-                if (_sequenzaAttiva == Sequenze.Correzione)
+                if (correzione)
                     tipooper = ItemActivity.TipoOperazioneFiscale.Correzione;
 
                 VarianteArtSct appo = new VarianteArtSct();
@@ -339,6 +341,8 @@ namespace SaleEngineLibrary
             // them.
             appoVariante = string.IsNullOrEmpty(alfa) ? string.Empty : alfa.Trim();
 
+            // Clear resets the sequence, so a correction is noted before it.
+            bool correzione = _sequenzaAttiva == Sequenze.Correzione;
             this.Clear(ElencoTastiComando.BTN_ELIMINA); //in fase di testing ho sentito la necessita di togliere la stringa numerica subito senza dover premere elimina dovuto al fatto che nel database le varianti monotasto sono identcihe a quelle di plu
 
             // la variante libera deve avere del testo
@@ -349,7 +353,7 @@ namespace SaleEngineLibrary
             {
                 ItemActivity.TipoOperazioneFiscale tipooper = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
 
-                if (_sequenzaAttiva == Sequenze.Correzione)
+                if (correzione)
                     tipooper = ItemActivity.TipoOperazioneFiscale.Correzione;
 
                 VarianteArtSct appo = new VarianteArtSct();

@@ -82,11 +82,15 @@ namespace SaleEngineLibrary.Tests
         {
             using (Cassa cassa = Apri())
             {
-                string uscita = cassa.Esegui("SCAN:8001234567890", "SCAN:2102000125009", "SCAN:2103000015009", "SCAN:105000000250",
-                    "SCAN:8000000001040", "SCAN:8000000000011", "SCAN:123", "TslClear", "TslCifra_2", "TslContanti");
+                string uscita = cassa.Esegui("TslCifra_2", "TslQta", "SCAN:2102000125009", "TslClear",
+                    "SCAN:8001234567890", "SCAN:2102000125009", "SCAN:2103000015009", "SCAN:105000000250",
+                    "SCAN:8000000001040", "SCAN:8000000000011", "SCAN:123", "TslClear",
+                    "TslReso", "TslCifra_2", "TslQta", "SCAN:2102000125009", "TslClear", "TslCifra_2", "TslContanti");
 
                 Assert.Contains("[DPL CASSIERE 1] VUOTO BOTTIGLIA", uscita);
-                Assert.Contains("PANE 10%                            2,50\nFORMAGGIO PESO 10%                 12,50\n" +
+                // articolo a prezzo con quantità: vendita e reso rifiutati, nessuna riga nello scontrino
+                Assert.Equal(2, uscita.Split('\n').Count(r => r.StartsWith("[DPL CASSIERE 1] Ammessa una sola unit")));
+                Assert.Contains("SCONTRINO FISCALE\nPANE 10%                            2,50\nFORMAGGIO PESO 10%                 12,50\n" +
                     "1.5 x PROSCIUTTO 10%               30,00\nOLIO SFUSO 10%                      2,50\nMAGLIA 10%                         15,00\n" +
                     "ACQUA 22%                           0,80\nVUOTO BOTTIGLIA 22%                 0,10\n" +
                     "----------------------------------------\nTOTALE EURO                        63,40\nBANCOMAT                           63,40", cassa.Giornale);
@@ -102,10 +106,11 @@ namespace SaleEngineLibrary.Tests
             {
                 string uscita = cassa.Esegui(Tasti("3", "TslQta", "100", "TslMult", "199", "TslImpPrezzo", "101", "TslMult",
                     "10", "TslImpSconto", "100", "TslMult", "TslvScansionePLU", "100", "TslMult", "450", "TslImpPrezzo", "2", "TslPayMax",
-                    "51", "TslPlu", "52", "TslPlu", "TXT:vliberaBEN COTTO", "SCAN:PREPAY9990001"));
+                    "51", "TslPlu", "52", "TslPlu", "TXT:vliberaBEN COTTO", "TslCorrezione", "51", "TslPlu", "TslClear", "SCAN:PREPAY9990001"));
 
                 Assert.Contains("[DPL CASSIERE 1] 3 X", uscita);
                 Assert.Contains("[DPL CASSIERE 2]                10.0%", uscita);
+                Assert.Contains("[DPL CASSIERE 1] Operazione non abilitata", uscita);     // la correzione di una variante non si fa
                 Assert.Contains("  3 x PANE 10%                      7,50\nACQUA 22%                           1,99\nVUOTO BOTTIGLIA 22%                 0,10\n" +
                     "PANE 10%                            2,25\nPANE 10%                            2,50\n*BEVANDE 22%                        4,80\n" +
                     "SENZA SALE, INTEGRALE, BEN COTTO\n" +
