@@ -44,13 +44,13 @@ namespace SaleEngineLibrary.Tests
             return cassa;
         }
 
-        /// <summary>Tasti come li batte il cassiere: un numero diventa i tasti delle sue cifre.</summary>
         /// <summary>Le righe dei display del cassiere e del cicalino.</summary>
         static string Cassiere(string uscita)
         {
             return string.Join("\n", uscita.Split('\n').Where(r => r.StartsWith("[DPL CASSIERE") || r.StartsWith("[CICALINO]")).Select(r => r.TrimEnd()));
         }
 
+        /// <summary>Tasti come li batte il cassiere: un numero diventa i tasti delle sue cifre.</summary>
         static string[] Tasti(params string[] t)
         {
             return t.SelectMany(x => x.All(char.IsDigit) ? x.Select(c => "TslCifra_" + c) : new[] { x }).ToArray();
