@@ -180,8 +180,8 @@ namespace SaleEngineLibrary
         {              
             IDMsg ret = IDMsg.Nessun_errore;
 
-            // In the error state, only no-key, Clear, keyboard disable, pax stamping and reversal,
-            // and the table and bill splitting commands get through; every other key is refused.
+            // In the error state, only no-key, Clear, keyboard disable, pax stamping and reversal, and
+            // the table and bill splitting commands get through; every other key is refused.
             if (_sequenzaAttiva == Sequenze.Errore)
             {
                 if (((t == ElencoTastiComando.Nessun_Tasto) || (t == ElencoTastiComando.Clear) || (t == ElencoTastiComando.Disattiva_Tastiera))
