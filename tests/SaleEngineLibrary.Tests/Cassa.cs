@@ -18,7 +18,12 @@ namespace SaleEngineLibrary.Tests
         public Cassa(bool caricaArchivi = true)
         {
             if (caricaArchivi)
+            {
+                // Ogni cassa parte da un database nuovo: niente righe lasciate da altri test.
+                foreach (string db in Directory.GetFiles(Path.GetDirectoryName(InterfacciaDB.PathDb()), "*.db*"))
+                    File.Delete(db);
                 CaricaArchiviTests.Importa(CaricaArchiviTests.Dati("prova.xlsx"), true);
+            }
             Cartella = Path.Combine(Path.GetTempPath(), "cassa_" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(Cartella);
             string bin = AppDomain.CurrentDomain.BaseDirectory;
