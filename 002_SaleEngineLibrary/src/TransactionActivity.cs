@@ -31,7 +31,7 @@ namespace SaleEngineLibrary {
     private Timer _tmrCProd;
     private Mutex _mRicezioneDati;
     private Timer _tmrRicezioneDati;
-    private Mutex _sincRicezioneComande;
+    private Mutex _sincRicezioneComande = new Mutex();
     private Sequenze _sequenzaAttiva;
     // * TIMER --fine-------------------------------------------------------------------------
 

@@ -342,7 +342,11 @@ namespace Palmare.networking
 
                             Send(handler, memoryStream.ToArray());
                         }
+                    } else {
+                        handler.Close();
                     }
+                } else if (bytesRead == 0) {
+                    // Il client ha chiuso prima di un pacchetto completo.
                     handler.Close();
                 } else {
                     // Not all data received. Get more.  

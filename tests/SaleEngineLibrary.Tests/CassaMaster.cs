@@ -1,0 +1,174 @@
+using System;
+using System.IO;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using Mono.Data.Sqlite;
+using System.Collections.Concurrent;
+using System.Linq;
+using SaleEngineLibrary;
+using VisualRetail.DriverPeriferiche;
+using VisualRetail.DriverPeriferiche.TOUCH;
+
+namespace SaleEngineLibrary.Tests
+{
+    /// <summary>
+    /// La cassa master con i servizi del ristorante avviati "subito dietro il controllo" della licenza
+    /// ristorante (che qui non è mai valida): il motore gira in un dominio con la cartella di una
+    /// <see cref="Cassa"/> e un proprio database; i test chiamano StartServerPalmari (la porta 4444
+    /// del listener), StartInvioCentriProduzione e StartNotificheConto, come farebbe StartVRRistora.
+    /// Uno per processo di test (la porta resta aperta fino alla fine).
+    /// </summary>
+    public class CassaMaster : IDisposable
+    {
+        private static CassaMaster _istanza;
+        public static CassaMaster Avviata { get { return _istanza ?? (_istanza = new CassaMaster()); } }
+
+        public Cassa Cassa { get; private set; }
+        public string Db { get; private set; }
+        private readonly Motore _motore;
+
+        private CassaMaster()
+        {
+            Cassa = new Cassa();
+            Db = Path.Combine(Cassa.Cartella, "archivi.db");
+            File.Copy(vrdbInterface.InterfacciaDB.PathDb(), Db);
+            File.WriteAllText(Path.Combine(Cassa.Cartella, "Esempio.exe.config"),
+                "<configuration><appSettings><add key=\"PercorsoDB\" value=\"" + Db + "\" /></appSettings></configuration>");
+            AppDomain d = AppDomain.CreateDomain("master", null, new AppDomainSetup
+            {
+                ApplicationBase = Cassa.Cartella,
+                ConfigurationFile = Path.Combine(Cassa.Cartella, "Esempio.exe.config")
+            });
+            _motore = (Motore)d.CreateInstanceAndUnwrap(typeof(Motore).Assembly.FullName, typeof(Motore).FullName);
+            _motore.Avvia();
+            AppDomain.CurrentDomain.ProcessExit += (s, e) => Dispose();
+        }
+
+        /// <summary>Quanto il motore master ha scritto sulla console (display, touch, stampanti di cucina).</summary>
+        public string Uscita { get { return _motore.Uscita; } }
+
+        /// <summary>Esegue un comando SQL (con parametri @p0..) sul database del master, come l'amministratore.</summary>
+        public void Sql(string sql, params object[] valori)
+        {
+            using (SqliteConnection c = new SqliteConnection("Data Source=" + Db))
+            {
+                c.Open();
+                using (SqliteCommand cmd = new SqliteCommand(sql, c))
+                {
+                    for (int i = 0; i < valori.Length; i++)
+                        cmd.Parameters.AddWithValue("@p" + i, valori[i]);
+                    cmd.ExecuteNonQuery();
+                }
+            }
+        }
+
+        /// <summary>
+        /// Il peer (palmare o cassa slave): un pacchetto [T][L big-endian][V] su 127.0.0.1:4444, poi
+        /// legge fino alla chiusura; restituisce V del primo record della risposta (null se nessuna).
+        /// </summary>
+        public static string Invia(byte t, string v)
+        {
+            byte[] dati = Encoding.UTF8.GetBytes(v);
+            byte[] l = BitConverter.GetBytes(dati.Length);
+            Array.Reverse(l);
+            using (TcpClient c = new TcpClient())
+            {
+                c.ReceiveTimeout = 20000;
+                c.Connect("127.0.0.1", 4444);
+                NetworkStream ns = c.GetStream();
+                ns.WriteByte(t);
+                ns.Write(l, 0, 4);
+                ns.Write(dati, 0, dati.Length);
+                MemoryStream ms = new MemoryStream();
+                ns.CopyTo(ms);
+                byte[] r = ms.ToArray();
+                if (r.Length < 5)
+                    return null;
+                int lr = (r[1] << 24) | (r[2] << 16) | (r[3] << 8) | r[4];
+                return r[0] == t && r.Length >= 5 + lr ? Encoding.UTF8.GetString(r, 5, lr) : null;
+            }
+        }
+
+        /// <summary>Attende (al più 15 s) che la condizione sia vera.</summary>
+        public static bool Attendi(Func<bool> condizione)
+        {
+            for (int i = 0; i < 150 && !condizione(); i++)
+                Thread.Sleep(100);
+            return condizione();
+        }
+
+        public void Dispose()
+        {
+            Cassa.Dispose();
+        }
+
+        /// <summary>Manda al master righe d'input (tasti, SCAN:, TXT:), come la sua console.</summary>
+        public void Tasti(params string[] righe)
+        {
+            _motore.Tasti(righe);
+        }
+
+        /// <summary>
+        /// L'esempio nel dominio del master: la sua console è una coda di righe (mai chiusa, così il
+        /// programma resta attivo) e un testo letto dai test.
+        /// </summary>
+        public class Motore : MarshalByRefObject
+        {
+            private readonly StringWriter _uscita = new StringWriter();
+            private readonly Coda _ingresso = new Coda();
+
+            public string Uscita { get { lock (_uscita) return _uscita.ToString(); } }
+
+            public void Tasti(string[] righe)
+            {
+                foreach (string r in righe)
+                    _ingresso.Righe.Add(r);
+                // la riga vuota è ignorata dall'esempio: quando è letta, le precedenti sono state eseguite
+                _ingresso.Righe.Add(string.Empty);
+                CassaMaster.Attendi(() => _ingresso.Righe.Count == 0 && _ingresso.InAttesa);
+            }
+
+            public void Avvia()
+            {
+                Console.SetOut(TextWriter.Synchronized(_uscita));
+                Console.SetIn(_ingresso);
+                new Thread(() => AppDomain.CurrentDomain.ExecuteAssembly(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Esempio.exe"))) { IsBackground = true }.Start();
+                CassaMaster.Attendi(() => _ingresso.InAttesa);
+                // il motore è il destinatario dei tasti dello strato fisico attivo
+                object sf = typeof(StratoFisico).GetField("_attivo", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+                PannelloTouch touch = ((StratoFisico)sf).Input.Touchscreen;
+                Delegate gestore = (Delegate)typeof(PannelloTouch).GetField("ReceiveData", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(touch);
+                TransactionActivity ta = (TransactionActivity)gestore.GetInvocationList().Select(g => g.Target).First(t => t is TransactionActivity);
+                // subito dietro il controllo della licenza ristorante (StartVRRistora)
+                MethodInfo server = typeof(TransactionActivity).GetMethod("StartServerPalmari", BindingFlags.NonPublic | BindingFlags.Instance);
+                ThreadPool.QueueUserWorkItem(o => server.Invoke(ta, new object[] { o }));
+                ta.StartInvioCentriProduzione();
+                ta.StartNotificheConto();
+                CassaMaster.Attendi(() =>
+                {
+                    try { using (new TcpClient("127.0.0.1", 4444)) return true; }
+                    catch (SocketException) { return false; }
+                });
+            }
+
+            public override object InitializeLifetimeService() { return null; }
+        }
+
+        /// <summary>Console d'ingresso del master: ReadLine attende la riga successiva.</summary>
+        private class Coda : TextReader
+        {
+            public readonly BlockingCollection<string> Righe = new BlockingCollection<string>();
+            public volatile bool InAttesa;
+
+            public override string ReadLine()
+            {
+                InAttesa = true;
+                string r = Righe.Take();
+                InAttesa = false;
+                return r;
+            }
+        }
+    }
+}
