@@ -27,6 +27,9 @@ namespace SaleEngineLibrary.Tests
             m.Sql("DELETE FROM Palmari");
             m.Sql("INSERT INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES (@p0, @p1)", "PALM01", DateTime.Now.ToString("s"));
 
+            m.Sql("DELETE FROM CentriDiProduzione");
+            m.Sql("INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
+            m.Sql("UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
             string r = CassaMaster.Invia(97, Comanda("PALM99", 7, "100:2"));
             Assert.NotEqual("OK", r);
             Assert.Equal("OK", CassaMaster.Invia(97, Comanda("PALM01", 7, "100:2", "101:0")));
@@ -35,6 +38,7 @@ namespace SaleEngineLibrary.Tests
             Assert.Contains("<Stato>", CassaMaster.Invia(98, "0:7;0:8"));
             Assert.Contains("PANE", CassaMaster.Invia(99, "PALM01"));
             Assert.Equal("OK", CassaMaster.Invia(96, "<richiestaconto><sala>0</sala><tavolo>7</tavolo></richiestaconto>"));
+            System.Threading.Thread.Sleep(8000);
             Console.WriteLine(r);
             Console.WriteLine(m.Uscita);
         }

@@ -393,11 +393,12 @@ namespace StruttureDati
         }
 
         /// <summary>
-        /// Richiama uno scontrino sospeso: le sue righe diventano lo scontrino in corso.
+        /// Richiama uno scontrino sospeso: le sue righe diventano lo scontrino in corso (scritto su FileScontrin).
         /// </summary>
         public void RichiamaSct(ItemSct[] items)
         {
             AddItems(items, true);
+            ScriviFileScontrin();
         }
 
         /// <summary>
