@@ -36,6 +36,9 @@ namespace SaleEngineLibrary.Tests
             File.Copy(vrdbInterface.InterfacciaDB.PathDb(), Db);
             File.WriteAllText(Path.Combine(Cassa.Cartella, "Esempio.exe.config"),
                 "<configuration><appSettings><add key=\"PercorsoDB\" value=\"" + Db + "\" /></appSettings></configuration>");
+            // centri di produzione (come l'amministratore): ALIMENTARI in cucina, prefincato; BEVANDE al bar
+            Sql("INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
+            Sql("UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
             AppDomain d = AppDomain.CreateDomain("master", null, new AppDomainSetup
             {
                 ApplicationBase = Cassa.Cartella,
@@ -110,6 +113,18 @@ namespace SaleEngineLibrary.Tests
             _motore.Tasti(righe);
         }
 
+        /// <summary>Il metodo pubblico MigrazioneTavolo del motore (sala 0): "OK" o il messaggio d'errore.</summary>
+        public string MigrazioneTavolo(int da, int a)
+        {
+            return _motore.MigrazioneTavolo(da, a);
+        }
+
+        /// <summary>Stampante slip attiva o no (la licenza la disattiva all'avvio).</summary>
+        public void SlipPrinter(bool attiva)
+        {
+            _motore.SlipPrinter(attiva);
+        }
+
         /// <summary>
         /// L'esempio nel dominio del master: la sua console è una coda di righe (mai chiusa, così il
         /// programma resta attivo) e un testo letto dai test.
@@ -118,6 +133,8 @@ namespace SaleEngineLibrary.Tests
         {
             private readonly StringWriter _uscita = new StringWriter();
             private readonly Coda _ingresso = new Coda();
+            private TransactionActivity _ta;
+            private StratoFisico _sf;
 
             public string Uscita { get { lock (_uscita) return _uscita.ToString(); } }
 
@@ -137,10 +154,10 @@ namespace SaleEngineLibrary.Tests
                 new Thread(() => AppDomain.CurrentDomain.ExecuteAssembly(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Esempio.exe"))) { IsBackground = true }.Start();
                 CassaMaster.Attendi(() => _ingresso.InAttesa);
                 // il motore è il destinatario dei tasti dello strato fisico attivo
-                object sf = typeof(StratoFisico).GetField("_attivo", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
-                PannelloTouch touch = ((StratoFisico)sf).Input.Touchscreen;
+                _sf = (StratoFisico)typeof(StratoFisico).GetField("_attivo", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+                PannelloTouch touch = _sf.Input.Touchscreen;
                 Delegate gestore = (Delegate)typeof(PannelloTouch).GetField("ReceiveData", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(touch);
-                TransactionActivity ta = (TransactionActivity)gestore.GetInvocationList().Select(g => g.Target).First(t => t is TransactionActivity);
+                TransactionActivity ta = _ta = (TransactionActivity)gestore.GetInvocationList().Select(g => g.Target).First(t => t is TransactionActivity);
                 // subito dietro il controllo della licenza ristorante (StartVRRistora)
                 MethodInfo server = typeof(TransactionActivity).GetMethod("StartServerPalmari", BindingFlags.NonPublic | BindingFlags.Instance);
                 ThreadPool.QueueUserWorkItem(o => server.Invoke(ta, new object[] { o }));
@@ -151,6 +168,17 @@ namespace SaleEngineLibrary.Tests
                     try { using (new TcpClient("127.0.0.1", 4444)) return true; }
                     catch (SocketException) { return false; }
                 });
+            }
+
+            public string MigrazioneTavolo(int da, int a)
+            {
+                string errMsg;
+                return _ta.MigrazioneTavolo(new StruttureDati.Tavolo { Sala = 0, Numero = da }, new StruttureDati.Tavolo { Sala = 0, Numero = a }, out errMsg) == 0 ? "OK" : errMsg;
+            }
+
+            public void SlipPrinter(bool attiva)
+            {
+                _sf.Output.SlipPrinterAttiva = attiva;
             }
 
             public override object InitializeLifetimeService() { return null; }

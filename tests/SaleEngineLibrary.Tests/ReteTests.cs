@@ -14,33 +14,34 @@ namespace SaleEngineLibrary.Tests
     {
         private static string Comanda(string terminale, int tavolo, params string[] codiciQta)
         {
-            string articoli = string.Concat(codiciQta.Select(a => "<Articolo><Codice>" + a.Split(':')[0] + "</Codice><Alfa>X</Alfa><Qta>" + a.Split(':')[1] + "</Qta><Iva>1000</Iva><Prezzo>300</Prezzo></Articolo>"));
+            string articoli = string.Concat(codiciQta.Select(a => "<Articolo><Codice>" + a.Split(':')[0] + "</Codice><Alfa>" + a.Split(':')[2] + "</Alfa><Qta>" + a.Split(':')[1] + "</Qta></Articolo>"));
             return "<comanda><info><idTerminale>" + terminale + "</idTerminale><sala>0</sala><tavolo>" + tavolo + "</tavolo><coperti>2</coperti><operatore><AlfaOperatore>MARIO</AlfaOperatore></operatore></info><ElencoArticoli>" + articoli + "</ElencoArticoli></comanda>";
         }
 
         [Fact]
-        public void PalmareRegistraOrdinaChiedeContoEDati()
+        public void PalmareRegistraOrdinaChiedeContoERiceveDati()
         {
             CassaMaster m = CassaMaster.Avviata;
             // registrazione: senza licenza ristorante il master la rifiuta; il terminale lo registra l'amministratore
             Assert.Equal("LICENZA RISTORANTE NON ATTIVA", CassaMaster.Invia(95, "PALM01"));
-            m.Sql("DELETE FROM Palmari");
-            m.Sql("INSERT INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES (@p0, @p1)", "PALM01", DateTime.Now.ToString("s"));
+            m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES (@p0, @p1)", "PALM01", DateTime.Now.ToString("s"));
 
-            m.Sql("DELETE FROM CentriDiProduzione");
-            m.Sql("INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
-            m.Sql("UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
-            string r = CassaMaster.Invia(97, Comanda("PALM99", 7, "100:2"));
-            Assert.NotEqual("OK", r);
-            Assert.Equal("OK", CassaMaster.Invia(97, Comanda("PALM01", 7, "100:2", "101:0")));
+            Assert.Equal("Terminale non trovato", CassaMaster.Invia(97, Comanda("PALM99", 7, "100:2:PANE")));
+            Assert.Equal("OK", CassaMaster.Invia(97, Comanda("PALM01", 7, "100:2:PANE", "101:1:ACQUA")));
             Assert.True(File.Exists(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T7.occupato.xml")));
-            Assert.Contains("<Codice>101</Codice>", CassaMaster.Invia(94, "<richiestaconto><sala>0</sala><tavolo>7</tavolo></richiestaconto>"));
-            Assert.Contains("<Stato>", CassaMaster.Invia(98, "0:7;0:8"));
-            Assert.Contains("PANE", CassaMaster.Invia(99, "PALM01"));
+            // comande in cucina (prefincata) e al bar
+            Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("[CDP 127.0.0.1:9101] 2 x PANE") && m.Uscita.Contains("[CDP 127.0.0.1:9102] 1 x ACQUA")), m.Uscita);
+
+            Assert.Contains("<Alfa>ACQUA</Alfa>", CassaMaster.Invia(94, "<richiestaconto><sala>0</sala><tavolo>7</tavolo></richiestaconto>"));
+            Assert.Contains("<Numero>7</Numero>\n      <Stato>" + (int)StruttureDati.SituazioneTavolo.OCCUPATO, CassaMaster.Invia(98, "0:7;0:8").Replace("\r", ""));
+            Assert.Contains("<Alfa>PANE</Alfa>", CassaMaster.Invia(99, "PALM01"));
             Assert.Equal("OK", CassaMaster.Invia(96, "<richiestaconto><sala>0</sala><tavolo>7</tavolo></richiestaconto>"));
-            System.Threading.Thread.Sleep(8000);
-            Console.WriteLine(r);
-            Console.WriteLine(m.Uscita);
+            Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("[TOUCH] BAR 8: APRI")));
+
+            // alla cassa: il tavolo richiamato e pagato
+            m.Tasti("TslCifra_7", "TslGestTavolo", "TslContanti");
+            Assert.Contains("  2 x PANE 10%                      5,00", m.Cassa.Giornale);
+            Assert.False(File.Exists(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T7.occupato.xml")));
         }
     }
 }

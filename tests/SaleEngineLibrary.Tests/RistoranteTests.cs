@@ -94,5 +94,94 @@ namespace SaleEngineLibrary.Tests
                 Assert.False(File.Exists(Path.Combine(cassa.Cartella, "Ombrelloni", "F0_O12.occupato.xml")));
             }
         }
+    
+        private static string Tavolo(CassaMaster m, int n, string stato = "occupato")
+        {
+            return Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T" + n + "." + stato + ".xml");
+        }
+
+        [Fact]
+        public void TavoliSpostatiUnitiELiberati()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.Tasti(Righe(PaneEAcqua, Numero("21", "TslGestTavolo"), new[] { "SCAN:8000000000011" }, Numero("22", "TslGestTavolo")));
+            Assert.True(File.Exists(Tavolo(m, 21)) && File.Exists(Tavolo(m, 22)));
+
+            // spostamento col metodo pubblico e chiesto da una slave (messaggio 10); su un tavolo occupato è rifiutato
+            Assert.Equal("OK", m.MigrazioneTavolo(21, 23));
+            Assert.True(File.Exists(Tavolo(m, 23)) && !File.Exists(Tavolo(m, 21)));
+            Assert.StartsWith("Il tavolo di destinazione è occupato.", m.MigrazioneTavolo(23, 22));
+            Assert.StartsWith("Il tavolo di destinazione è occupato.", CassaMaster.Invia(10, "<MsgTavolo><Sala>0</Sala><Numero>23</Numero><SalaDestinazione>0</SalaDestinazione><NumeroDestinazione>22</NumeroDestinazione></MsgTavolo>"));
+            Assert.Equal("OK", CassaMaster.Invia(10, "<MsgTavolo><Sala>0</Sala><Numero>23</Numero><SalaDestinazione>0</SalaDestinazione><NumeroDestinazione>24</NumeroDestinazione></MsgTavolo>"));
+            Assert.True(File.Exists(Tavolo(m, 24)) && !File.Exists(Tavolo(m, 23)));
+
+            // unione (messaggio 9): il 24 va sul 22, poi il conto del 22 ha tutto
+            Assert.Equal("OK", CassaMaster.Invia(9, "<MsgTavolo><Sala>0</Sala><Numero>24</Numero><SalaDestinazione>0</SalaDestinazione><NumeroDestinazione>22</NumeroDestinazione></MsgTavolo>"));
+            Assert.False(File.Exists(Tavolo(m, 24)));
+            m.Tasti(Righe(Numero("22", "TslGestTavolo"), new[] { "TslContanti" }));
+            Assert.Contains("TOTALE EURO                         4,10", m.Cassa.Giornale);
+            Assert.False(File.Exists(Tavolo(m, 22)));
+
+            // una slave libera un tavolo (messaggio 8)
+            m.Tasti(Righe(PaneEAcqua, Numero("25", "TslGestTavolo")));
+            Assert.Equal("OK", CassaMaster.Invia(8, "<MsgTavolo><Sala>0</Sala><Numero>25</Numero></MsgTavolo>"));
+            Assert.False(File.Exists(Tavolo(m, 25)));
+        }
+
+        [Fact]
+        public void DivisionePerConsumazionePorzioneChiusaERimanenzaRicaricata()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.Tasti(Righe(PaneEAcqua, Numero("26", "TslGestTavolo"), Numero("26", "TslGestTavolo")));
+            // il touch scrive la porzione scelta (il pane) e la rimanenza (l'acqua)
+            XDocument conto = XDocument.Load(Tavolo(m, 26));
+            foreach (string[] f in new[] { new[] { "PorzioneConto.xml", "ACQUA" }, new[] { "DeltaSctConto.xml", "PANE" } })
+            {
+                XDocument d = new XDocument(conto);
+                d.Descendants("ItemSct").Where(i => (string)i.Element("DescrizioneArticolo") == f[1]).Remove();
+                d.Save(Path.Combine(m.Cassa.Cartella, f[0]));
+            }
+            int inizio = m.Cassa.Giornale.Length;
+            m.Tasti("TslDividiConto", "TslContanti");
+            string giornale = m.Cassa.Giornale.Substring(inizio);
+            Assert.Contains("PANE 10%                            2,50", giornale);
+            Assert.DoesNotContain("ACQUA", giornale);
+            Assert.Contains("RICHIAMO SCONTRINO RIMANEZA", m.Uscita);
+            Assert.True(File.Exists(Tavolo(m, 26)));
+
+            m.Tasti("TslContanti");
+            Assert.Contains("ACQUA 22%                           0,80\n----------------------------------------\nTOTALE EURO                         0,80", m.Cassa.Giornale.Replace("\r", ""));
+            Assert.False(File.Exists(Tavolo(m, 26)));
+        }
+
+        [Fact]
+        public void PrecontoSullaStampanteSlip()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.SlipPrinter(true);
+            try
+            {
+                m.Tasti(Righe(PaneEAcqua, Numero("27", "TslGestTavolo"), new[] { "TslvSospendiScontrinoDopoPrecontoAttiva" }, Numero("27", "TslGestTavolo"), new[] { "TslStrum" }));
+            }
+            finally
+            {
+                m.SlipPrinter(false);
+            }
+            Assert.Contains("[SLIP] ----- fine documento -----", m.Uscita);
+            Assert.True(File.Exists(Tavolo(m, 27, "preconto")));
+            m.Tasti(Righe(Numero("27", "TslGestTavolo"), new[] { "TslContanti" }));
+        }
+
+        [Fact]
+        public void ComandeAiCentriDiProduzioneDaNuoviArticoliEAnnullati()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.Tasti(Righe(new[] { "TslvInviaNuoviArticoliAlCentroDiProduzione" }, PaneEAcqua, Numero("28", "TslGestTavolo")));
+            Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("[CDP 127.0.0.1:9102]                 TAVOLO: 28")), m.Uscita);
+
+            m.Tasti(Righe(Numero("28", "TslGestTavolo"), new[] { "TslvInviaNuoviArticoliAlCentroDiProduzione", "TslCorrezione", "SCAN:8000000000011" }, Numero("28", "TslGestTavolo")));
+            Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("COMANDE ANNULLATE")), m.Uscita);
+            m.Tasti(Righe(Numero("28", "TslGestTavolo"), new[] { "TslContanti" }));
+        }
     }
 }
