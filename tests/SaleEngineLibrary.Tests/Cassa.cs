@@ -15,6 +15,9 @@ namespace SaleEngineLibrary.Tests
     {
         public string Cartella { get; private set; }
 
+        /// <summary>Millisecondi di attesa dopo l'ultima riga prima di chiudere l'input (per i timer della cassa).</summary>
+        public int Attesa { get; set; }
+
         public Cassa(bool caricaArchivi = true)
         {
             if (caricaArchivi)
@@ -48,6 +51,7 @@ namespace SaleEngineLibrary.Tests
                 var errore = p.StandardError.ReadToEndAsync();
                 foreach (string r in righe)
                     p.StandardInput.WriteLine(r);
+                System.Threading.Thread.Sleep(Attesa);
                 p.StandardInput.Close();
                 string uscita = p.StandardOutput.ReadToEnd();
                 Assert.True(p.WaitForExit(60000), "la cassa non è terminata");

@@ -37,8 +37,8 @@ namespace SaleEngineLibrary.Tests
             File.WriteAllText(Path.Combine(Cassa.Cartella, "Esempio.exe.config"),
                 "<configuration><appSettings><add key=\"PercorsoDB\" value=\"" + Db + "\" /></appSettings></configuration>");
             // centri di produzione (come l'amministratore): ALIMENTARI in cucina, prefincato; BEVANDE al bar
-            Sql("INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
-            Sql("UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
+            Sql(Db, "INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
+            Sql(Db, "UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
             AppDomain d = AppDomain.CreateDomain("master", null, new AppDomainSetup
             {
                 ApplicationBase = Cassa.Cartella,
@@ -55,14 +55,20 @@ namespace SaleEngineLibrary.Tests
         /// <summary>Esegue un comando SQL (con parametri @p0..) sul database del master, come l'amministratore.</summary>
         public void Sql(string sql, params object[] valori)
         {
-            using (SqliteConnection c = new SqliteConnection("Data Source=" + Db))
+            Sql(Db, sql, valori);
+        }
+
+        /// <summary>Esegue un comando SQL (con parametri @p0..) sul database indicato; restituisce il primo valore.</summary>
+        public static object Sql(string db, string sql, params object[] valori)
+        {
+            using (SqliteConnection c = new SqliteConnection("Data Source=" + db))
             {
                 c.Open();
                 using (SqliteCommand cmd = new SqliteCommand(sql, c))
                 {
                     for (int i = 0; i < valori.Length; i++)
                         cmd.Parameters.AddWithValue("@p" + i, valori[i]);
-                    cmd.ExecuteNonQuery();
+                    return cmd.ExecuteScalar();
                 }
             }
         }

@@ -43,5 +43,96 @@ namespace SaleEngineLibrary.Tests
             Assert.Contains("  2 x PANE 10%                      5,00", m.Cassa.Giornale);
             Assert.False(File.Exists(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T7.occupato.xml")));
         }
+    
+        private static readonly string[] PaneEAcqua = { "TslCifra_1", "TslCifra_0", "TslCifra_0", "TslMult", "SCAN:8000000000011" };
+
+        [Fact]
+        public void CassaSlaveRegistrataTavoloEVenditeSulMaster()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            string cfg = "<cfgSlave><SN>SLAVE2</SN><HostName>cassa2</HostName><IPServer>127.0.0.1</IPServer><PreferredIPForDataRecive>127.0.0.1</PreferredIPForDataRecive></cfgSlave>";
+            Assert.Equal("LICENZA RISTORANTE NON ATTIVA", CassaMaster.Invia(1, cfg));
+            m.Sql("INSERT OR REPLACE INTO Casse_SLAVE (SN, ECRNumber, HostName, PreferredIPForDataRecive, IpServer, DataOraRegistrazione, DataOraUltimaModifica) VALUES ('SLAVE2', 2, 'cassa2', '127.0.0.1', '127.0.0.1', @p0, @p0)", DateTime.Now.ToString("s"));
+            Assert.Equal("Cassa slave già registrata", CassaMaster.Invia(1, cfg));
+
+            using (Cassa slave = new Cassa())
+            {
+                // la slave su un proprio database; indirizzo del master e ruolo dalle impostazioni
+                string db = Path.Combine(slave.Cartella, "archivi.db");
+                File.Copy(vrdbInterface.InterfacciaDB.PathDb(), db);
+                File.WriteAllText(Path.Combine(slave.Cartella, "Esempio.exe.config"), "<configuration><appSettings><add key=\"PercorsoDB\" value=\"" + db + "\" /></appSettings></configuration>");
+                File.WriteAllText(Path.Combine(slave.Cartella, "TransactionCfg.cfg"), "TipoRete=SLAVE\nIndirizzoIPMaster=127.0.0.1\nNumeroCassa=2\n");
+                slave.Attesa = 2500;
+
+                // il tavolo della slave arriva sul master e il master lo libera quando la slave lo chiude
+                string uscita = slave.Esegui(PaneEAcqua.Concat(new[] { "TslCifra_4", "TslCifra_1", "TslGestTavolo" }).ToArray());
+                Assert.Contains("SALA: 0 TAVOLO:41", uscita);
+                Assert.Contains("<DescrizioneArticolo>ACQUA</DescrizioneArticolo>", File.ReadAllText(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T41.occupato.xml")));
+                slave.Esegui("TslCifra_4", "TslCifra_1", "TslGestTavolo", "TslContanti");
+                Assert.Contains("TOTALE EURO                         3,30", slave.Giornale);
+                Assert.False(File.Exists(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T41.occupato.xml")));
+                // le vendite della slave registrate sul master
+                string vendite = Path.Combine(m.Cassa.Cartella, "Vendite", "CASSA_2", "SC" + DateTime.Today.ToString("ddMMyy") + ".xml");
+                Assert.Contains("<DescrizioneArticolo>ACQUA</DescrizioneArticolo>", File.ReadAllText(vendite));
+
+                // giacenza chiesta al master: una acqua oltre quelle sui suoi tavoli; la seconda è rifiutata
+                object suiTavoli = CassaMaster.Sql(Path.Combine(m.Cassa.Cartella, "appoWork.db"), "SELECT IFNULL(SUM(Quantita), 0) + 1 FROM PrenotazioniTavoli WHERE CodiceProdotto = '101'");
+                try
+                {
+                    m.Sql("UPDATE Articoli SET GestisciQta = 1, QtaInMagazino = @p0 WHERE CodiceArticolo = '101'", suiTavoli);
+                    CassaMaster.Sql(db, "UPDATE Articoli SET GestisciQta = 1, QtaInMagazino = 100 WHERE CodiceArticolo = '101'");
+                    uscita = slave.Esegui("TslCifra_1", "TslCifra_0", "TslCifra_1", "TslMult", "TslCifra_1", "TslCifra_0", "TslCifra_1", "TslMult");
+                    Assert.Contains("[DPL CASSIERE 1] ACQUA", uscita);
+                    Assert.Contains("[DPL CASSIERE 1] Quantità non disponibile", uscita);
+                }
+                finally
+                {
+                    m.Sql("UPDATE Articoli SET GestisciQta = 0 WHERE CodiceArticolo = '101'");
+                }
+            }
+        }
+
+        [Fact]
+        public void DatabaseEImpostazioniInviatiAllaSlaveEApplicatiAScontrinoChiuso()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            using (Cassa slave = new Cassa())
+            {
+                string db = Path.Combine(slave.Cartella, "archivi.db");
+                File.Copy(vrdbInterface.InterfacciaDB.PathDb(), db);
+                File.WriteAllText(Path.Combine(slave.Cartella, "Esempio.exe.config"), "<configuration><appSettings><add key=\"PercorsoDB\" value=\"" + db + "\" /></appSettings></configuration>");
+                File.WriteAllText(Path.Combine(slave.Cartella, "TransactionCfg.cfg"), "TipoRete=SLAVE\nIndirizzoIPMaster=127.0.0.1\nNumeroCassa=2\n");
+                slave.Attesa = 2500;
+
+                // il master invia il suo database (PANE a 3,00) e le impostazioni
+                string copia = Path.Combine(m.Cassa.Cartella, "invio.db");
+                File.Copy(m.Db, copia, true);
+                CassaMaster.Sql(copia, "UPDATE PrezziDiVendita SET PrezzoDiVendita = 3 WHERE CodiceArticolo = '100'");
+                var files = new System.Collections.Generic.List<vrcorelib.StruttureDati.Rete.MSG.MsgFile>
+                {
+                    new vrcorelib.StruttureDati.Rete.MSG.MsgFile { Nome = "archivi.db", Dati = File.ReadAllBytes(copia) },
+                    new vrcorelib.StruttureDati.Rete.MSG.MsgFile { Nome = "TransactionCfg.cfg", Dati = System.Text.Encoding.UTF8.GetBytes("TipoRete=Standalone\nIndirizzoIPMaster=127.0.0.1\nNumeroCassa=2\nSospendiScontrinoDopoPreconto=True\n") }
+                };
+                Assert.Equal("OK", CassaMaster.Invia(2, System.Text.Encoding.UTF8.GetString(vrcorelib.StruttureDati.Rete.MSG.MsgXml.ToBytes(files))));
+                // qui l'unica porta 4444 è del master: i file ricevuti dal suo listener passano alla cartella della slave
+                string ricevuti = Path.Combine(m.Cassa.Cartella, "DatiRicevuti");
+                Directory.Move(ricevuti, Path.Combine(slave.Cartella, "DatiRicevuti"));
+
+                // con uno scontrino aperto non si applicano
+                slave.Esegui(PaneEAcqua);
+                Assert.Equal(2, Directory.GetFiles(Path.Combine(slave.Cartella, "DatiRicevuti")).Length);
+
+                // senza scontrino aperto (alla ripartenza) si applicano
+                string uscita = slave.Esegui();
+                Assert.Contains("[DPL CASSIERE 1] Ricezione terminata", uscita);
+                Assert.Empty(Directory.GetFiles(Path.Combine(slave.Cartella, "DatiRicevuti")));
+                string cfg = File.ReadAllText(Path.Combine(slave.Cartella, "TransactionCfg.cfg"));
+                Assert.Contains("SospendiScontrinoDopoPreconto=True", cfg);
+                Assert.DoesNotContain("TipoRete=Standalone", cfg);  // resta slave
+
+                slave.Esegui(PaneEAcqua.Concat(new[] { "TslContanti" }).ToArray());
+                Assert.Contains("PANE 10%                            3,00", slave.Giornale);
+            }
+        }
     }
 }

@@ -183,5 +183,21 @@ namespace SaleEngineLibrary.Tests
             Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("COMANDE ANNULLATE")), m.Uscita);
             m.Tasti(Righe(Numero("28", "TslGestTavolo"), new[] { "TslContanti" }));
         }
+    
+        [Fact]
+        public void MerceSuAltriTavoliContataNellaVendita()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                CassaMaster.Sql(vrdbInterface.InterfacciaDB.PathDb(), "UPDATE Articoli SET GestisciQta = 1, QtaInMagazino = 2 WHERE CodiceArticolo = '101'");
+                cassa.Esegui(Righe(Numero("101", "TslMult"), Numero("51", "TslGestTavolo")));
+
+                // giacenza 2, una acqua sul tavolo 51: se ne vende una, la seconda no
+                string uscita = cassa.Esegui(Righe(Numero("101", "TslMult"), Numero("101", "TslMult")));
+                Assert.Contains("[DPL CASSIERE 1] ACQUA", uscita);
+                Assert.Contains("[DPL CASSIERE 1] Quantità non disponibile", uscita);
+                cassa.Esegui(Righe(Numero("51", "TslGestTavolo"), new[] { "TslContanti" }));
+            }
+        }
     }
 }
