@@ -13,6 +13,9 @@ using VisualRetail.DriverPeriferiche.TOUCH;
 
 namespace SaleEngineLibrary.Tests
 {
+    [Xunit.CollectionDefinition("Database")]
+    public class CollezioneDatabase : Xunit.ICollectionFixture<CassaMaster.Chiusura> { }
+
     /// <summary>
     /// La cassa master con i servizi del ristorante avviati "subito dietro il controllo" della licenza
     /// ristorante (che qui non è mai valida): il motore gira in un dominio con la cartella di una
@@ -28,6 +31,7 @@ namespace SaleEngineLibrary.Tests
         public Cassa Cassa { get; private set; }
         public string Db { get; private set; }
         private readonly Motore _motore;
+        private readonly AppDomain _dominio;
 
         private CassaMaster()
         {
@@ -39,14 +43,13 @@ namespace SaleEngineLibrary.Tests
             // centri di produzione (come l'amministratore): ALIMENTARI in cucina, prefincato; BEVANDE al bar
             Sql(Db, "INSERT INTO CentriDiProduzione (Codice, Descrizione, IndirizzoIP, PortaTCP, NumCopie) VALUES ('1', 'CUCINA', '127.0.0.1', 9101, 1), ('2', 'BAR', '127.0.0.1', 9102, 1)");
             Sql(Db, "UPDATE Reparti SET CodiceCProd = CASE CodiceReparto WHEN '1' THEN '1' ELSE '2' END, PreFincaSuCentroDiProduzione = CASE CodiceReparto WHEN '1' THEN 1 ELSE 0 END");
-            AppDomain d = AppDomain.CreateDomain("master", null, new AppDomainSetup
+            AppDomain d = _dominio = AppDomain.CreateDomain("master", null, new AppDomainSetup
             {
                 ApplicationBase = Cassa.Cartella,
                 ConfigurationFile = Path.Combine(Cassa.Cartella, "Esempio.exe.config")
             });
             _motore = (Motore)d.CreateInstanceAndUnwrap(typeof(Motore).Assembly.FullName, typeof(Motore).FullName);
             _motore.Avvia();
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => Dispose();
         }
 
         /// <summary>Quanto il motore master ha scritto sulla console (display, touch, stampanti di cucina).</summary>
@@ -108,9 +111,25 @@ namespace SaleEngineLibrary.Tests
             return condizione();
         }
 
+        /// <summary>Ferma il master (il listener scrive la sua interruzione nel log della cartella corrente) e ne cancella la cartella.</summary>
         public void Dispose()
         {
+            string corrente = Directory.GetCurrentDirectory();
+            Directory.SetCurrentDirectory(Cassa.Cartella);
+            try { AppDomain.Unload(_dominio); } catch { }
+            Directory.SetCurrentDirectory(corrente);
             Cassa.Dispose();
+            _istanza = null;
+        }
+
+        /// <summary>A fine collezione chiude il master, se è stato avviato.</summary>
+        public class Chiusura : IDisposable
+        {
+            public void Dispose()
+            {
+                if (_istanza != null)
+                    _istanza.Dispose();
+            }
         }
 
         /// <summary>Manda al master righe d'input (tasti, SCAN:, TXT:), come la sua console.</summary>
