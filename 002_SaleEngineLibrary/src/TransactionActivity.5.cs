@@ -367,6 +367,8 @@ namespace SaleEngineLibrary
                                 artAppo.UM = "Pz";
                                 artAppo.AliquotaIva = Math.Round(Convert.ToDecimal(art.Iva) / 100, 2);
                                 artAppo.PrezzoLordoUnitario = Math.Round(Convert.ToDecimal(art.Prezzo) / 100, 2);
+                                if (artAppo.QuantitaVenduta == 0)
+                                    artAppo.QuantitaVenduta = 1;
                                 artAppo.PrezzoFinale = artAppo.PrezzoLordoUnitario * artAppo.QuantitaVenduta;
 
                                 DateTime orasys = DateTime.Now;
@@ -443,7 +445,7 @@ namespace SaleEngineLibrary
                                 varAppo.Validita = FlagValidita.Scontrino;
                                 varAppo.CodiceVariante = art.varianti.ListaVarianti[j].Codice;
                                 varAppo.DescrizioneVariante = art.varianti.ListaVarianti[j].AlfaVariante;
-                                varAppo.ModificatorePrezzo = Math.Round((Convert.ToDecimal(art.varianti.ListaVarianti[j].Prezzo) / 100), 2) * Convert.ToDecimal(art.Qta);
+                                varAppo.ModificatorePrezzo = Math.Round((Convert.ToDecimal(art.varianti.ListaVarianti[j].Prezzo) / 100), 2) * artAppo.QuantitaVenduta;
                                 artAppo.LinkedItem.Add(numeroprogressivo);
                                 artAppo.PrezzoFinale += varAppo.ModificatorePrezzo;
                                 // The asterisk marks an article whose price was changed by a

@@ -44,6 +44,22 @@ namespace SaleEngineLibrary.Tests
             Assert.False(File.Exists(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T7.occupato.xml")));
         }
     
+        [Fact]
+        public void ComandaDelPalmareArticoloLiberoEVariantiAPezzo()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES ('PALM02', '2026-01-01')");
+            // Qta "0" = un pezzo; articolo non in archivio = libero con prezzo e IVA del palmare; variante in centesimi per pezzo
+            string c = "<comanda><info><idTerminale>PALM02</idTerminale><sala>0</sala><tavolo>61</tavolo><coperti>0</coperti></info><ElencoArticoli>" +
+                "<Articolo><Codice>999</Codice><Alfa>TORTA</Alfa><Qta>0</Qta><Iva>1000</Iva><Prezzo>300</Prezzo></Articolo>" +
+                "<Articolo><Codice>100</Codice><Alfa>PANE</Alfa><Qta>0</Qta><varianti><Variante><Codice>V1</Codice><AlfaVariante>CALDO</AlfaVariante><Prezzo>50</Prezzo></Variante></varianti></Articolo>" +
+                "<Articolo><Codice>100</Codice><Alfa>PANE</Alfa><Qta>2</Qta><varianti><Variante><Codice>V1</Codice><AlfaVariante>CALDO</AlfaVariante><Prezzo>50</Prezzo></Variante></varianti></Articolo>" +
+                "</ElencoArticoli></comanda>";
+            Assert.Equal("OK", CassaMaster.Invia(97, c));
+            m.Tasti("TslCifra_6", "TslCifra_1", "TslGestTavolo", "TslContanti");
+            Assert.Contains("TORTA 10%                           3,00\n*PANE 10%                           3,00\nCALDO\n  2 x *PANE 10%                     6,00", m.Cassa.Giornale.Replace("\r", ""));
+        }
+
         private static readonly string[] PaneEAcqua = { "TslCifra_1", "TslCifra_0", "TslCifra_0", "TslMult", "SCAN:8000000000011" };
 
         [Fact]
