@@ -100,7 +100,7 @@ namespace SaleEngineLibrary
                                     {
                                         Cassa = "1",
                                         CodiceOperatore = opCode,
-                                        DescrizioneOperatore = opCode,
+                                        DescrizioneOperatore = opDesc,
                                         DataOraVendita = DateTime.Now,
                                         Negozio = "0001",
                                         MFFpu = "xxx",

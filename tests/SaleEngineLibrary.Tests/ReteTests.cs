@@ -60,6 +60,21 @@ namespace SaleEngineLibrary.Tests
             Assert.Contains("TORTA 10%                           3,00\n*PANE 10%                           3,00\nCALDO\n  2 x *PANE 10%                     6,00", m.Cassa.Giornale.Replace("\r", ""));
         }
 
+        [Fact]
+        public void OrdineDiUnaSlaveSenzaTestataSuUnTavoloLibero()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            StruttureDati.Scontrino ordine = new StruttureDati.Scontrino();
+            ordine.ElementiScontrino.Add(new StruttureDati.ArticoloSct { ProgressivoNelloScontrino = 1, CodiceArticolo = "100", CodiceProdotto = "100", DescrizioneArticolo = "PANE", QuantitaVenduta = 1, PrezzoLordoUnitario = 2.5m, PrezzoFinale = 2.5m, AliquotaIva = 10, UM = "Pz", Validita = StruttureDati.FlagValidita.VALIDO });
+            ordine.ElementiScontrino.Add(new StruttureDati.SospensioneSct { ProgressivoNelloScontrino = 2, Motivazione = "SALA: 0 TAVOLO:62", Validita = StruttureDati.FlagValidita.VALIDO });
+            Assert.Equal("OK", CassaMaster.Invia(4, ordine.ToXmlString()));
+            // la testata aggiunta dal master porta l'operatore attivo in cassa
+            string tavolo = File.ReadAllText(Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T62.occupato.xml"));
+            Assert.Contains("<DescrizioneOperatore>CASSIERE</DescrizioneOperatore>", tavolo);
+            m.Tasti("TslCifra_6", "TslCifra_2", "TslGestTavolo", "TslContanti");
+            Assert.Contains("TOTALE EURO                         2,50", m.Cassa.Giornale);
+        }
+
         private static readonly string[] PaneEAcqua = { "TslCifra_1", "TslCifra_0", "TslCifra_0", "TslMult", "SCAN:8000000000011" };
 
         [Fact]
