@@ -25,6 +25,7 @@ namespace SaleEngineLibrary.Tests
             // registrazione: senza licenza ristorante il master la rifiuta; il terminale lo registra l'amministratore
             Assert.Equal("LICENZA RISTORANTE NON ATTIVA", CassaMaster.Invia(95, "PALM01"));
             m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES (@p0, @p1)", "PALM01", DateTime.Now.ToString("s"));
+            Assert.Equal("Terminale non registrato", CassaMaster.Invia(95, "PALM01"));  // già registrato: il testo è quello del codice
 
             Assert.Equal("Terminale non trovato", CassaMaster.Invia(97, Comanda("PALM99", 7, "100:2:PANE")));
             Assert.Equal("OK", CassaMaster.Invia(97, Comanda("PALM01", 7, "100:2:PANE", "101:1:ACQUA")));
