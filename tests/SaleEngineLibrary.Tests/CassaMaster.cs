@@ -18,10 +18,10 @@ namespace SaleEngineLibrary.Tests
 
     /// <summary>
     /// La cassa master con i servizi del ristorante avviati "subito dietro il controllo" della licenza
-    /// ristorante (che qui non è mai valida): il motore gira in un dominio con la cartella di una
+    /// ristorante (che qui non è mai valida): l'esempio gira in un dominio con la cartella di una
     /// <see cref="Cassa"/> e un proprio database; i test chiamano StartServerPalmari (la porta 4444
     /// del listener), StartInvioCentriProduzione e StartNotificheConto, come farebbe StartVRRistora.
-    /// Uno per processo di test (la porta resta aperta fino alla fine).
+    /// Uno per processo di test, chiuso a fine collezione.
     /// </summary>
     public class CassaMaster : IDisposable
     {
