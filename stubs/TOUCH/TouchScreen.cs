@@ -32,19 +32,20 @@ namespace VisualRetail.DriverPeriferiche.TOUCH
         /// <summary>Invia un messaggio al touch: tipo, codice (canale o comando) e dati.</summary>
         public static void InviaAlTouch(EnumTipo tipo, byte codice, byte[] dati)
         {
-            Scrivi(tipo.ToString(), codice, dati);
+            // I contatori (Echoes) portano numeri, gli altri tipi testo o booleani.
+            Scrivi(tipo.ToString(), codice, dati, tipo == EnumTipo.Echoes);
         }
 
         public static void InviaAlTouch(TipoDatiTOUCH tipo, byte codice, byte[] dati)
         {
-            Scrivi(tipo.ToString(), codice, dati);
+            Scrivi(tipo.ToString(), codice, dati, false);
         }
 
-        private static void Scrivi(string tipo, byte codice, byte[] dati)
+        private static void Scrivi(string tipo, byte codice, byte[] dati, bool numerico)
         {
             string testo;
-            if (dati.Length > 1 && dati.All(b => b >= 32 || b == 13 || b == 10))
-                testo = Encoding.UTF8.GetString(dati).Replace("\r\n", " | ");
+            if (!numerico && dati.Length > 1 && dati.All(b => b >= 32 || b == 13 || b == 10))
+                testo = Encoding.UTF8.GetString(dati).Replace("\r\n", " | ").Replace("\n", " | ");
             else if (dati.Length == 1)
                 testo = BitConverter.ToBoolean(dati, 0).ToString();
             else if (dati.Length == 4)

@@ -6,6 +6,7 @@ using System.Text;
 using System.Threading;
 using Mono.Data.Sqlite;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.Linq;
 using SaleEngineLibrary;
 using VisualRetail.DriverPeriferiche;
@@ -82,6 +83,13 @@ namespace SaleEngineLibrary.Tests
         /// </summary>
         public static string Invia(byte t, string v)
         {
+            List<byte[]> r = Risposta(t, v);
+            return r.Count > 0 ? Encoding.UTF8.GetString(r[0]) : null;
+        }
+
+        /// <summary>I record [T][L][V] della risposta al pacchetto, ciascuno come V.</summary>
+        public static List<byte[]> Risposta(byte t, string v)
+        {
             byte[] dati = Encoding.UTF8.GetBytes(v);
             byte[] l = BitConverter.GetBytes(dati.Length);
             Array.Reverse(l);
@@ -96,10 +104,16 @@ namespace SaleEngineLibrary.Tests
                 MemoryStream ms = new MemoryStream();
                 ns.CopyTo(ms);
                 byte[] r = ms.ToArray();
-                if (r.Length < 5)
-                    return null;
-                int lr = (r[1] << 24) | (r[2] << 16) | (r[3] << 8) | r[4];
-                return r[0] == t && r.Length >= 5 + lr ? Encoding.UTF8.GetString(r, 5, lr) : null;
+                List<byte[]> record = new List<byte[]>();
+                for (int i = 0; i + 5 <= r.Length && r[i] == t; )
+                {
+                    int lr = (r[i + 1] << 24) | (r[i + 2] << 16) | (r[i + 3] << 8) | r[i + 4];
+                    if (i + 5 + lr > r.Length)
+                        break;
+                    record.Add(r.Skip(i + 5).Take(lr).ToArray());
+                    i += 5 + lr;
+                }
+                return record;
             }
         }
 

@@ -118,6 +118,13 @@ namespace SaleEngineLibrary.Tests
             // unione (messaggio 9): il 24 va sul 22, poi il conto del 22 ha tutto
             Assert.Equal("OK", CassaMaster.Invia(9, "<MsgTavolo><Sala>0</Sala><Numero>24</Numero><SalaDestinazione>0</SalaDestinazione><NumeroDestinazione>22</NumeroDestinazione></MsgTavolo>"));
             Assert.False(File.Exists(Tavolo(m, 24)));
+            // una slave chiede il conto del tavolo (messaggio 5) e la giacenza di un articolo (messaggio 6)
+            var conto = CassaMaster.Risposta(5, "<MsgTavolo><Sala>0</Sala><Numero>22</Numero></MsgTavolo>");
+            Assert.Equal("OK", System.Text.Encoding.UTF8.GetString(conto[0]));
+            Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(System.Text.Encoding.UTF8.GetString(conto[1]), "ACQUA").Count);
+            m.Sql("UPDATE Articoli SET GestisciQta = 1, QtaInMagazino = 5 WHERE CodiceArticolo = '102'");
+            var giacenza = CassaMaster.Risposta(6, "102");
+            Assert.Equal("OK 5", System.Text.Encoding.UTF8.GetString(giacenza[0]) + " " + new BinaryReader(new MemoryStream(giacenza[1])).ReadDecimal());
             m.Tasti(Righe(Numero("22", "TslGestTavolo"), new[] { "TslContanti" }));
             Assert.Contains("TOTALE EURO                         4,10", m.Cassa.Giornale);
             Assert.False(File.Exists(Tavolo(m, 22)));
