@@ -18,8 +18,6 @@ namespace SaleEngineLibrary
     {
         #region VARIABILI PRIVATE
 
-
-
         #endregion 
 
         /// <summary>

@@ -6,24 +6,27 @@ namespace StruttureDati
 {
     #region Righe dei rapporti
 
-    public class RecordVendutoArticoli
+    /// <summary>
+    /// Pezzi e valore venduti di una voce (articolo o reparto).
+    /// </summary>
+    public abstract class RecordVenduto
     {
-        public string CodiceArticolo { get; set; }
-        public string AlfaProdotto { get; set; }
         public decimal Pezzi { get; set; }
         public decimal Valore { get; set; }
         public decimal PercentualeSuValoreTotale { get; set; }
         public bool Stampato { get; set; }
     }
 
-    public class RecordVendutoReparto
+    public class RecordVendutoArticoli : RecordVenduto
+    {
+        public string CodiceArticolo { get; set; }
+        public string AlfaProdotto { get; set; }
+    }
+
+    public class RecordVendutoReparto : RecordVenduto
     {
         public string CodiceReparto { get; set; }
         public string AlfaReparto { get; set; }
-        public decimal Pezzi { get; set; }
-        public decimal Valore { get; set; }
-        public decimal PercentualeSuValoreTotale { get; set; }
-        public bool Stampato { get; set; }
     }
 
     public class RecordPagamento
@@ -55,6 +58,26 @@ namespace StruttureDati
             return sct.Header != null && tipi.Contains(sct.Header.TipologiaTransazione);
         }
 
+        /// <summary>
+        /// Somma pezzi e valore delle righe di vendita valide nella voce che le corrisponde (creata se manca),
+        /// poi la percentuale di ogni voce sul valore totale.
+        /// </summary>
+        internal static void Venduto<R>(List<R> vendite, bool azzera, DataCollection dc, Func<R, ArticoloSct, bool> voce, Func<ArticoloSct, R> nuova) where R : RecordVenduto
+        {
+            if (azzera)
+                vendite.Clear();
+            foreach (ArticoloSct art in dc.ElencoScontrini.SelectMany(s => Righe<ArticoloSct>(s)))
+            {
+                R r = vendite.FirstOrDefault(v => voce(v, art));
+                if (r == null)
+                    vendite.Add(r = nuova(art));
+                r.Pezzi += art.QuantitaVenduta != 0 ? art.QuantitaVenduta : 1;
+                r.Valore += art.PrezzoFinale;
+            }
+            decimal totale = vendite.Sum(v => v.Valore);
+            vendite.ForEach(v => v.PercentualeSuValoreTotale = Percentuale(v.Valore, totale));
+        }
+
         internal static decimal Percentuale(decimal parte, decimal totale)
         {
             return totale == 0 ? 0 : Math.Round(parte * 100m / totale, 2);
@@ -75,18 +98,8 @@ namespace StruttureDati
         {
             try
             {
-                if (azzera)
-                    Vendite.Clear();
-                foreach (ArticoloSct art in dc.ElencoScontrini.SelectMany(s => LetturaArchivio.Righe<ArticoloSct>(s)))
-                {
-                    RecordVendutoArticoli r = Vendite.FirstOrDefault(v => v.CodiceArticolo == art.CodiceArticolo);
-                    if (r == null)
-                        Vendite.Add(r = new RecordVendutoArticoli() { CodiceArticolo = art.CodiceArticolo, AlfaProdotto = art.DescrizioneArticolo ?? string.Empty });
-                    r.Pezzi += art.QuantitaVenduta != 0 ? art.QuantitaVenduta : 1;
-                    r.Valore += art.PrezzoFinale;
-                }
-                decimal totale = Vendite.Sum(v => v.Valore);
-                Vendite.ForEach(v => v.PercentualeSuValoreTotale = LetturaArchivio.Percentuale(v.Valore, totale));
+                LetturaArchivio.Venduto(Vendite, azzera, dc, (v, art) => v.CodiceArticolo == art.CodiceArticolo,
+                    art => new RecordVendutoArticoli() { CodiceArticolo = art.CodiceArticolo, AlfaProdotto = art.DescrizioneArticolo ?? string.Empty });
                 return 0;
             }
             catch (Exception ex)
@@ -109,18 +122,8 @@ namespace StruttureDati
         {
             try
             {
-                if (azzera)
-                    Vendite.Clear();
-                foreach (ArticoloSct art in dc.ElencoScontrini.SelectMany(s => LetturaArchivio.Righe<ArticoloSct>(s)))
-                {
-                    RecordVendutoReparto r = Vendite.FirstOrDefault(v => v.CodiceReparto == art.CodiceReparto);
-                    if (r == null)
-                        Vendite.Add(r = new RecordVendutoReparto() { CodiceReparto = art.CodiceReparto, AlfaReparto = art.DescrizioneReparto ?? string.Empty });
-                    r.Pezzi += art.QuantitaVenduta != 0 ? art.QuantitaVenduta : 1;
-                    r.Valore += art.PrezzoFinale;
-                }
-                decimal totale = Vendite.Sum(v => v.Valore);
-                Vendite.ForEach(v => v.PercentualeSuValoreTotale = LetturaArchivio.Percentuale(v.Valore, totale));
+                LetturaArchivio.Venduto(Vendite, azzera, dc, (v, art) => v.CodiceReparto == art.CodiceReparto,
+                    art => new RecordVendutoReparto() { CodiceReparto = art.CodiceReparto, AlfaReparto = art.DescrizioneReparto ?? string.Empty });
                 return 0;
             }
             catch (Exception ex)

@@ -235,22 +235,10 @@ namespace StruttureDati
                     return IDMsg.Errore_generico;
                 }
                 // Come nell'unione dei tavoli: senza chiusure, le righe della rimanenza seguono quelle
-                // del conto con i progressivi successivi e i collegamenti degli articoli (varianti,
-                // vuoti) seguono le loro righe.
+                // del conto con i progressivi successivi e i loro collegamenti (varianti, vuoti).
                 List<ItemSct> righeConto = conto.ElementiScontrino.Where(r => !(r is TrailerSct)).ToList();
-                List<ItemSct> righe = delta.ElementiScontrino.Where(r => !(r is HeaderSct) && !(r is TrailerSct)).ToList();
-                Dictionary<int, int> nuovi = new Dictionary<int, int>();
-                int progressivo = righeConto.Select(r => r.ProgressivoNelloScontrino).DefaultIfEmpty(0).Max();
-                foreach (ItemSct riga in righe)
-                {
-                    nuovi[riga.ProgressivoNelloScontrino] = ++progressivo;
-                    riga.ProgressivoNelloScontrino = progressivo;
-                }
-                foreach (ArticoloSct art in righe.OfType<ArticoloSct>())
-                    for (int k = 0; k < art.LinkedItem.Count; k++)
-                        if (nuovi.ContainsKey(art.LinkedItem[k]))
-                            art.LinkedItem[k] = nuovi[art.LinkedItem[k]];
-                conto.AddItems(righeConto.Concat(righe).ToArray(), true);
+                delta.RiordinaProgressivi(righeConto.Select(r => r.ProgressivoNelloScontrino).DefaultIfEmpty(0).Max() + 1, false);
+                conto.AddItems(righeConto.Concat(delta.ElementiScontrino).ToArray(), true);
                 conto.ScriviFileScontrin(destinazione);
                 File.Delete(CommonElements.FileDeltaSctConto);
                 return IDMsg.NoError;

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using CommonLibrary;
 using StruttureDati;
@@ -37,20 +36,9 @@ namespace vrcorelib.StruttureDati.Rete_MASTER_SLAVE
                     {
                         if (Scontrino.LeggiFileScontrin(elementiGestioneTavoli.NomeFileSemaforo(sala, principale), ref conto, ref errMsg) != 0)
                             return -1;
-                        // Le righe del tavolo seguono quelle del principale; i collegamenti degli articoli seguono le loro righe.
-                        List<ItemSct> righe = sorgente.ElementiScontrino.Where(e => !(e is HeaderSct) && !(e is TrailerSct)).ToList();
-                        Dictionary<int, int> nuovi = new Dictionary<int, int>();
-                        int progressivo = conto.ProgressivoSCTAttuale;
-                        foreach (ItemSct riga in righe)
-                        {
-                            nuovi[riga.ProgressivoNelloScontrino] = ++progressivo;
-                            riga.ProgressivoNelloScontrino = progressivo;
-                        }
-                        foreach (ArticoloSct art in righe.OfType<ArticoloSct>())
-                            for (int k = 0; k < art.LinkedItem.Count; k++)
-                                if (nuovi.ContainsKey(art.LinkedItem[k]))
-                                    art.LinkedItem[k] = nuovi[art.LinkedItem[k]];
-                        conto.AddItems(righe.ToArray(), false);
+                        // Le righe del tavolo, senza testata e chiusura, seguono quelle del principale con i loro collegamenti.
+                        sorgente.RiordinaProgressivi(conto.ProgressivoSCTAttuale + 1, false);
+                        conto.AddItems(sorgente.ElementiScontrino.ToArray(), false);
                     }
                     elementiGestioneTavoli.LiberaTavolo(sala, principale);
                     conto.ScriviFileScontrin(elementiGestioneTavoli.FileTavoloOccupato(sala, principale));
