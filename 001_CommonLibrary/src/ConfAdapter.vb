@@ -87,7 +87,7 @@ Public Class ConfAdapter
     Private Shared Function GetUserConfigPath() As String
         Dim assm As Assembly = Assembly.GetEntryAssembly
         Dim assmUri As New Uri(assm.GetName.CodeBase)
-        Dim userLocalConfigFolder As String = Path.GetDirectoryName(assmUri.AbsolutePath)
+        Dim userLocalConfigFolder As String = Path.GetDirectoryName(assmUri.LocalPath)
         userLocalConfigFolder = userLocalConfigFolder.Replace("file://", "")
         Return userLocalConfigFolder
     End Function

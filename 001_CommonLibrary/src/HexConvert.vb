@@ -7,7 +7,7 @@ Public Class HexConvert
         Value = Value.Replace(vbNullChar, String.Empty)
         Value = Value.Replace("-", String.Empty)
 
-        If Value.StartsWith("0x") Or Value.StartsWith("0x") Then
+        If Value.StartsWith("0x") Or Value.StartsWith("0X") Then
             Value = Value.Remove(0, 2)
         End If
 

@@ -412,6 +412,7 @@ Public Class RmtLib
 
             For index = 0 To procList.Length - 1
                 If procList(index).ProcessName = Nome Then
+                    procList(index).Kill()
                 End If
             Next
             Return True

@@ -76,7 +76,7 @@ Public Structure dativerificaperiodica
         errMsg = String.Empty
         daticifrati = String.Empty
         Try
-            result = Cifra(SNKey, Me.DataScadenza.ToString("YYYYMMDD"), daticifrati, errMsg)
+            result = Cifra(SNKey, Me.DataScadenza.ToString("yyyyMMdd"), daticifrati, errMsg)
         Catch ex As Exception
             result = -1
             errMsg = ex.ToString()
@@ -143,7 +143,7 @@ Public Structure dativerificaperiodica
             Dim dataToProces As New List(Of Byte)()
             Dim temp As StringBuilder = New StringBuilder(String.Empty)
             For Each bb As Byte In Encoding.ASCII.GetBytes(dato)
-                temp.Append(bb.ToString("00"))
+                temp.Append(bb.ToString("0000"))
             Next
             dataToProces.AddRange(HexConvert.ToBytes(temp.ToString()))
 
@@ -179,7 +179,7 @@ Public Structure dativerificaperiodica
                 datereale.Append(ChrW(bb))
             Next
 
-            result = datereale.ToString()
+            result = datereale.ToString().TrimEnd(ChrW(0))
         Catch ex As Exception
             res = -1
             errMsg = ex.ToString()

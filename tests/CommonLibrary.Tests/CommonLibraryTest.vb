@@ -141,6 +141,7 @@ Public Class CommonLibraryTest
         Assert.Equal("0aff10", HexConvert.ToStringa(b, False))
         Assert.Equal(b, HexConvert.ToBytes("0a-ff-10"))
         Assert.Equal(b, HexConvert.ToBytes("0x0AFF10"))
+        Assert.Equal(b, HexConvert.ToBytes("0X0AFF10"))
 
         Dim chiave = HexConvert.ToBytes("0123456789abcdeffedcba987654321089abcdef01234567")
         Dim dati = Encoding.ASCII.GetBytes("20301231PASSWORD")
@@ -148,6 +149,60 @@ Public Class CommonLibraryTest
         Dim cifrati = g.Encrypt(dati, chiave, Nothing)
         Assert.NotEqual(dati, cifrati)
         Assert.Equal(dati, g.Decrypt(cifrati, chiave, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub DatiVerificaPeriodicaCifratiSiDecifranoConLaStessaChiave()
+        Const chiave As String = "0123456789abcdeffedcba987654321089abcdef01234567" ' inventata: CRIPTOKEY resta segnaposto
+        Dim dati As New dativerificaperiodica() With {.DataScadenza = New Date(2031, 3, 9), .PwdAmministratore = "abc",
+                                                      .DomandaSegreta = "Colore?", .RispostaSegreta = "rosso"}
+        Dim d As String = Nothing, p As String = Nothing, q As String = Nothing, r As String = Nothing, msg As String = Nothing
+        Assert.Equal(0, dati.DataScadenzaCriptata(chiave, d, msg))
+        Assert.Equal("0", dati.PwdAmministratoreCriptata(chiave, p, msg))
+        Assert.Equal("0", dati.DomandaSegretaCriptata(chiave, q, msg))
+        Assert.Equal("0", dati.RispostaSegretaCriptata(chiave, r, msg))
+        Dim letti As New dativerificaperiodica()
+        Assert.Equal(0, letti.DecriptaAndAssegna(chiave, d, p, q, r, msg))
+        Assert.Equal(dati, letti)
+    End Sub
+
+    <Fact>
+    Public Sub KillProcessoTerminaIlProcessoColNome()
+        Dim nome = "dormi" & Path.GetRandomFileName().Replace(".", "").Substring(0, 6)
+        Dim exe = Path.Combine(Path.GetTempPath(), nome)
+        File.Copy("/bin/sleep", exe, True)
+        Try
+            Using p = Process.Start(exe, "60")
+                Assert.True(RmtLib.KillProcesso(nome))
+                Assert.True(p.WaitForExit(10000))
+            End Using
+        Finally
+            File.Delete(exe)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConfAdapterAccantoAUnProgrammaInUnaCartellaConSpazio()
+        ' il percorso di ConfAdapter è quello dell'assembly d'ingresso: serve un programma vero in quella cartella
+        Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & " con spazio")
+        Directory.CreateDirectory(dir)
+        Try
+            Dim dll = Path.Combine(dir, "CommonLibrary.dll")
+            File.Copy(GetType(ConfAdapter).Assembly.Location, dll)
+            Dim par As New CodeDom.Compiler.CompilerParameters({dll}, Path.Combine(dir, "Prova.exe")) With {.GenerateExecutable = True}
+            Dim res = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(par,
+                "class P { static void Main() { CommonLibrary.ConfAdapter.Cfg.Adapter = ""eth1""; CommonLibrary.ConfAdapter.Save();" &
+                " System.Console.Write(((CommonLibrary.ConfAdapter)CommonLibrary.ConfAdapter.Leggi()).Adapter); } }")
+            Assert.Empty(res.Errors)
+            Dim info As New ProcessStartInfo("mono", """" & par.OutputAssembly & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            Using p = Process.Start(info)
+                Assert.Equal("eth1", p.StandardOutput.ReadToEnd())
+                p.WaitForExit()
+            End Using
+            Assert.Contains("<Adapter>eth1</Adapter>", File.ReadAllText(Path.Combine(dir, "Adapter.xml")))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>
