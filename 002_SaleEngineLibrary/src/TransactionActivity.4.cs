@@ -167,13 +167,16 @@ namespace SaleEngineLibrary
 
         private void CancellaFileFattura()
         {
-            // Runs only for month-end invoices: saved receipt files that also appear in the
+            // Runs only for invoices (FATTURA_FINE_MESE is FATTURA, so an immediate invoice too,
+            // with an empty working folder): saved receipt files that also appear in the
             // working folder were billed and are removed.
             if (_IA.Scontrino.Header.TipologiaTransazione != StruttureDati.TipoTransazione.FATTURA_FINE_MESE)
                 return;
 
             string dirFatturazione = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione");
             string dirWorking = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione", "WORKING");
+            // su una cassa nuova la cartella non c'è ancora prima della prima fattura
+            Directory.CreateDirectory(dirWorking);
 
             List<string> fileFatturazione = new List<string>();
             List<string> fileWorking = new List<string>();

@@ -26,7 +26,6 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Theory]
-        [InlineData("71 TslvAttivaClienteAFattura", "CLIENTE P.IVA 01234567897 C.F. 01234567897")]
         [InlineData("SCAN:BNCLCU75C12F205G", "CLIENTE P.IVA  C.F. BNCLCU75C12F205G")]
         [InlineData("SCAN:01234567897", "CLIENTE P.IVA 01234567897 C.F. ")]
         public void ClienteSulloScontrino(string cliente, string riga)
@@ -35,6 +34,17 @@ namespace SaleEngineLibrary.Tests
 
             Assert.Contains(riga, _cassa.Giornale);
             Assert.Contains("TOTALE EURO                         3,30", _cassa.Giornale);
+        }
+
+        [Fact]
+        public void ClienteAFatturaStampaLaFatturaPoiLoScontrino()
+        {
+            _cassa.Premi("71 TslvAttivaClienteAFattura 100 TslMult SCAN:8000000000011 TslContanti 100 TslMult TslContanti");
+
+            Assert.Contains("FATTURA\nROSSI SRL\nVIA ROMA 10\n00100 ROMA RM IT\nP.IVA 01234567897 C.F. 01234567897", _cassa.Giornale);
+            Assert.Contains("TOTALE EURO                         3,30\nCONTANTI                            3,30\n", _cassa.Giornale);
+            Assert.Contains("FATTURA N. 1\n", _cassa.Giornale);
+            Assert.Contains("SCONTRINO FISCALE\nPANE 10%                            2,50\n", _cassa.Giornale);
         }
 
         [Fact]

@@ -296,7 +296,7 @@ namespace StruttureDati
         /// Aggiunge una riga col progressivo dato dal chiamante. La prima riga di vendita su uno
         /// scontrino Nuovo solleva BeginFiscal (la testata va prima delle righe), il primo
         /// pagamento BeginPayment, il pagamento che copre il totale EndTransactionSlave ed
-        /// EndTransaction.
+        /// EndTransaction. Un cliente da fatturare subito porta la testata a FATTURA.
         /// </summary>
         public void AddItemSct(ItemSct item)
         {
@@ -321,6 +321,11 @@ namespace StruttureDati
                 ElementiScontrino.Insert(ElementiScontrino.FindLastIndex(e => e is HeaderSct) + 1, item);
             else
                 ElementiScontrino.Add(item);
+
+            // Un cliente da fatturare subito (non a fine mese) fa dello scontrino una fattura.
+            ClienteSct cliente = item as ClienteSct;
+            if (cliente != null && cliente.CanFattura && !cliente.SalvaScontrino)
+                Header.TipologiaTransazione = TipoTransazione.FATTURA;
 
             if (pagamento && _stato == StatiScontrino.Pagamenti && RimanenzaDaPagare == 0)
             {
