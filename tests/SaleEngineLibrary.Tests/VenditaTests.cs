@@ -143,6 +143,21 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Fact]
+        public void ResoDiUnArticoloColVuotoPoiVenditaNuova()
+        {
+            using (Cassa cassa = Apri())
+            {
+                cassa.Esegui(Tasti("101", "TslMult", "101", "TslMult", "TslReso", "101", "TslMult", "TslContanti", "100", "TslMult", "TslContanti"));
+
+                // il vuoto del reso all'aliquota del suo articolo
+                Assert.Contains("RESO ACQUA 22%                     -0,80\nVUOTO BOTTIGLIA 22%", cassa.Giornale);
+                Assert.Contains("TOTALE EURO", cassa.Giornale);
+                Assert.Contains("SCONTRINO FISCALE\nPANE 10%                            2,50\n----------------------------------------\n" +
+                    "TOTALE EURO                         2,50", cassa.Giornale);
+            }
+        }
+
+        [Fact]
         public void AnnulloScaricoLiberoECartaSconosciuta()
         {
             using (Cassa cassa = Apri())

@@ -76,8 +76,8 @@ namespace StruttureDati
         public ContoAllaRomana DivisioneAllaRomana { get { return Ultimo<ContoAllaRomana>(); } }
         public CommentoUnioneTavoliSct CommentiUnioneTavoli { get { return Ultimo<CommentoUnioneTavoliSct>(); } }
 
-        /// <summary>Righe di vendita (solo ArticoloSct, stornate comprese); null se non ce ne sono.</summary>
-        public ArticoloSct[] Articoli { get { return Righe<ArticoloSct>(); } }
+        /// <summary>Righe di vendita e resi (ArticoloSct e ResomerceSct, stornate comprese); vuoto se non ce ne sono.</summary>
+        public ArticoloSct[] Articoli { get { return ElementiScontrino.OfType<ArticoloSct>().ToArray(); } }
         /// <summary>Pagamenti (solo PagamentoSct, stornati compresi); null se non ce ne sono.</summary>
         public PagamentoSct[] Pagamenti { get { return Righe<PagamentoSct>(); } }
         /// <summary>Carte prepagate usate; null se non ce ne sono.</summary>
@@ -137,7 +137,7 @@ namespace StruttureDati
         /// <summary>Vendite, resi, varianti e clienti: stati Nuovo e RigheInserite.</summary>
         public bool CanSellItem { get { return _stato == StatiScontrino.Nuovo || _stato == StatiScontrino.RigheInserite; } }
         /// <summary>Sconti e maggiorazioni: stato RigheInserite con almeno un articolo.</summary>
-        public bool CanDiscountItem { get { return _stato == StatiScontrino.RigheInserite && Articoli != null; } }
+        public bool CanDiscountItem { get { return _stato == StatiScontrino.RigheInserite && Articoli.Length > 0; } }
         /// <summary>Pagamenti: stati RigheInserite e Pagamenti, con subtotale fiscale non negativo.</summary>
         public bool CanPay { get { return Aperto && SubTotaleFiscale >= 0; } }
         /// <summary>Prelievo: solo su scontrino Nuovo.</summary>
