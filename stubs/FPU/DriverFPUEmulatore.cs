@@ -233,6 +233,7 @@ namespace VisualRetail.DriverPeriferiche.FPU
             if (!Verifica(ref errMsg, Documento.Scontrino, Documento.Fattura, Documento.NotaDiCredito))
                 return ERR_DOCUMENTO;
             StampaTotale();
+            importo = Centesimi(importo);
             MemoriaFiscale.Aggiungi(_pagamenti, tipo.ToString(), 1, importo);
             Stampa(Riga(string.IsNullOrEmpty(descrizione) ? tipo.ToString() : descrizione, importo));
             return 0;
@@ -471,6 +472,7 @@ namespace VisualRetail.DriverPeriferiche.FPU
 
         private void RigaVenduta(string descrizione, decimal importo, decimal aliquota)
         {
+            importo = Centesimi(importo);
             string nome = descrizione.Trim();
             decimal quantita = 1;
             Match m = Regex.Match(nome, @"^(\d+) x (.+)$");
@@ -489,6 +491,7 @@ namespace VisualRetail.DriverPeriferiche.FPU
         {
             if (!Verifica(ref errMsg, Documento.Scontrino, Documento.Fattura, Documento.NotaDiCredito))
                 return ERR_DOCUMENTO;
+            importo = Centesimi(importo);
             decimal imponibile = _iva.Sum(v => v.Importo);
             if (aliquota != 0 || imponibile == 0)
                 MemoriaFiscale.Aggiungi(_iva, aliquota.ToString(CultureInfo.InvariantCulture), 0, importo);
@@ -524,6 +527,12 @@ namespace VisualRetail.DriverPeriferiche.FPU
         private static string Centra(string testo)
         {
             return testo.PadLeft((COLONNE + testo.Length) / 2);
+        }
+
+        /// <summary>L'importo in centesimi, come lo stampa Riga: quello che si somma è quello stampato.</summary>
+        private static decimal Centesimi(decimal importo)
+        {
+            return Math.Round(importo, 2, MidpointRounding.AwayFromZero);
         }
 
         /// <summary>Descrizione a sinistra, importo a destra.</summary>

@@ -89,6 +89,24 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Fact]
+        public void MemoriaFiscaleSommaGliImportiStampati()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                // 1,234 PANE a 2,50 = 3,085, stampato 3,09
+                ArchiviCassa.Sql("UPDATE Articoli SET NumeroDecimali = 3 WHERE CodiceArticolo = '100'");
+                cassa.Premi("1234 TslQta 100 TslMult TslContanti");
+
+                Assert.Contains("1.234 x PANE 10%                    3,09\n----------------------------------------\n" +
+                    "TOTALE EURO                         3,09\nCONTANTI                            3,09", cassa.Giornale);
+                string memoria = File.ReadAllText(Path.Combine(cassa.Cartella, "FPU_memoria.xml"));
+                Assert.Contains("<GranTotale>3.09</GranTotale>", memoria);
+                Assert.Contains("<Voce Nome=\"10\" Quantita=\"0\" Importo=\"3.09\" />", memoria);
+                Assert.Contains("<Voce Nome=\"CONTANTI\" Quantita=\"1\" Importo=\"3.09\" />", memoria);
+            }
+        }
+
+        [Fact]
         public void AzzeramentoStatisticheConLaSuaTraccia()
         {
             using (Cassa cassa = new Cassa())
