@@ -151,7 +151,14 @@ namespace SaleEngineLibrary.Tests
 
                 // il vuoto del reso all'aliquota del suo articolo
                 Assert.Contains("RESO ACQUA 22%                     -0,80\nVUOTO BOTTIGLIA 22%", cassa.Giornale);
-                Assert.Contains("TOTALE EURO", cassa.Giornale);
+                // il totale è la somma delle righe stampate e la cassa incassa quello, in una sola riga
+                string[] righe = cassa.Giornale.Split('\n');
+                int totale = Array.FindIndex(righe, r => r.StartsWith("TOTALE EURO"));
+                decimal somma = righe.Skip(2).Take(totale - 3).Sum(r => decimal.Parse(r.Substring(r.LastIndexOf(' ') + 1), new System.Globalization.CultureInfo("it-IT")));
+                Assert.Equal(1.10m, somma);
+                Assert.Equal("TOTALE EURO                         1,10", righe[totale]);
+                Assert.Equal("CONTANTI                            1,10", righe[totale + 1]);
+                Assert.Contains("SCONTRINO N.", righe[totale + 2]);
                 Assert.Contains("SCONTRINO FISCALE\nPANE 10%                            2,50\n----------------------------------------\n" +
                     "TOTALE EURO                         2,50", cassa.Giornale);
             }

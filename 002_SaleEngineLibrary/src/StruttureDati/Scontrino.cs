@@ -184,17 +184,16 @@ namespace StruttureDati
         #region Totali
 
         /// <summary>
-        /// Totale dello scontrino: articoli e vuoti, meno resi (e loro vuoti) e sconti, più
-        /// maggiorazioni. Contano solo le righe valide (le varianti sono già nel prezzo).
+        /// Totale dello scontrino: articoli e vuoti, meno resi e sconti, più maggiorazioni.
+        /// Contano solo le righe valide (le varianti sono già nel prezzo).
         /// </summary>
         public decimal SubTotale
         {
             get
             {
-                List<int> vuotiResi = Valide<ResomerceSct>().SelectMany(r => r.LinkedItem).ToList();
                 return Valide<ArticoloSct>().Sum(a => a.PrezzoFinale)
                     - Valide<ResomerceSct>().Sum(r => r.PrezzoFinale)
-                    + Valide<VuotoSct>().Sum(v => vuotiResi.Contains(v.ProgressivoNelloScontrino) ? -v.ValoreFinale : v.ValoreFinale)
+                    + Valide<VuotoSct>().Sum(v => v.ValoreFinale)
                     - Valide<ScontoSct>().Sum(s => s.TotaleSconto)
                     + Valide<MaggiorazioneSct>().Sum(m => m.TotaleMaggiorazione);
             }
