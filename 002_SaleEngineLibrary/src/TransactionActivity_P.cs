@@ -148,7 +148,7 @@ namespace SaleEngineLibrary
                         string tmpFile = "C_PAGAM_" + lstBox[i].Alfa + "_" + (j + 1).ToString("000");
                         file = System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, tmpFile + "_" + DateTime.Now.Ticks.ToString());
 
-                        Palmare.FromAndroid.CPBox.ToXmlFile(lstBox[i], System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, file), out ErrMsg);
+                        Palmare.FromAndroid.CPBox.ToXmlFile(lstBox[i], file, out ErrMsg);
                     }
                 }
             }
@@ -244,18 +244,19 @@ namespace SaleEngineLibrary
                     rigaslip.Clear();
                     rigaslip.Append("DIVISIONE CONTO: " + _IA.Scontrino.DivisioneAllaRomana.Divisore.ToString() + " x " + QuantoPagare.ToString("#.00"));
 
-                    // The split line is measured against the FPU non-fiscal width. When it does
+                    // The split line is measured against the slip printer width. When it does
                     // not fit, it is printed as two lines: the label, then "n x amount".
-                    if (rigaslip.Length <= _sf.Output.driverFPU.ColonneFPUSctNonFiscale)
-                        _sf.Output.driverFPU.RigaSctNonFiscale(rigaslip.ToString(), ref MsgErr);
-                    else
+                    if (res == 0 && rigaslip.Length <= _sf.Output.driverSlipPrinter.ColonneDiStampa)
+                        res = _sf.Output.driverSlipPrinter.RigaDaStampare(rigaslip.ToString(), true, ref MsgErr);
+                    else if (res == 0)
                     {
                         rigaslip.Clear();
                         rigaslip.Append("DIVISIONE CONTO: ");
-                        _sf.Output.driverFPU.RigaSctNonFiscale(rigaslip.ToString(), ref MsgErr);
+                        res = _sf.Output.driverSlipPrinter.RigaDaStampare(rigaslip.ToString(), true, ref MsgErr);
                         rigaslip.Clear();
                         rigaslip.Append(_IA.Scontrino.DivisioneAllaRomana.Divisore.ToString() + " x " + QuantoPagare.ToString("#.00"));
-                        _sf.Output.driverFPU.RigaSctNonFiscale(rigaslip.ToString(), ref MsgErr);
+                        if (res == 0)
+                            res = _sf.Output.driverSlipPrinter.RigaDaStampare(rigaslip.ToString(), true, ref MsgErr);
                     }
                 }
             }
@@ -341,7 +342,9 @@ namespace SaleEngineLibrary
                     // and the data collection is saved.
                     _InStampa = false;
                     _NeedInit = true;
-                    res = _sf.Output.driverFPU.ChiusuraDocumentoNonFiscale(ref MsgErr);
+                    // The trailer, when there is one, has already closed the document.
+                    if (_IA.Scontrino.Trailer == null)
+                        res = _sf.Output.driverFPU.ChiusuraDocumentoNonFiscale(ref MsgErr);
                     SalvaDATACollection();
                 }
             }
@@ -378,12 +381,10 @@ namespace SaleEngineLibrary
                 String MsgErr = string.Empty;
                 int res = 0;
                 // The slip printer is connected on demand. If the connection fails, the pre-bill
-                // is not printed.
+                // is not printed and the error is shown below.
                 if ((_sf.Output.SlipPrinterAttiva) && (!_sf.Output.driverSlipPrinter.SlipPrinterCollegata))
                 {
                     res = _sf.Output.driverSlipPrinter.Collega(ref MsgErr);
-                    if (res != 0)
-                        VisualizzaErrore((IDMsg)res, true);
                 }
                 if (res == 0)
                 {
@@ -539,10 +540,13 @@ namespace SaleEngineLibrary
                                     if (Vuoto.Quantita > 1)
                                         preconto.Append(Vuoto.Quantita.ToString().PadLeft(3, ' ') + " x ");
 
-                                    if (Vuoto.DescrizioneVuoto.Length > 26)
-                                        preconto.Append(Vuoto.DescrizioneVuoto.Substring(0, 26));
+                                    // As for the articles, the quantity prefix shrinks the
+                                    // description column.
+                                    int descVuotoSize = 26 - preconto.Length;
+                                    if (Vuoto.DescrizioneVuoto.Length > descVuotoSize)
+                                        preconto.Append(Vuoto.DescrizioneVuoto.Substring(0, descVuotoSize));
                                     else
-                                        preconto.Append(Vuoto.DescrizioneVuoto.PadRight(26));
+                                        preconto.Append(Vuoto.DescrizioneVuoto.PadRight(descVuotoSize));
 
                                     if (Vuoto.Validita == FlagValidita.VOID)
                                         preconto.Append(((-1) * Vuoto.ValoreFinale).ToString("###,##0.00").PadLeft(_sf.Output.driverFPU.ColonneFPUSctNonFiscale - 26));
@@ -557,10 +561,11 @@ namespace SaleEngineLibrary
                                     if (Resoa.QuantitaVenduta > 1)
                                         preconto.Append((-1 * Resoa.QuantitaVenduta).ToString().PadLeft(3, ' ') + " x ");
 
-                                    if (Resoa.DescrizioneArticolo.Length > 26)
-                                        preconto.Append(Resoa.DescrizioneArticolo.Substring(0, 26));
+                                    int descResoSize = 26 - preconto.Length;
+                                    if (Resoa.DescrizioneArticolo.Length > descResoSize)
+                                        preconto.Append(Resoa.DescrizioneArticolo.Substring(0, descResoSize));
                                     else
-                                        preconto.Append(Resoa.DescrizioneArticolo.PadRight(26));
+                                        preconto.Append(Resoa.DescrizioneArticolo.PadRight(descResoSize));
 
                                     preconto.Append(((-1) * Resoa.PrezzoFinale).ToString("###,##0.00").PadLeft(_sf.Output.driverFPU.ColonneFPUSctNonFiscale - 26));
                                     res = _sf.Output.driverFPU.RigaSctNonFiscale(preconto.ToString(), ref MsgErr);

@@ -180,6 +180,24 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Fact]
+        public void PrecontoSullaStampanteSlipColContoAllaRomana()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            m.SlipPrinter(true);
+            try
+            {
+                m.Tasti(Righe(PaneEAcqua, Numero("3", "TslConto"), new[] { "TslStrum" }));
+            }
+            finally
+            {
+                m.SlipPrinter(false);
+            }
+            // la riga della divisione va sulla slip, dentro il documento
+            Assert.Contains("[SLIP] *DIVISIONE CONTO: 3 x 1.10\n[SLIP] ----- fine documento -----", m.Uscita.Replace("\r", ""));
+            m.Tasti("TslContanti");
+        }
+
+        [Fact]
         public void ComandeAiCentriDiProduzioneDaNuoviArticoliEAnnullati()
         {
             CassaMaster m = CassaMaster.Avviata;
