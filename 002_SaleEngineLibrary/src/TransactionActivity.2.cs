@@ -116,7 +116,11 @@ namespace SaleEngineLibrary
                 }
             }
 
-            // Every non-ruled department, new and cancelled, travels in this single send.
+            // Every non-ruled department, new and cancelled, travels in this single send. A box
+            // without any non-ruled department sends nothing.
+            errMsg = string.Empty;
+            if (!dati.elencoReparti.Any(p => p.Fincatura != true))
+                return 0;
             return DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, lista.ToArray(), true, out errMsg);
         }
 
@@ -134,7 +138,7 @@ namespace SaleEngineLibrary
             errMsg = string.Empty;
 
             // creazione delle stampe di quei articoli inviati al reparto  fincatura
-            foreach (CPBoxRep rep in dati.elencoReparti.Where(p => !p.Codice.StartsWith("-VOID-")))
+            foreach (CPBoxRep rep in dati.elencoReparti.Where(p => !p.Codice.StartsWith("-VOID-")).ToList())
             {
                 // This is the opposite filter to InvioContinui. Each department here gets its own
                 // ticket and its own send, not a share of one combined ticket.
@@ -178,6 +182,10 @@ namespace SaleEngineLibrary
                     if (Invio == 0)
                     {
                         Invio = DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, ritorno.ToArray(), true, out errMsg);
+                        // Once printed, the department leaves the box, so a box saved back after
+                        // a later failure holds only what is still to print.
+                        if (Invio == 0)
+                            dati.elencoReparti.Remove(rep);
                     }
 
                     // Stops the loop at the first failure. Later departments, and the whole
@@ -192,7 +200,7 @@ namespace SaleEngineLibrary
 
             // Cancelled departments get the same treatment as above: one ticket per department,
             // and a send only while no earlier send has failed.
-            foreach (CPBoxRep rep in dati.elencoReparti.Where(p => p.Codice.StartsWith("-VOID-")))
+            foreach (CPBoxRep rep in dati.elencoReparti.Where(p => p.Codice.StartsWith("-VOID-")).ToList())
             {
                 if (rep.Fincatura == true)
                 {
@@ -235,6 +243,10 @@ namespace SaleEngineLibrary
                     if (Invio == 0)
                     {
                         Invio = DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, ritorno.ToArray(), true, out errMsg);
+                        // Once printed, the department leaves the box, so a box saved back after
+                        // a later failure holds only what is still to print.
+                        if (Invio == 0)
+                            dati.elencoReparti.Remove(rep);
                     }
 
                     if (Invio != 0) 
@@ -272,11 +284,17 @@ namespace SaleEngineLibrary
                     // only if it succeeded.
                     int Invio = InvioContinui(ref d, out outmsg);
 
-                    if (Invio == 0) 
+                    // Once the continuous ticket is printed, only the pre-ruled departments stay in
+                    // the box.
+                    if (Invio == 0)
+                    {
+                        d.elencoReparti.RemoveAll(p => p.Fincatura != true);
                         Invio = InvioPrefincati(ref d, out outmsg);
+                    }
 
-                    // On any failure the whole box is written back to the same path. The next call
-                    // to InvioFile reloads it and runs both passes again.
+                    // On any failure the box, less the departments already printed, is written
+                    // back to the same path. The next call to InvioFile reloads it and sends the
+                    // rest.
                     if (Invio != 0)
                     {
                         // se errore scrivo il file in locale
@@ -467,9 +485,8 @@ namespace SaleEngineLibrary
                                         comanda.SendPath,
                                         outfilename + "_" + DateTime.Now.Ticks);
 
-                        // outfilename already starts with SendPath. When that path is rooted,
-                        // Path.Combine returns it unchanged.
-                        CPBox.ToXmlFile(elenco[c], Path.Combine(comanda.SendPath, outfilename), out outmsg);
+                        // outfilename already starts with SendPath.
+                        CPBox.ToXmlFile(elenco[c], outfilename, out outmsg);
                     }
                 }
             }
