@@ -133,6 +133,7 @@ namespace SaleEngineLibrary
                                     if (v.Quantita > 1)
                                     {
                                         sbRiga.Append(String.Format("{0} x ", v.Quantita.ToString().PadLeft(3, ' ')));
+                                        lun = lun - sbRiga.Length;
                                     }
                                     if (v.DescrizioneVuoto.Length > lun)
                                         sbRiga.Append(v.DescrizioneVuoto.Substring(0, lun));
@@ -150,10 +151,11 @@ namespace SaleEngineLibrary
                                     ResomerceSct rs = (ResomerceSct)i;
                                     if (rs.QuantitaVenduta > 1)
                                         sbRiga.Append(String.Format("{0} x ", ((-1) * rs.QuantitaVenduta).ToString().PadLeft(3, ' ')));
-                                    if (rs.DescrizioneArticolo.Length > 26)
-                                        sbRiga.Append(rs.DescrizioneArticolo.Substring(0, 26));
+                                    lun = 26 - sbRiga.Length;
+                                    if (rs.DescrizioneArticolo.Length > lun)
+                                        sbRiga.Append(rs.DescrizioneArticolo.Substring(0, lun));
                                     else
-                                        sbRiga.Append(rs.DescrizioneArticolo.PadRight(26));
+                                        sbRiga.Append(rs.DescrizioneArticolo.PadRight(lun));
                                     sbRiga.Append(((-1) * rs.PrezzoFinale).ToString("###,##0.00").PadLeft(_sf.Output.driverSlipPrinter.ColonneDiStampa - 26));
                                     result = _sf.Output.driverSlipPrinter.RigaDaStampare(sbRiga.ToString(), false, ref MsgErr);
                                     break;
@@ -643,7 +645,8 @@ namespace SaleEngineLibrary
                 StringBuilder ric_tmp = new StringBuilder(string.Empty, 100);
 
                 result = _sf.Output.driverFPU.AperturaDocumentoNonFiscale(ref MsgErr);
-                result = StampaIntestazioneSCT(out MsgErr);
+                if (result == 0)
+                    result = StampaIntestazioneSCT(out MsgErr);
                 if (result == 0)
                 {
 
@@ -827,7 +830,8 @@ namespace SaleEngineLibrary
 
 
                 result = _sf.Output.driverFPU.AperturaDocumentoNonFiscale(ref MsgErr);
-                result = StampaIntestazioneSCT(out MsgErr);
+                if (result == 0)
+                    result = StampaIntestazioneSCT(out MsgErr);
                 if (result == 0)
                 {
                     sbRiga.Clear();
