@@ -107,6 +107,22 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Fact]
+        public void XlsMaiuscoloTipoEDecimaliNonInteriPrezzoConMigliaia()
+        {
+            // estensione maiuscola: è la cartella binaria di prova.xls
+            string xls = Path.Combine(Path.GetTempPath(), "PROVA_CARICA.XLS");
+            File.Copy(Dati("prova.xls"), xls, true);
+            Assert.Contains("Operazione terminata", Importa(xls, true));
+
+            string lavagna = Importa(Dati("non_interi.xlsx"), true);
+            Assert.Contains("Articoli caricati 2", lavagna);
+            // tipo 2,5: generico (Pz, 0 decimali); decimali 1,5 su un articolo a peso: i 2 del tipo
+            Assert.Equal(new[] { "200|0|Pz|0", "201|1|Kg|2" }, Righe("SELECT CodiceArticolo, Tipologia, UnitaMisura, NumeroDecimali FROM Articoli ORDER BY 1"));
+            // testo con i separatori delle migliaia e dei decimali
+            Assert.Equal(1234.5m, VRCaricaArchivi.Excell.CommonElements.ConvertToDecimal(1234.5.ToString("N2")));
+        }
+
+        [Fact]
         public void FileMancanteMostraErroreEScriveIlLog()
         {
             string log = DateTime.Today.ToString("yyyyMMdd") + "_Importlog.txt";

@@ -13,10 +13,10 @@ namespace VRCaricaArchivi.Excell
         /// <returns></returns>
         public static Boolean IsXml(string nomefile)
         {
-            // Only the exact lowercase ".xls" extension selects the binary reader; ".XLS", ".xlsx"
-            // or any other extension goes to the Open XML reader.
+            // Only the ".xls" extension, in any case, selects the binary reader; ".xlsx" or any
+            // other extension goes to the Open XML reader.
             FileInfo ff = new FileInfo(nomefile);
-            if (ff.Extension == ".xls")
+            if (ff.Extension.ToLower() == ".xls")
                 return false;
             return true;
         }
@@ -73,9 +73,12 @@ namespace VRCaricaArchivi.Excell
                     // decimal separator plus "01", so index 1 is that separator.
                     Decimal d1 = new Decimal(1, 0, 0, false, 2);
                     Char DecSep = d1.ToString("0.00").ToCharArray()[1];
-                    // Both ',' and '.' become the local separator, so "1,50" and "1.50" both give
-                    // 1.50; a value with thousands separators such as "1.234,50" then fails and
-                    // falls back to 0.
+                    // With both ',' and '.' the last one is the decimal separator and the other
+                    // one, the thousands separator, is dropped: "1.234,50" and "1,234.50" give
+                    // 1234.50. Then both ',' and '.' become the local separator, so "1,50" and
+                    // "1.50" both give 1.50.
+                    if (val.Contains(",") && val.Contains("."))
+                        val = val.Replace(val.LastIndexOf(',') > val.LastIndexOf('.') ? "." : ",", "");
                     ret = Convert.ToDecimal(val.Replace(',', DecSep).Replace('.', DecSep));
                 }
             }

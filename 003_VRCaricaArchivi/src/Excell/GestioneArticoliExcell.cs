@@ -72,13 +72,14 @@ namespace VRCaricaArchivi.Excell
         {
             int ret = 0;
             msgErr = String.Empty;
+            FileStream stream = null;
 
             try
             {
                 // The list is cleared on each load, but the rejected count keeps adding up across
                 // loads.
                 this._ListaArticoliCaricata.Clear();
-                FileStream stream = File.Open(NomeFile, FileMode.Open, FileAccess.Read);
+                stream = File.Open(NomeFile, FileMode.Open, FileAccess.Read);
                 IExcelDataReader reader = CommonElements.CreateReader(stream, CommonElements.IsXml(NomeFile));
 
                 DataSet ds = reader.AsDataSet();
@@ -169,6 +170,12 @@ namespace VRCaricaArchivi.Excell
                 ret = -1;
                 msgErr = ex.ToString();
             }
+            finally
+            {
+                // The file is closed after an error too.
+                if (stream != null)
+                    stream.Close();
+            }
 
             return ret;
         }
@@ -184,9 +191,9 @@ namespace VRCaricaArchivi.Excell
 
             if (CommonElements.isNumeric(datistringa))
             {
-                // Convert.ToInt32 throws on text such as "2.5" that TryParse accepts; the
-                // exception ends the whole load through the outer catch.
-                numero = Convert.ToInt32(datistringa);
+                // Text such as "2.5" passes the numeric check but is not a whole number: TryParse
+                // then leaves 0, so the article becomes Generico.
+                Int32.TryParse(datistringa, out numero);
             }
 
             int ritorno = 0;
@@ -215,7 +222,7 @@ namespace VRCaricaArchivi.Excell
         
 
         /// <summary>
-        /// Sets 2 decimals for types 1 to 6 and 0 otherwise; a numeric value in the sheet overrides
+        /// Sets 2 decimals for types 1 to 6 and 0 otherwise; a whole number in the sheet overrides
         /// this, with its sign removed, so "-3" gives 3.
         /// </summary>
         private int decimaliArticolo(TipologieArticoli tipo, String datistringa)
@@ -236,10 +243,11 @@ namespace VRCaricaArchivi.Excell
                     break;
             }
 
-            if (CommonElements.isNumeric(datistringa))
+            int numero;
+            // A value that is not a whole number, such as "1.5", keeps the default of its type.
+            if (CommonElements.isNumeric(datistringa) && Int32.TryParse(datistringa, out numero))
             {
-                // A decimal value here also throws and aborts the load.
-                decimali =Math.Abs( Convert.ToInt32(datistringa));
+                decimali =Math.Abs(numero);
             }
 
             return decimali;

@@ -55,13 +55,14 @@ namespace VRCaricaArchivi.Excell
         {
             int ret = 0;
             msgErr = String.Empty;
+            FileStream stream = null;
 
             try
             {
                 // The list is cleared on each load, but the rejected count is not reset, so it
                 // keeps adding up across loads on the same instance.
                 this._ListaRepartiCaricata.Clear();
-                FileStream stream = File.Open(NomeFile, FileMode.Open, FileAccess.Read);
+                stream = File.Open(NomeFile, FileMode.Open, FileAccess.Read);
                 IExcelDataReader reader = CommonElements.CreateReader(stream, CommonElements.IsXml(NomeFile));
 
                 DataSet ds = reader.AsDataSet();
@@ -118,8 +119,8 @@ namespace VRCaricaArchivi.Excell
                     }
                 }
 
-                // Close is not reached when an exception is thrown, so the file stays open until
-                // collected.
+                // Close is not reached when an exception is thrown; the finally below closes the
+                // file then.
                 reader.Close();
 
             }
@@ -129,6 +130,12 @@ namespace VRCaricaArchivi.Excell
                 // error stay in the list.
                 ret = -1;
                 msgErr = ex.ToString();
+            }
+            finally
+            {
+                // The file is closed after an error too.
+                if (stream != null)
+                    stream.Close();
             }
 
             return ret;
