@@ -294,13 +294,17 @@ namespace VRCaricaArchivi
                 //azzero lavagnetta
                 this.Invoke(new MethodInvoker(delegate { richTextBoxLavagna.Clear(); }));
 
+                // file e "Azzera db" si leggono sul thread della finestra
+                string nomeFile = (string)this.Invoke(new Func<string>(delegate { return textBoxFileDaImportare.Text; }));
+                bool azzeraDB = (bool)this.Invoke(new Func<bool>(delegate { return checkBoxAzzeraDB.Checked; }));
+
                 // res is always 0 at this point. Each later stage runs only if every earlier stage
                 // returned 0.
                 if (res == 0)
                 {
-                    this.Invoke(al, "Caricamento reparti dal file: " + textBoxFileDaImportare.Text + "...", System.Drawing.Color.Black);
+                    this.Invoke(al, "Caricamento reparti dal file: " + nomeFile + "...", System.Drawing.Color.Black);
                     //Apro il file excel e lo carico a memoria
-                    res = _gfr.CaricaFileReparti(textBoxFileDaImportare.Text, out errMsg);
+                    res = _gfr.CaricaFileReparti(nomeFile, out errMsg);
                     if (res != 0)
                     {
                         StruttureDati.CommonElements.LogErrori(_PathLog, errMsg);
@@ -314,9 +318,9 @@ namespace VRCaricaArchivi
 
                 if (res == 0)
                 {
-                    this.Invoke(al, "Caricamento articoli dal file: " + textBoxFileDaImportare.Text + "...", System.Drawing.Color.Black);
+                    this.Invoke(al, "Caricamento articoli dal file: " + nomeFile + "...", System.Drawing.Color.Black);
                     //Apro il file excel e lo carico a memoria
-                    res = _gft.CaricaFileArticoli(textBoxFileDaImportare.Text, out errMsg);
+                    res = _gft.CaricaFileArticoli(nomeFile, out errMsg);
                     if (res != 0)
                     {
                         StruttureDati.CommonElements.LogErrori(_PathLog, errMsg);
@@ -336,7 +340,7 @@ namespace VRCaricaArchivi
                     StruttureDati.IDMsg _msg = IDMsg.OK;
 
                     //AzzeraDB:
-                    if (checkBoxAzzeraDB.Checked)
+                    if (azzeraDB)
                     {
                         this.Invoke(al, "Cancellazione reparti ed articoli...", System.Drawing.Color.Black);
                         // If the wipe does not return OK, _msg skips departments, articles and
@@ -465,6 +469,14 @@ namespace VRCaricaArchivi
         private void buttonClose_Click(object sender, EventArgs e)
         {
             this.Close();
+        }
+
+        protected override void OnFormClosing(FormClosingEventArgs e)
+        {
+            // Close disabilitato: l'importazione è in corso e la finestra resta aperta fino alla fine
+            if (!buttonClose.Enabled)
+                e.Cancel = true;
+            base.OnFormClosing(e);
         }
     }
 }

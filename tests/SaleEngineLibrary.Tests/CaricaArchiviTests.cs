@@ -25,8 +25,9 @@ namespace SaleEngineLibrary.Tests
 
         /// <summary>
         /// Apre Form1, imposta file e "Azzera db", preme Start e attende la fine; restituisce la lavagna.
+        /// Con chiudi, prova anche a chiudere la finestra mentre l'importazione è in corso.
         /// </summary>
-        internal static string Importa(string file, bool azzera)
+        internal static string Importa(string file, bool azzera, bool chiudi = false)
         {
             string lavagna = null;
             Thread t = new Thread(() =>
@@ -39,6 +40,7 @@ namespace SaleEngineLibrary.Tests
                     System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 100 };
                     timer.Tick += (s, e) =>
                     {
+                        if (chiudi && !c("buttonStart").Enabled) { chiudi = false; f.Close(); }
                         if (c("buttonStart").Enabled && c("buttonClose").Enabled && c("richTextBoxLavagna").Text.Length > 0)
                         {
                             timer.Stop();
@@ -120,6 +122,12 @@ namespace SaleEngineLibrary.Tests
             Assert.Equal(new[] { "200|0|Pz|0", "201|1|Kg|2" }, Righe("SELECT CodiceArticolo, Tipologia, UnitaMisura, NumeroDecimali FROM Articoli ORDER BY 1"));
             // testo con i separatori delle migliaia e dei decimali
             Assert.Equal(1234.5m, VRCaricaArchivi.Excell.CommonElements.ConvertToDecimal(1234.5.ToString("N2")));
+        }
+
+        [Fact]
+        public void ChiusuraDuranteImportazioneAttendeLaFine()
+        {
+            Assert.Contains("Operazione terminata", Importa(Dati("prova.xlsx"), true, true));
         }
 
         [Fact]
