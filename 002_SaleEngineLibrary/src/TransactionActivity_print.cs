@@ -121,7 +121,13 @@ namespace SaleEngineLibrary
                                                         // The sum of active payments is stored with the sign
                                                         // flipped, so a receipt showing a paid total of
                                                         // 50.00 records a credit movement of -50.00.
-                                                        this._db.MemorizzaCredito(new decimal(-1) * TotaleCredito, ref Errore);
+                                                        // The receipt is already printed: a failed write is
+                                                        // logged and shown to the operator.
+                                                        if (this._db.MemorizzaCredito(new decimal(-1) * TotaleCredito, ref Errore) != vrdbInterface.InterfacciaDB.RisultatiDB.OK)
+                                                        {
+                                                            StruttureDati.CommonElements.LogErrori("Movimento di credito non registrato: " + Errore);
+                                                            this.VisualizzaErrore(IDMsg.ImpossibileScriverRecord, true);
+                                                        }
                                                     }
                                                 }
                                             }
@@ -189,8 +195,14 @@ namespace SaleEngineLibrary
                     // can be sent again and carries on from the failed row.
                     if (r.Stampato == false)
                     {
-                        Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
-                        Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                        if (Res == 0)
+                        {
+                            Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                        }
+                        if (Res == 0)
+                        {
+                            Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                        }
                         if (Res == 0)
                         {
                             strDato.Clear();
@@ -276,8 +288,14 @@ namespace SaleEngineLibrary
                     // skipped.
                     if (r.Stampato == false)
                     {
-                        Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
-                        Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                        if (Res == 0)
+                        {
+                            Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                        }
+                        if (Res == 0)
+                        {
+                            Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                        }
                         if (Res == 0)
                         {
                             strDato.Clear();
@@ -371,8 +389,14 @@ namespace SaleEngineLibrary
                             // continue after a failure.
                             if (r.Stampato == false)
                             {
-                                Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
-                                Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                                if (Res == 0)
+                                {
+                                    Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                                }
+                                if (Res == 0)
+                                {
+                                    Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                                }
                                 if (Res == 0)
                                 {
                                     strDato.Clear();
@@ -426,8 +450,8 @@ namespace SaleEngineLibrary
                         }
                     }
                     // Credit collections get their own section, printed with the same layout as
-                    // collected payments.
-                    if (svp.RiscossioneCrediti.Count > 0)
+                    // collected payments, only if the collected payments printed without errors.
+                    if (Res == 0 && svp.RiscossioneCrediti.Count > 0)
                     {
                         Res = this._sf.Output.driverFPU.RigaCommento("*".PadLeft(ColonneFpuNonFiscale, '*'), ref sMsg);
                         Res = this._sf.Output.driverFPU.RigaCommento(StruttureDati.CommonElements.Centratura("PAGAMENTI DEI CREDITI", ColonneFpuNonFiscale), ref sMsg);
@@ -438,8 +462,14 @@ namespace SaleEngineLibrary
                             StruttureDati.RecordPagamento r = (StruttureDati.RecordPagamento)svp.RiscossioneCrediti[i];
                             if (r.Stampato == false)
                             {
-                                Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
-                                Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                                if (Res == 0)
+                                {
+                                    Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                                }
+                                if (Res == 0)
+                                {
+                                    Res = this._sf.Output.driverFPU.RigaCommento("-".PadLeft(ColonneFpuNonFiscale, '-'), ref sMsg);
+                                }
                                 if (Res == 0)
                                 {
                                     strDato.Clear();
@@ -490,10 +520,10 @@ namespace SaleEngineLibrary
                             }
                         }
                     }
-                    // The remaining credit footer appears when there is any payment or collection,
-                    // or a positive remaining credit, so it still prints with empty lists if
-                    // credit remains.
-                    if (svp.Pagamenti.Count > 0 || svp.RiscossioneCrediti.Count > 0 || svp.CreditoResiduo > 0)
+                    // The remaining credit footer appears, after sections printed without errors,
+                    // when there is any payment or collection, or a positive remaining credit, so it
+                    // still prints with empty lists if credit remains.
+                    if (Res == 0 && (svp.Pagamenti.Count > 0 || svp.RiscossioneCrediti.Count > 0 || svp.CreditoResiduo > 0))
                     {
                         Res = this._sf.Output.driverFPU.RigaCommento("*".PadLeft(ColonneFpuNonFiscale, '*'), ref sMsg);
                         if (Res == 0)
@@ -531,11 +561,14 @@ namespace SaleEngineLibrary
             }
             if (this._FpuNeedReset == false)
             {
-                // Open and status results are both checked through the same variable, so a status
-                // reply of zero lets printing go on even if opening failed.
+                // The status is asked only if the document opened, so an open error stops the
+                // report and is shown at the end.
                 Res = this._sf.Output.driverFPU.AperturaDocumentoNonFiscale(ref sMsg);
                 strDato.Clear();
-                Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                if (Res == 0)
+                {
+                    Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                }
                 if (Res == 0)
                 {
                     Res = this._sf.Output.driverFPU.RigaCommento("*".PadLeft(ColonneFpuNonFiscale, '*'), ref sMsg);
@@ -679,7 +712,10 @@ namespace SaleEngineLibrary
             {
                 Res = this._sf.Output.driverFPU.AperturaDocumentoNonFiscale(ref sMsg);
                 strDato.Clear();
-                Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                if (Res == 0)
+                {
+                    Res = this._sf.Output.driverFPU.StatusRequest(ref sMsg);
+                }
                 if (Res == 0)
                 {
                     Res = this._sf.Output.driverFPU.RigaCommento("*".PadLeft(ColonneFpuNonFiscale, '*'), ref sMsg);
@@ -916,8 +952,8 @@ namespace SaleEngineLibrary
         #region Attivazione DB
 
         /// <summary>
-        /// Creates the database if needed and runs first reads to open the connection; any
-        /// exception is caught and ignored, so the database object may be left unset.
+        /// Creates the database if needed and runs first reads to open the connection; the
+        /// database object is set first, and any exception is logged.
         /// </summary>
         private void AttivaDB()
         {
@@ -925,8 +961,8 @@ namespace SaleEngineLibrary
             StruttureDati.IDMsg rVal = new IDMsg();
             try
             {
-                vrdbInterface.appoWorkDB.CreaDB();
                 this._db = new vrdbInterface.InterfacciaDB();
+                vrdbInterface.appoWorkDB.CreaDB();
                 ListaReparti = new List<vrcorelib.Reparti>();
                 this._db.ListaReparti(ref ListaReparti, ref rVal);
                 // Lettura articoli da DB per inizializzare la connessione
@@ -940,8 +976,9 @@ namespace SaleEngineLibrary
                     this._db.LeggiArticolo(ListaArticoli.Last<vrcorelib.Articoli>().CodiceArticolo, ref ArticoloTempo, ref rVal);
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                StruttureDati.CommonElements.LogErrori(ex.ToString());
             }
         }
 
