@@ -196,7 +196,7 @@ namespace SaleEngineLibrary
         }
         /// <summary>
         /// Appends the current receipt to the named file in the Vendite folder under the program
-        /// directory. If Carica does not return 0, nothing is saved and no error is logged here.
+        /// directory. If Carica does not return 0, nothing is saved and its error is logged.
         /// </summary>
         private void SalvaDC(string NomeFileDC)
         {
@@ -232,6 +232,10 @@ namespace SaleEngineLibrary
                     {
                         this.AggiornaSituazioneCredito();
                     }
+                }
+                else
+                {
+                    CommonElements.LogErrori("Scontrino non salvato in " + NomeFileDC + ": " + er);
                 }
             }
             catch (Exception ex)
@@ -347,15 +351,15 @@ namespace SaleEngineLibrary
                 if (sct.Header.TipologiaTransazione == TipoTransazione.Effettuato) return;
 
                 // The three deductions run in order. Any exception stops the remaining ones and is
-                // swallowed without being logged.
+                // logged.
                 this.ScaricaArticoliSenzaVarianti(sct);
                 this.ScaricaArticoliConVarianti(sct);
                 this.ScaricaCartePrepagate(sct);
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-
+                CommonElements.LogErrori(ex.ToString());
             }
             finally
             {
@@ -503,7 +507,10 @@ namespace SaleEngineLibrary
                     if (appoCredito != 0)
                     {
                         string er = string.Empty;
-                        _db.MemorizzaCredito(appoCredito, ref er);
+                        if (_db.MemorizzaCredito(appoCredito, ref er) != vrdbInterface.InterfacciaDB.RisultatiDB.OK)
+                        {
+                            CommonElements.LogErrori("Movimento di credito non registrato: " + er);
+                        }
                     }
                 }
 
@@ -677,7 +684,7 @@ namespace SaleEngineLibrary
                     {
                         case Sequenze.AttivazioneOperatore:
                         case Sequenze.DisattivazioneOperatore:
-                            riga1 = _messaggi.Messaggio(IDMsg.Codice_operatore) + ":".PadRight(35);
+                            riga1 = (_messaggi.Messaggio(IDMsg.Codice_operatore) + ":").PadRight(35);
                             break;
                         case Sequenze.Correzione:
                             riga1 = "[CORR.]";
@@ -783,7 +790,7 @@ namespace SaleEngineLibrary
         }
 
         /// <summary>
-        /// Shows the text of the Maggiorazione message with an empty second line, under the same
+        /// Shows the text of the correction message with an empty second line, under the same
         /// display checks as above.
         /// </summary>
         private IDMsg VisualizzaCorrezione()
@@ -796,7 +803,7 @@ namespace SaleEngineLibrary
                 return retVal;
             }
 
-            string riga1 = _messaggi.Messaggio(IDMsg.Maggiorazione);
+            string riga1 = _messaggi.Messaggio(IDMsg.EVENTO_DI_CORREZIONE);
             string riga2 = string.Empty;
 
 
