@@ -177,11 +177,10 @@ namespace SaleEngineLibrary
             // are consumed even when the report is then refused.
             IDMsg IDerr = ElaboraSequenzaNumerica(out sequenza);
             bool clearArray = false;
-            // Reports are accepted only in the Nuovo, RigheInserite or Pagamenti states. Any other
-            // receipt state stops the request before the sequence is used.
-            if (_IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Nuovo && 
-                _IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.RigheInserite && 
-                _IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Pagamenti)
+            // Reports are refused while a receipt is in progress, in the RigheInserite or Pagamenti
+            // states or still to be printed: the request stops before the sequence is used.
+            if (_IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.RigheInserite || 
+                _IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.Pagamenti || _InStampa)
             {
                 VisualizzaErrore(IDMsg.RapportoConScontrinoInCorso, true);
                 return;
@@ -269,7 +268,7 @@ namespace SaleEngineLibrary
                 }
 
                 if (RapportoZ == false)
-                    VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.KitchenPrinterDisconnesso) }, true, false);
+                    VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.PronunciaScontrino) }, true, false);
                 else
                     VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.PronunciaScontrino) }, true, false);
             }

@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using Xunit;
 
 namespace SaleEngineLibrary.Tests
@@ -67,7 +68,7 @@ namespace SaleEngineLibrary.Tests
             string uscita = _giornata.Premi(codice + " TslMemoria");
 
             InOrdine(_giornata.Giornale.Substring(prima), righe);
-            Assert.Contains("[DPL CASSIERE 1] Stampante cucina scollegata", uscita);   // il messaggio di fine rapporto
+            Assert.Contains("[DPL CASSIERE 1] Operazione terminata", uscita);   // il messaggio di fine rapporto
         }
 
         [Fact]
@@ -126,19 +127,65 @@ namespace SaleEngineLibrary.Tests
         {
             using (Cassa cassa = new Cassa())
             {
-                // subito dopo lo scontrino il rapporto è rifiutato; il subtotale apre lo scontrino nuovo;
-                // un codice sconosciuto non stampa nulla
-                string uscita = cassa.Premi("100 TslMult TslContanti 04 TslMemoria TslClear TslVisObiettivo 42 TslMemoria");
+                // a scontrino in corso il rapporto è rifiutato; subito dopo lo scontrino un codice sconosciuto
+                // non stampa nulla e il rapporto si stampa
+                string uscita = cassa.Premi("100 TslMult 04 TslMemoria TslClear TslContanti 42 TslMemoria 04 TslMemoria");
                 Assert.Contains("[DPL CASSIERE 1] Scontrino in corso", uscita);
-                Assert.DoesNotContain("DOCUMENTO NON FISCALE", cassa.Giornale);
+                InOrdine(cassa.Giornale, "TOTALE EURO                         2,50|DOCUMENTO NON FISCALE|PANE|PEZZI: 1");
+                Assert.Equal(2, cassa.Giornale.Split(new[] { "DOCUMENTO NON FISCALE" }, System.StringSplitOptions.None).Length);
 
-                // archivio di lavoro illeggibile: il rapporto in chiusura fallisce e la chiusura non si fa
+                // archivio di lavoro illeggibile: lo scontrino non vi si salva e l'errore va nel log; il rapporto
+                // in chiusura fallisce e la chiusura non si fa
                 File.WriteAllText(Path.Combine(cassa.Cartella, "TransactionCfg.cfg"), "StampaStatRepartiInChiusura=True\n");
                 File.WriteAllText(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml"), "rotto");
-                uscita = cassa.Premi("01 TslMemoria");
+                uscita = cassa.Premi("100 TslMult TslContanti 01 TslMemoria");
+                Assert.Contains("Scontrino non salvato in dcwork.xml", Log(cassa));
                 Assert.Contains("[DPL CASSIERE 1] Errore della periferica", uscita);
                 Assert.DoesNotContain("CHIUSURA GIORNALIERA", cassa.Giornale);
                 Assert.True(File.Exists(Path.Combine(cassa.Cartella, "Vendite", "dcwork.xml")));
+            }
+        }
+
+        /// <summary>Il log degli errori della cassa (ERR_aaaammgg.log).</summary>
+        static string Log(Cassa cassa)
+        {
+            return string.Concat(Directory.GetFiles(cassa.Cartella, "ERR_*.log").Select(File.ReadAllText));
+        }
+
+        [Fact]
+        public void RecuperoCreditiNonRegistratoMostraLErrore()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                // l'archivio non accetta il movimento di credito: la ricevuta è stampata e l'errore mostrato
+                ArchiviCassa.Sql("ALTER TABLE MovimentiCredito RENAME TO MovimentiCreditoAltrove");
+                try
+                {
+                    string uscita = cassa.Premi("TslRecuperoCrediti 100 TslImpPrezzo TslContanti");
+                    Assert.Contains("RICEVUTA DI AVVENUTO PAGAMENTO", cassa.Giornale);
+                    Assert.Contains("[DPL CASSIERE 1] Impossibile scrivere nel database", uscita);
+                }
+                finally
+                {
+                    ArchiviCassa.Sql("ALTER TABLE MovimentiCreditoAltrove RENAME TO MovimentiCredito");
+                }
+            }
+        }
+
+        [Fact]
+        public void ArchivioDeiTavoliNonCreatoLaCassaVendeLoStesso()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                // al posto del file appoWork.db c'è una cartella: la cassa lo scrive nel log e vende
+                File.Copy(vrdbInterface.InterfacciaDB.PathDb(), Path.Combine(cassa.Cartella, "archivi.db"));
+                Directory.CreateDirectory(Path.Combine(cassa.Cartella, "appoWork.db"));
+                File.WriteAllText(Path.Combine(cassa.Cartella, "Esempio.exe.config"),
+                    "<configuration><appSettings><add key=\"PercorsoDB\" value=\"archivi.db\" /></appSettings></configuration>");
+                cassa.Premi("100 TslMult TslContanti");
+
+                Assert.Contains("TOTALE EURO                         2,50", cassa.Giornale);
+                Assert.Contains("appoWorkDB.CreaDB", Log(cassa));
             }
         }
     }
