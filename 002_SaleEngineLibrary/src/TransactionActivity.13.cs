@@ -99,9 +99,9 @@ namespace SaleEngineLibrary
                                 riga.Append(reso.DescrizioneArticolo.PadRight(20));
                             }
                             riga.Append('€');
-                            // A corrected return shows the quantity unsigned but the price
-                            // negated, matching the customer display text.
-                            riga.Append((new decimal(-1) * reso.PrezzoFinale).ToString("###,##0.00").PadLeft(13));
+                            // A corrected return shows the quantity unsigned and the price with
+                            // the sign reversed from a normal return, like a corrected sale.
+                            riga.Append(reso.PrezzoFinale.ToString("###,##0.00").PadLeft(13));
                             TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(riga.ToString()));
                         }
                         else
