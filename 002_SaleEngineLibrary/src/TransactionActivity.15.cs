@@ -324,7 +324,6 @@ namespace SaleEngineLibrary
             }
             else
             {
-                this._OmbrelloneAttivo = Ombrellone;
                 string xmlFile = string.Empty;
                 // An occupied umbrella is read from its occupied file. Any other state is read
                 // from the pre-bill file.
@@ -338,7 +337,14 @@ namespace SaleEngineLibrary
                 }
                 string msg = string.Empty;
                 Scontrino sct = new Scontrino();
-                Scontrino.LeggiFileScontrin(xmlFile, ref sct, ref msg);
+                // A parked file that cannot be read recalls nothing and leaves the umbrella as it is.
+                if (Scontrino.LeggiFileScontrin(xmlFile, ref sct, ref msg) != 0)
+                {
+                    CommonElements.LogErrori(msg);
+                    this.VisualizzaErrore(IDMsg.ERR_LETTURA_SCONTRINO, true);
+                    return;
+                }
+                this._OmbrelloneAttivo = Ombrellone;
                 // Only the lines still marked Attivo are brought back. Voided lines in the parked
                 // file are dropped.
                 this._IA.Scontrino.RichiamaSct(
@@ -486,8 +492,8 @@ namespace SaleEngineLibrary
                     // verified.
                     case TransactionActivity.Sequenze.DisattivazioneOperatore:
                         this._sequenzaAttiva = TransactionActivity.Sequenze.Nessuna;
-                        this._operatore.PWD = SequenzaNumerica;
-                        if (this._db.LeggiOperatore(this._operatore.Codice, this._operatore.PWD, ref operatori, ref UltimoMsg) != InterfacciaDB.RisultatiDB.DB_Ok)
+                        // The typed password is only checked: the active operator keeps its own.
+                        if (this._db.LeggiOperatore(this._operatore.Codice, SequenzaNumerica, ref operatori, ref UltimoMsg) != InterfacciaDB.RisultatiDB.DB_Ok)
                         {
                             this.VisualizzaErrore(UltimoMsg, true);
                             

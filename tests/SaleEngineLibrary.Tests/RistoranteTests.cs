@@ -94,6 +94,22 @@ namespace SaleEngineLibrary.Tests
                 Assert.False(File.Exists(Path.Combine(cassa.Cartella, "Ombrelloni", "F0_O12.occupato.xml")));
             }
         }
+
+        [Fact]
+        public void OmbrelloneConScontrinoIlleggibileNonRichiamato()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                cassa.Esegui(Righe(PaneEAcqua, Numero("12", "TslvPostazioneOmbrellone")));
+                string parcheggiato = Path.Combine(cassa.Cartella, "Ombrelloni", "F0_O12.occupato.xml");
+                File.WriteAllText(parcheggiato, "rotto");
+
+                // il richiamo segnala l'errore e l'ombrellone non diventa attivo: la vendita che segue non lo libera
+                string uscita = cassa.Esegui(Righe(Numero("12", "TslvPostazioneOmbrellone"), new[] { "TslClear", "SCAN:8000000000011", "TslContanti" }));
+                Assert.Contains("[DPL CASSIERE 1] Errore lettura scontrino", uscita);
+                Assert.True(File.Exists(parcheggiato));
+            }
+        }
     
         private static string Tavolo(CassaMaster m, int n, string stato = "occupato")
         {

@@ -240,6 +240,36 @@ namespace SaleEngineLibrary.Tests
         }
 
         /// <summary>
+        /// Una password errata al logout non cambia quella dell'operatore attivo: il suo badge chiude poi il turno.
+        /// </summary>
+        [Fact]
+        public void LogoutColBadgeDopoUnaPasswordErrata()
+        {
+            using (Cassa cassa = Apri())
+            {
+                AppDomain dominio = AppDomain.CreateDomain("cassa", null, new AppDomainSetup
+                {
+                    ApplicationBase = cassa.Cartella,
+                    ConfigurationFile = Path.Combine(cassa.Cartella, "Esempio.exe.config")
+                });
+                string uscita;
+                try
+                {
+                    dominio.SetData("tasti", Tasti("7", "TslOperatore", "1234", "TslOperatore", "TslOperatore", "9999", "TslOperatore", "TslClear", "SCAN:7"));
+                    dominio.DoCallBack(TastiDietroIlControllo.Collega);
+                    Assert.Throws<EndOfStreamException>(() => dominio.ExecuteAssembly(Path.Combine(cassa.Cartella, "Esempio.exe")));
+                    uscita = Cassiere((string)dominio.GetData("uscita"));
+                }
+                finally
+                {
+                    AppDomain.Unload(dominio);
+                }
+
+                Assert.True(uscita.IndexOf("Dato non valido") >= 0 && uscita.IndexOf("Dato non valido") < uscita.LastIndexOf("Turno terminato"), uscita);
+            }
+        }
+
+        /// <summary>
         /// Input della console dell'esempio: al primo tasto porta il motore dietro il controllo della
         /// licenza, a fine tasti lascia l'output nel dominio e termina con EndOfStreamException
         /// (l'esempio a fine input chiuderebbe il processo).
