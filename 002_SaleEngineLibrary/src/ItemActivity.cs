@@ -630,8 +630,8 @@ namespace SaleEngineLibrary
                             decimal qta = qtaMag - qtaVenduta;
 
                             // Running out of stock gives a different message for VeggieCard than
-                            // for ordinary articles.
-                            if (qta - artSct.QuantitaVenduta < 0)
+                            // for ordinary articles. With the -1 marker there is no stock to check.
+                            if (qtaMag != -1 && qta - artSct.QuantitaVenduta < 0)
                             {
                                 if (artDb.Tipologia == (int)TipologieArticoli.VeggieCard)
                                     err = IDMsg.ArticoloNonDisponibile;
@@ -861,8 +861,8 @@ namespace SaleEngineLibrary
 
                                 decimal QtaResidua = qtaMag - QtaVenduta;
 
-                                // VeggieCard never gets the low-stock warning.
-                                if (QtaResidua <= (decimal)artDb.SottoScorta.Value && artDb.Tipologia != (int)TipologieArticoli.VeggieCard)
+                                // VeggieCard, and stock marked -1, never get the low-stock warning.
+                                if (qtaMag != -1 && QtaResidua <= (decimal)artDb.SottoScorta.Value && artDb.Tipologia != (int)TipologieArticoli.VeggieCard)
                                 {
                                     WarningArtSct alert = new WarningArtSct()
                                     {
@@ -919,7 +919,10 @@ namespace SaleEngineLibrary
                     else
                     {
                         vrcorelib.Articoli artDb = new vrcorelib.Articoli();
-                        _db.LeggiArticolo(artSct.CodiceArticolo, ref artDb, ref err);
+                        // The free-price article "0" has no record: as in SellItem, it is priced
+                        // from its typed price.
+                        if (artSct.CodiceArticolo != "0")
+                            _db.LeggiArticolo(artSct.CodiceArticolo, ref artDb, ref err);
 
                         if (artSct.QuantitaVenduta == 0)
                             artSct.QuantitaVenduta=1;
@@ -936,10 +939,10 @@ namespace SaleEngineLibrary
 
                         artSct.TipoPlu = (TipologieArticoli)artDb.Tipologia;
 
-                        // For a manually priced void, the final price is the unit price and is not
-                        // multiplied by the quantity.
+                        // For a manually priced void, the final price is the unit price times the
+                        // quantity, as in the sale.
                         if (artSct.PrezzoImpostatoManualmente)
-                            artSct.PrezzoFinale = artSct.PrezzoLordoUnitario;
+                            artSct.PrezzoFinale = artSct.PrezzoLordoUnitario * artSct.QuantitaVenduta;
                         else
                         {
                             switch ((TipologieArticoli)artDb.Tipologia)
@@ -1007,10 +1010,14 @@ namespace SaleEngineLibrary
                         }
                     }
 
-                    if (!Scontrino.ElementiScontrino.Contains((ItemSct)artSct))
-                        err = IDMsg.SceltaNonDisponibile;
-                    else
-                        Scontrino.CorrItemSct(artSct);
+                    // A failed article read or a refused quantity leaves the receipt unchanged.
+                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    {
+                        if (!Scontrino.ElementiScontrino.Contains((ItemSct)artSct))
+                            err = IDMsg.SceltaNonDisponibile;
+                        else
+                            Scontrino.CorrItemSct(artSct);
+                    }
                 }
             }
             catch (Exception ex)
@@ -1932,15 +1939,15 @@ namespace SaleEngineLibrary
                         int ind = Scontrino.ElementiScontrino.IndexOf((ItemSct)TenderSct);
 
                         Scontrino.ElementiScontrino[ind].Validita = FlagValidita.NonValidoStorno;
-                        foreach (int v in ((PagamentoSct)Scontrino.ElementiScontrino[ind]).LinkedItem)
+                        foreach (ItemSct legato in Scontrino.ElementiScontrino.Where(e => ((PagamentoSct)Scontrino.ElementiScontrino[ind]).LinkedItem.Contains(e.ProgressivoNelloScontrino)))
                         {
-                            switch (Scontrino.ElementiScontrino[ind].Tipo)
+                            switch (legato.Tipo)
                             {
                                 case "ScontoSct":
                                     break;
 
                                 default:
-                                    Scontrino.ElementiScontrino[ind].Validita = FlagValidita.NonValidoStorno;
+                                    legato.Validita = FlagValidita.NonValidoStorno;
                                     break;
                             }
                         }

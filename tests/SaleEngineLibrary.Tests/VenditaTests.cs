@@ -300,5 +300,21 @@ namespace SaleEngineLibrary.Tests
                 Directory.Delete(registro, true);
             }
         }
+
+        [Fact]
+        public void CorrezioneDiArticoliAPrezzoImpostatoEVenditaSulCodiceDiUnArticoloConVarianti()
+        {
+            using (Cassa cassa = Apri())
+            {
+                string uscita = cassa.Esegui(Tasti("3", "TslQta", "199", "TslImpPrezzo", "100", "TslMult", "350", "TslImpPrezzo", "0", "TslMult",
+                    "TslCorrezione", "3", "TslQta", "199", "TslImpPrezzo", "100", "TslMult", "TslCorrezione", "350", "TslImpPrezzo", "0", "TslMult",
+                    "104", "TslMult", "TslContanti"));
+
+                // le correzioni tolgono le due righe senza errori; la maglia senza giacenza sul codice principale si vende
+                Assert.DoesNotContain("beep di errore", uscita);
+                Assert.Contains("SCONTRINO FISCALE\nMAGLIA 10%                         15,00\n----------------------------------------\n" +
+                    "TOTALE EURO                        15,00", cassa.Giornale);
+            }
+        }
     }
 }
