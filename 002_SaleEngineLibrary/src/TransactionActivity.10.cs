@@ -99,8 +99,8 @@ namespace SaleEngineLibrary
                                 TipoPagamento = (TipologiaPagamento)9
                             };
                             // The payment goes to the fiscal layer first. The card item is added
-                            // afterwards whatever that call returned, so any failure only surfaces
-                            // through idmsg at the end.
+                            // afterwards only if that call succeeded; a failure surfaces through
+                            // idmsg at the end.
                             ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = this.OperazionePagamento();
                             idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, pagamentoSct);
                             CartaPrepagataSct cartaPrepagataSct = new CartaPrepagataSct
@@ -134,7 +134,7 @@ namespace SaleEngineLibrary
                             })).ToList<string>());
                             // The item is added only if an equal item is not already on the
                             // receipt.
-                            if (!this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
+                            if (idmsg == (IDMsg)0U && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
                             {
                                 this._IA.Scontrino.AddItemSct(cartaPrepagataSct);
                             }
@@ -641,11 +641,11 @@ namespace SaleEngineLibrary
             if (idmsg == (IDMsg)0U)
             {
                 // With cents disabled, a value below 1 is read as having been keyed in whole units
-                // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when the remaining
+                // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when a remaining
                 // amount to pay is below 0.09.
                 if (this._PrezzoImpostato < 1m && !this._tcfg.CentesimiAttivi)
                 {
-                    if (this._IA.Scontrino.RimanenzaDaPagare < 0.09m)
+                    if (this._IA.Scontrino.RimanenzaDaPagare > 0m && this._IA.Scontrino.RimanenzaDaPagare < 0.09m)
                     {
                         this._PrezzoImpostato *= 10m;
                     }
@@ -676,16 +676,17 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, movimentoCassettoSct);
                 this.VisualizzaOutput();
                 // A receipt is printed only for cash-in and cash-out; other operation kinds print
-                // nothing here. The print happens even if the fiscal call returned an error code.
-                switch (tipoOperazioneFiscale)
-                {
-                    case ItemActivity.TipoOperazioneFiscale.CashIN:
-                        this.StampaVersamento();
-                        break;
-                    case ItemActivity.TipoOperazioneFiscale.CashOUT:
-                        this.StampaPrelievo();
-                        break;
-                }
+                // nothing here. A movement refused by the fiscal call prints nothing.
+                if (idmsg == (IDMsg)0U)
+                    switch (tipoOperazioneFiscale)
+                    {
+                        case ItemActivity.TipoOperazioneFiscale.CashIN:
+                            this.StampaVersamento();
+                            break;
+                        case ItemActivity.TipoOperazioneFiscale.CashOUT:
+                            this.StampaPrelievo();
+                            break;
+                    }
             }
             if (idmsg != (IDMsg)0U)
             {
@@ -769,6 +770,7 @@ namespace SaleEngineLibrary
                         return;
                     }
                 }
+                this.VisualizzaErrore(idmsg, true);
             }
             else
             {

@@ -199,7 +199,8 @@ namespace SaleEngineLibrary
                 tipooper = ItemActivity.TipoOperazioneFiscale.Correzione;
 
 
-            err = _IA.OperazioneFIscale(tipooper, appo);
+            if (err == IDMsg.Ok)
+                err = _IA.OperazioneFIscale(tipooper, appo);
             this.VisualizzaOutput();
 
             if (err != IDMsg.Ok)
@@ -530,7 +531,7 @@ namespace SaleEngineLibrary
                 if (_PrezzoImpostato == 0)  // passato pagamento palese
                     this._PrezzoImpostato = _IA.Scontrino.RimanenzaDaPagare;
                 else if (_PrezzoImpostato < 1 && !this._tcfg.CentesimiAttivi) // i centesimi non sono previsti spostiamo il punto decimale
-                    if (_IA.Scontrino.RimanenzaDaPagare < 0.09m)
+                    if (_IA.Scontrino.RimanenzaDaPagare > 0m && _IA.Scontrino.RimanenzaDaPagare < 0.09m)
                         _PrezzoImpostato = _PrezzoImpostato * 10m;
                     else
                         _PrezzoImpostato = _PrezzoImpostato * 100m;
@@ -556,13 +557,16 @@ namespace SaleEngineLibrary
                 err = _IA.OperazioneFIscale(tipooper, appo);
                 this.VisualizzaOutput();
 
+                // A refused cash movement prints nothing.
                 switch(tipooper)
                 {
                     case ItemActivity.TipoOperazioneFiscale.CashIN:
-                        this.StampaVersamento();
+                        if (err == IDMsg.Ok)
+                            this.StampaVersamento();
                         break;
                     case ItemActivity.TipoOperazioneFiscale.CashOUT:
-                        this.StampaPrelievo();
+                        if (err == IDMsg.Ok)
+                            this.StampaPrelievo();
                         break;
                     case ItemActivity.TipoOperazioneFiscale.RecuperoCrediti:
                         this.StampaRecuperoCrediti(2);
@@ -639,10 +643,8 @@ namespace SaleEngineLibrary
                         if (!valForLinks.ContainsKey(soloart.CodiceProdotto))
                             valForLinks.Add(lnk.codArt, new object[] { new decimal(0), new decimal(0) });
 
-                        // The test is strict, so a line whose quantity exactly equals what is left
-                        // goes to the partial branch. That branch gives the rounded unit price
-                        // times the quantity, not the line's own price.
-                        if (QRestanti > soloart.QuantitaVenduta)
+                        // A line whose quantity is all still covered counts at its own price.
+                        if (QRestanti >= soloart.QuantitaVenduta)
                         {
                             valForLinks[lnk.codArt][0] = (decimal)valForLinks[lnk.codArt][0] + soloart.PrezzoFinale;
                             valForLinks[lnk.codArt][1] = (decimal)valForLinks[lnk.codArt][1] + soloart.QuantitaVenduta;

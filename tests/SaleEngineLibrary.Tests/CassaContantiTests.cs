@@ -78,6 +78,8 @@ namespace SaleEngineLibrary.Tests
         [InlineData("TslPrelievo 5000 TslImpPrezzo TslContanti", "PRELIEVO", "CONTANTI                           50,00")]
         [InlineData("TslVersamento 10000 TslImpPrezzo TslContanti", "VERSAMENTO", "CONTANTI                          100,00")]
         [InlineData("TslPrelievo 2500 TslImpPrezzo 71 TslvMovimentoCassetto", "PAGAMENTO FORNITORE", "CONTANTI                           25,00")]
+        [InlineData("TslCentesimiDisattivi TslPrelievo 50 TslImpPrezzo TslContanti", "PRELIEVO", "CONTANTI                           50,00")]           // senza centesimi: 0,50 vale 50,00
+        [InlineData("TslCentesimiDisattivi TslPrelievo 25 TslImpPrezzo 71 TslvMovimentoCassetto", "PAGAMENTO FORNITORE", "CONTANTI                           25,00")]
         public void MovimentoDiCassaConLaSuaRicevuta(string tasti, string titolo, string riga)
         {
             string uscita = _cassa.Premi(tasti);

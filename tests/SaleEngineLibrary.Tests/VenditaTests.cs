@@ -316,5 +316,22 @@ namespace SaleEngineLibrary.Tests
                     "TOTALE EURO                        15,00", cassa.Giornale);
             }
         }
+
+        [Fact]
+        public void CartaPrepagataAdArticoliDopoUnPagamentoRifiutato()
+        {
+            using (Cassa cassa = Apri())
+            {
+                ArchiviCassa.Sql("INSERT INTO CartePrepagate VALUES ('9990002', 'BIANCHI', 'LUCA', 0);" +
+                    "INSERT INTO LinkCartePrepagate_Articoli VALUES ('9990002', '100', 1, 3)");
+                string uscita = cassa.Esegui(Tasti("3", "TslQta", "15", "TslImpSconto", "100", "TslMult", "TslReso", "4", "TslQta", "100", "TslMult",
+                    "SCAN:PREPAY9990002", "TslClear", "4", "TslQta", "100", "TslMult", "SCAN:PREPAY9990002"));
+
+                Assert.Contains("[DPL CASSIERE 1] Subtotale negativo", uscita);
+                // la carta copre per intero la riga di 3 pezzi scontata: il suo prezzo, non 3 x 2,13
+                Assert.Contains("  3 x PANE 10%                      6,38\n", cassa.Giornale);
+                Assert.Contains("TOTALE EURO                         6,38\nCARTA PREPAGATA                     6,38\n", cassa.Giornale);
+            }
+        }
     }
 }
