@@ -330,5 +330,38 @@ namespace SaleEngineLibrary.Tests
                 Directory.Delete(registro, true);
             }
         }
+
+        [Fact]
+        public void CorrezioneDiArticoliAPrezzoImpostatoEVenditaSulCodiceDiUnArticoloConVarianti()
+        {
+            using (Cassa cassa = Apri())
+            {
+                string uscita = cassa.Esegui(Tasti("3", "TslQta", "199", "TslImpPrezzo", "100", "TslMult", "350", "TslImpPrezzo", "0", "TslMult",
+                    "TslCorrezione", "3", "TslQta", "199", "TslImpPrezzo", "100", "TslMult", "TslCorrezione", "350", "TslImpPrezzo", "0", "TslMult",
+                    "104", "TslMult", "TslContanti"));
+
+                // le correzioni tolgono le due righe senza errori; la maglia senza giacenza sul codice principale si vende
+                Assert.DoesNotContain("beep di errore", uscita);
+                Assert.Contains("SCONTRINO FISCALE\nMAGLIA 10%                         15,00\n----------------------------------------\n" +
+                    "TOTALE EURO                        15,00", cassa.Giornale);
+            }
+        }
+
+        [Fact]
+        public void CartaPrepagataAdArticoliDopoUnPagamentoRifiutato()
+        {
+            using (Cassa cassa = Apri())
+            {
+                ArchiviCassa.Sql("INSERT INTO CartePrepagate VALUES ('9990002', 'BIANCHI', 'LUCA', 0);" +
+                    "INSERT INTO LinkCartePrepagate_Articoli VALUES ('9990002', '100', 1, 3)");
+                string uscita = cassa.Esegui(Tasti("3", "TslQta", "15", "TslImpSconto", "100", "TslMult", "TslReso", "4", "TslQta", "100", "TslMult",
+                    "SCAN:PREPAY9990002", "TslClear", "4", "TslQta", "100", "TslMult", "SCAN:PREPAY9990002"));
+
+                Assert.Contains("[DPL CASSIERE 1] Subtotale negativo", uscita);
+                // la carta copre per intero la riga di 3 pezzi scontata: il suo prezzo, non 3 x 2,13
+                Assert.Contains("  3 x PANE 10%                      6,38\n", cassa.Giornale);
+                Assert.Contains("TOTALE EURO                         6,38\nCARTA PREPAGATA                     6,38\n", cassa.Giornale);
+            }
+        }
     }
 }
