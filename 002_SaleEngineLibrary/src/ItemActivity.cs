@@ -1607,7 +1607,7 @@ namespace SaleEngineLibrary
                             MCFSct.Causale = "0";
                             MCFSct.AmmontarePagamento = PrelievoSct.AmmontarePagamento;
                             MCFSct.TipoPagamento = PrelievoSct.TipoPagamento;
-                            MCFSct.TipoMCC = TipologiaMCC.MCCPrelievo;
+                            MCFSct.TipoMCC = TipologiaMCC.MCCVersamento;
                             ItemToAdd.Add((ItemSct)PrelievoSct);
                             ItemToAdd.Add((ItemSct)MCFSct);
                         }

@@ -89,6 +89,15 @@ namespace SaleEngineLibrary.Tests
             Assert.DoesNotContain("beep di errore", uscita);
         }
 
+        [Fact]
+        public void VersamentoRegistratoComeVersamento()
+        {
+            _cassa.Premi("TslVersamento 10000 TslImpPrezzo TslContanti");
+
+            string vendite = System.IO.File.ReadAllText(System.IO.Directory.GetFiles(System.IO.Path.Combine(_cassa.Cartella, "Vendite"), "SC*.xml")[0]);
+            Assert.Contains("<TipoMCC>MCCVersamento</TipoMCC>", vendite);
+        }
+
         [Theory]
         [InlineData("TslPrelievo 71 TslvMovimentoCassetto", "Impostare l'importo")]             // importo mancante
         [InlineData("TslPrelievo 100 TslMult", "Operazione non consentita")]                  // vendita dentro il prelievo

@@ -148,7 +148,8 @@ namespace StruttureDati
     /// </summary>
     public enum TipologiaMCC
     {
-        MCCPrelievo = 1
+        MCCPrelievo = 1,
+        MCCVersamento = 2
     }
 
     /// <summary>
