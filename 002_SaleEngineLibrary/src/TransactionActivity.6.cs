@@ -72,14 +72,18 @@ namespace SaleEngineLibrary
                         {
                             case SituazioneTavolo.OCCUPATO:
                                 fileNamePre = elementiGestioneTavoli.FileTavoloOccupato(Sala, Tavolo);
-                                Scontrino.LeggiFileScontrin(fileNamePre, ref ScontrinoDaElavorare, ref mssDiag);
+                                // A stored order that cannot be read is not overwritten: the catch
+                                // below returns the error to the sender.
+                                if (Scontrino.LeggiFileScontrin(fileNamePre, ref ScontrinoDaElavorare, ref mssDiag) != 0)
+                                    throw new IOException(mssDiag);
                                 // New items are numbered after the last progressive already stored
                                 // in the existing table file.
                                 ProgSct = ScontrinoDaElavorare.ProgressivoSCTAttuale + 1;    //aggiorno il progressivo degli elementi
                                 break;
                             case SituazioneTavolo.PRECONTO:
                                 fileNamePre = elementiGestioneTavoli.FileTavoloPreConto(Sala, Tavolo);
-                                Scontrino.LeggiFileScontrin(fileNamePre, ref ScontrinoDaElavorare, ref mssDiag);
+                                if (Scontrino.LeggiFileScontrin(fileNamePre, ref ScontrinoDaElavorare, ref mssDiag) != 0)
+                                    throw new IOException(mssDiag);
                                 ProgSct = ScontrinoDaElavorare.ProgressivoSCTAttuale + 1;    //aggiorno il progressivo degli elementi
                                 break;
                             case SituazioneTavolo.LIBERO:
@@ -233,9 +237,11 @@ namespace SaleEngineLibrary
                         if (!Directory.Exists(path))
                             Directory.CreateDirectory(path);
 
-                        // The error code from loading is kept in retVal, but it does not stop the
-                        // sales being added and saved.
+                        // A file that fails to load stops here with its error, so it is never
+                        // saved back holding only the new sales.
                         retVal = dt.Carica(Path.Combine(path, nomeFileVendite), ref errMsg);
+                        if (retVal != 0)
+                            return retVal;
 
                         int newest = 0;
                         // Receipts are added in progressive number order, so the file stays
@@ -283,9 +289,13 @@ namespace SaleEngineLibrary
                         progItem++;
                         eRomana.ProgressivoNelloScontrino = progItem;
                         // The divisor comes from the numeric sequence typed by the operator. A
-                        // zero value is accepted here, and later makes the split-bill division
-                        // throw.
+                        // zero value is refused, since the split-bill division could not print.
                         eRomana.Divisore = Convert.ToInt32(idRomana);
+                        if (eRomana.Divisore == 0)
+                        {
+                            VisualizzaErrore(IDMsg.DATO_NON_VALIDO, true);
+                            return;
+                        }
                         _IA.Scontrino.AddItemSct(eRomana);
                         VisualizzaOutput();
                     }
@@ -426,8 +436,8 @@ namespace SaleEngineLibrary
                                             // 100.00 over 3 gives 33.33 per share, and the three
                                             // shares add up to 99.99. The line only informs the
                                             // customer and does not alter the amounts sent to the
-                                            // printer. A Divisore of zero throws
-                                            // DivideByZeroException here.
+                                            // printer. A Divisore of zero, refused when keyed,
+                                            // would throw DivideByZeroException here.
                                             decimal importoDiviso = Math.Round(_IA.Scontrino.Trailer.TotaleTransazione / _IA.Scontrino.DivisioneAllaRomana.Divisore, 2);
                                             string riga = "DIVISIONE CONTO: " + _IA.Scontrino.DivisioneAllaRomana.Divisore.ToString() + " x " + importoDiviso.ToString("#.00");
                                             // If the whole line is wider than the printer's
@@ -661,11 +671,13 @@ namespace SaleEngineLibrary
                                         break;
                                     case "MovimentoCassettoSct":
                                         MovimentoCassettoSct mcs = (MovimentoCassettoSct)item;
-                                        // Only the last of the three comment lines sets result, so
-                                        // an error on the first two lines goes unnoticed.
+                                        // An error on one of the three comment lines stops the
+                                        // following ones and the slip.
                                         result = _sf.Output.driverFPU.RigaCommento("-".PadLeft(_sf.Output.driverFPU.ColonneFPUSctFiscale, '-'), ref errMsg);
-                                        result = _sf.Output.driverFPU.RigaCommento(CommonElements.Centratura(mcs.DescrizioneCausale, _sf.Output.driverFPU.ColonneFPUSctFiscale), ref errMsg);
-                                        result = _sf.Output.driverFPU.RigaCommento("-".PadLeft(_sf.Output.driverFPU.ColonneFPUSctFiscale, '-'), ref errMsg);
+                                        if (result == 0)
+                                            result = _sf.Output.driverFPU.RigaCommento(CommonElements.Centratura(mcs.DescrizioneCausale, _sf.Output.driverFPU.ColonneFPUSctFiscale), ref errMsg);
+                                        if (result == 0)
+                                            result = _sf.Output.driverFPU.RigaCommento("-".PadLeft(_sf.Output.driverFPU.ColonneFPUSctFiscale, '-'), ref errMsg);
                                         break;
 
                                     case "PagamentoSct":

@@ -187,10 +187,9 @@ namespace SaleEngineLibrary {
     }
 
     public void StartInvioCentriProduzione() {
+      // Only the tick that took the mutex releases it, so a second call reuses it as it is.
       if (_mCProd == null) {
         _mCProd = new Mutex(false, "sinc_CProd");
-      } else {
-        _mCProd.ReleaseMutex();
       }
       _tmrCProd = new Timer(new TimerCallback(InvioCentriProduzione), null, 1000, 1 * 1000);
     }
@@ -282,8 +281,14 @@ namespace SaleEngineLibrary {
               cpBox[indCp].elencoReparti[indCpRep].ElencoArt.Add(art);
             }
           }//* 2. fine ciclo
+        } else {
+          // A file still being written, or malformed, stays for the next tick.
+          CommonElements.LogErrori("ProduzioneFile " + fileArrivati[z] + ": " + error_msg);
+          continue;
         }
         //* 3. creo i file rispetto ai dati calcolati
+        List<string> fileScritti = new List<string>();
+        bool scritti = true;
         for (int x = 0; x < cpBox.Count; x++) {
           for (int c = 0; c < cpBox[x].NumeroCopie; c++) {
             // The copy suffix is three digits, starting at 001. For example, table 4 in room 2 at
@@ -292,11 +297,21 @@ namespace SaleEngineLibrary {
             // The tick count appended to the name keeps copies and repeated commands from
             // overwriting each other's files.
             string pathToWrite = Path.Combine(Palmare.FromAndroid.comanda.SendPath , (string.Concat(nomefile , "_" , DateTime.Now.Ticks.ToString())));
-            CPBox.ToXmlFile(cpBox[x], Path.Combine(Palmare.FromAndroid.comanda.SendPath, pathToWrite), out error_msg);
+            if (CPBox.ToXmlFile(cpBox[x], Path.Combine(Palmare.FromAndroid.comanda.SendPath, pathToWrite), out error_msg) == 0) {
+              fileScritti.Add(pathToWrite);
+            } else {
+              scritti = false;
+              CommonElements.LogErrori("ProduzioneFile " + pathToWrite + ": " + error_msg);
+            }
           }
         }
         //* 3. elimino i dati in ingresso
-        File.Delete(fileArrivati[z]);
+        // If a ticket could not be written, the command stays for the next tick and the tickets
+        // already written are removed, so none is printed twice.
+        if (scritti)
+          File.Delete(fileArrivati[z]);
+        else
+          fileScritti.ForEach(File.Delete);
         //* 4. fine
       }
     }

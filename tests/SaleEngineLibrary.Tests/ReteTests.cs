@@ -166,5 +166,55 @@ namespace SaleEngineLibrary.Tests
                 Assert.Contains("PANE 10%                            3,00", slave.Giornale);
             }
         }
+
+        [Fact]
+        public void ComandaAncoraInScritturaStampataQuandoCompleta()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            // la comanda arriva nella cartella dei centri di produzione in due tempi
+            string file = Path.Combine(m.Cassa.Cartella, "comanda_PC", "C_S0_T63_1.xml");
+            string comanda = Comanda("PALM01", 63, "100:1:PANE");
+            Directory.CreateDirectory(Path.GetDirectoryName(file));
+            File.WriteAllText(file, comanda.Substring(0, comanda.Length / 2));
+            System.Threading.Thread.Sleep(2500);
+            Assert.True(File.Exists(file));
+            File.WriteAllText(file, comanda);
+            Assert.True(CassaMaster.Attendi(() => m.Uscita.Contains("TAVOLO: 63") && !File.Exists(file)), m.Uscita);
+        }
+
+        [Fact]
+        public void OrdineDiUnaSlaveSuUnTavoloIlCuiFileNonSiLegge()
+        {
+            CassaMaster m = CassaMaster.Avviata;
+            // il file del tavolo troncato (es. cassa spenta mentre lo scriveva): l'ordine è rifiutato e il file resta
+            string tavolo = Path.Combine(m.Cassa.Cartella, "Tavoli", "S0_T64.occupato.xml");
+            File.WriteAllText(tavolo, "<?xml version=\"1.0\" encoding=\"utf-8\"?>\n<Scontrino><ElementiScontrino><ItemSct");
+            StruttureDati.Scontrino ordine = new StruttureDati.Scontrino();
+            ordine.ElementiScontrino.Add(new StruttureDati.ArticoloSct { ProgressivoNelloScontrino = 1, CodiceArticolo = "100", CodiceProdotto = "100", DescrizioneArticolo = "PANE", QuantitaVenduta = 1, PrezzoLordoUnitario = 2.5m, PrezzoFinale = 2.5m, AliquotaIva = 10, UM = "Pz", Validita = StruttureDati.FlagValidita.VALIDO });
+            ordine.ElementiScontrino.Add(new StruttureDati.SospensioneSct { ProgressivoNelloScontrino = 2, Motivazione = "SALA: 0 TAVOLO:64", Validita = StruttureDati.FlagValidita.VALIDO });
+            try
+            {
+                Assert.NotEqual("OK", CassaMaster.Invia(4, ordine.ToXmlString()));
+                Assert.EndsWith("<ItemSct", File.ReadAllText(tavolo));
+            }
+            finally
+            {
+                File.Delete(tavolo);
+            }
+        }
+
+        [Fact]
+        public void ClienteCheChiudePrimaDiUnPacchettoCompletoChiuso()
+        {
+            Assert.NotNull(CassaMaster.Avviata);
+            using (System.Net.Sockets.TcpClient c = new System.Net.Sockets.TcpClient("127.0.0.1", 4444))
+            {
+                c.ReceiveTimeout = 5000;
+                c.GetStream().Write(new byte[] { 97, 0, 0 }, 0, 3);
+                c.Client.Shutdown(System.Net.Sockets.SocketShutdown.Send);
+                // il server chiude a sua volta: fine del flusso, nessuna risposta
+                Assert.Equal(0, c.GetStream().Read(new byte[16], 0, 16));
+            }
+        }
     }
 }

@@ -118,6 +118,7 @@ namespace Palmare.networking
 
             catch (Exception ex) {
                 CommonElements.LogErrori(_NomeFileLog, "StartListening:" + ex.ToString());
+                listener.Close();
             }
 
 
@@ -369,6 +370,7 @@ namespace Palmare.networking
                 handler.BeginSend(byteData, 0, byteData.Length, 0, new AsyncCallback(SendCallback), handler);
             } catch (Exception ex) {
                 CommonElements.LogErrori(_NomeFileLog, "Send(Socket handler, String data):" + ex.ToString());
+                handler.Close();
             }
 
         }
@@ -379,6 +381,7 @@ namespace Palmare.networking
                 handler.BeginSend(byteData, 0, byteData.Length, 0, new AsyncCallback(SendCallback), handler);
             } catch (Exception ex) {
                 CommonElements.LogErrori(_NomeFileLog, "Send(Socket handler, byte[] byteData):" + ex.ToString());
+                handler.Close();
             }
         }
 
@@ -397,6 +400,7 @@ namespace Palmare.networking
                 handler.Close();
             } catch (Exception ex) {
                 CommonElements.LogErrori(_NomeFileLog, "SendCallback(IAsyncResult ar):" + ex.ToString());
+                ((Socket)ar.AsyncState).Close();
             }
         }
 
