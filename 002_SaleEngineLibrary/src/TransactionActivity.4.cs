@@ -23,10 +23,10 @@ namespace SaleEngineLibrary
             if (esito > 0)
             {
                 // Receipts to bill are stored as CLI_<customer>_<sale time>.fat; the month-end
-                // invoice later collects them by this prefix. The "hh" pattern is 12-hour, so
-                // morning and evening sales at the same clock time give one name.
+                // invoice later collects them by this prefix. The hour is on 24 hours, so
+                // morning and evening sales at the same clock time give two names.
                 string fileFattura = Path.Combine(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione"),
-                    "CLI_" + cliente.Codice + "_" + _IA.Scontrino.Header.DataOraVendita.ToString("yyMMddhhmmss") + ".fat");
+                    "CLI_" + cliente.Codice + "_" + _IA.Scontrino.Header.DataOraVendita.ToString("yyMMddHHmmss") + ".fat");
                 _IA.Scontrino.ScriviFileScontrin(fileFattura);
                 // Failure to write leaves the customer without the saved receipt, so no receipt
                 // slip is printed.
@@ -135,7 +135,11 @@ namespace SaleEngineLibrary
                 {
                     List<StruttureDati.ArticoloSct> articoli = new List<StruttureDati.ArticoloSct>();
                     string errConsolidamento = string.Empty;
-                    vrcorelib.ConsolidamentoDati.Consolidatore.ConsolidaArticoliPerFatturaFinemese(scontrini.ToArray(), ref articoli, ref errConsolidamento);
+                    if (vrcorelib.ConsolidamentoDati.Consolidatore.ConsolidaArticoliPerFatturaFinemese(scontrini.ToArray(), ref articoli, ref errConsolidamento) != 0)
+                    {
+                        esito = StruttureDati.IDMsg.ERRORE_GENERICO;
+                        StruttureDati.CommonElements.LogErrori(errConsolidamento);
+                    }
 
                     // One reference line per billed receipt comes before the consolidated
                     // articles.
@@ -204,15 +208,13 @@ namespace SaleEngineLibrary
         #region Modalità SLAVE
 
         /// <summary>
-        /// The named mutex is shared across processes. A second call releases it instead of
-        /// creating a new one, which requires the calling thread to own it.
+        /// The named mutex is shared across processes. A second call reuses it: only the timer
+        /// tick that took it releases it.
         /// </summary>
         public void StartSlaveMode()
         {
             if (_mRicezioneDati == null)
                 _mRicezioneDati = new Mutex(false, "sinc_RicezioneDati");
-            else
-                _mRicezioneDati.ReleaseMutex();
 
             if (_Rete.CfgRete == StruttureDati.CommonElements.TipoRete.SLAVE)
             {
@@ -380,12 +382,18 @@ namespace SaleEngineLibrary
             string fileTavolo = StruttureDati.elementiGestioneTavoli.NomeFileSemaforo(tavolo.Sala, tavolo.Numero);
             StruttureDati.Scontrino scontrinoTavolo = new StruttureDati.Scontrino();
             string errMsg = string.Empty;
-            StruttureDati.Scontrino.LeggiFileScontrin(fileTavolo, ref scontrinoTavolo, ref errMsg);
+            if (StruttureDati.Scontrino.LeggiFileScontrin(fileTavolo, ref scontrinoTavolo, ref errMsg) != 0)
+            {
+                StruttureDati.CommonElements.LogErrori("GestisciTavolo: " + errMsg);
+                VisualizzaErrore(StruttureDati.IDMsg.ERR_LETTURA_SCONTRINO, true);
+                return;
+            }
 
             // A table that is not free and a receipt still open: if the stored table receipt
             // carries the same sale timestamp as the current one, it is the same order and is
-            // simply parked again without merging.
-            if (scontrinoTavolo.Header.DataOraVendita.CompareTo(_IA.Scontrino.Header.DataOraVendita) == 0)
+            // simply parked again without merging. So is a table opened with nothing sold, whose
+            // file holds no header and no items.
+            if (scontrinoTavolo.Header == null || scontrinoTavolo.Header.DataOraVendita.CompareTo(_IA.Scontrino.Header.DataOraVendita) == 0)
             {
                 SospendiScontrino(tavolo);
                 return;
@@ -618,7 +626,13 @@ namespace SaleEngineLibrary
 
             string errMsg = string.Empty;
             StruttureDati.Scontrino scontrinoTavolo = new StruttureDati.Scontrino();
-            StruttureDati.Scontrino.LeggiFileScontrin(fileTavolo, ref scontrinoTavolo, ref errMsg);
+            if (StruttureDati.Scontrino.LeggiFileScontrin(fileTavolo, ref scontrinoTavolo, ref errMsg) != 0)
+            {
+                StruttureDati.CommonElements.LogErrori("RichiamaScontrino: " + errMsg);
+                _TavoloAttivo.Inizializza();
+                VisualizzaErrore(StruttureDati.IDMsg.ERR_LETTURA_SCONTRINO, true);
+                return;
+            }
             _IA.Scontrino.RichiamaSct(scontrinoTavolo.ElementiScontrino.ToArray());
             StruttureDati.elementiGestioneTavoli.CreaFileTavoloAttivo(Tavolo.Sala, Tavolo.Numero);
 

@@ -206,5 +206,18 @@ namespace SaleEngineLibrary.Tests
                 cassa.Esegui(Righe(Numero("51", "TslGestTavolo"), new[] { "TslContanti" }));
             }
         }
+
+        [Fact]
+        public void TavoloApertoVuotoPoiOrdinatoEParcheggiato()
+        {
+            using (Cassa cassa = new Cassa())
+            {
+                // il cameriere apre il tavolo libero, batte il pane e lo parcheggia sullo stesso tavolo
+                string uscita = cassa.Esegui(Righe(Numero("52", "TslGestTavolo"), Numero("100", "TslMult"), Numero("52", "TslGestTavolo")));
+                Assert.Contains("[DPL CASSIERE 1] Conto sospeso", uscita);
+                cassa.Esegui(Righe(Numero("52", "TslGestTavolo"), new[] { "TslContanti" }));
+                Assert.Contains("TOTALE EURO                         2,50", cassa.Giornale);
+            }
+        }
     }
 }
