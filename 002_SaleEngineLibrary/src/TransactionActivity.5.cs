@@ -309,13 +309,17 @@ namespace SaleEngineLibrary
                             case SituazioneTavolo.occupatoInConto:
                                 //il conto si mette direttamente sul file occupato
                                 fileTxt = elementiGestioneTavoli.FileTavoloOccupato(numSala, numTavolo);
-                                Scontrino.LeggiFileScontrin(fileTxt, ref scAppo, ref currentFile);
+                                // A stored order that cannot be read is not overwritten: the catch
+                                // below returns the error to the terminal.
+                                if (Scontrino.LeggiFileScontrin(fileTxt, ref scAppo, ref currentFile) != 0)
+                                    throw new IOException(currentFile);
                                 numeroprogressivo = scAppo.ProgressivoSCTAttuale;
 
                                 break;
                             case SituazioneTavolo.occupatoPreconto:
                                 fileTxt = elementiGestioneTavoli.FileTavoloPreConto(numSala, numTavolo);
-                                Scontrino.LeggiFileScontrin(fileTxt, ref scAppo, ref currentFile);
+                                if (Scontrino.LeggiFileScontrin(fileTxt, ref scAppo, ref currentFile) != 0)
+                                    throw new IOException(currentFile);
                                 numeroprogressivo = scAppo.ProgressivoSCTAttuale;
                                 break;
                             // A free table starts a new receipt. The header takes progressive 1,

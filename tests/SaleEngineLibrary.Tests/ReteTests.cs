@@ -183,7 +183,7 @@ namespace SaleEngineLibrary.Tests
         }
 
         [Fact]
-        public void OrdineDiUnaSlaveSuUnTavoloIlCuiFileNonSiLegge()
+        public void OrdineDiUnaSlaveODiUnPalmareSuUnTavoloIlCuiFileNonSiLegge()
         {
             CassaMaster m = CassaMaster.Avviata;
             // il file del tavolo troncato (es. cassa spenta mentre lo scriveva): l'ordine è rifiutato e il file resta
@@ -195,6 +195,10 @@ namespace SaleEngineLibrary.Tests
             try
             {
                 Assert.NotEqual("OK", CassaMaster.Invia(4, ordine.ToXmlString()));
+                Assert.EndsWith("<ItemSct", File.ReadAllText(tavolo));
+                // lo stesso per la comanda di un palmare
+                m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES ('PALM01', '2026-01-01')");
+                Assert.NotEqual("OK", CassaMaster.Invia(97, Comanda("PALM01", 64, "100:1:PANE")));
                 Assert.EndsWith("<ItemSct", File.ReadAllText(tavolo));
             }
             finally
