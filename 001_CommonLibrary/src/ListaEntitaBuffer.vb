@@ -30,6 +30,8 @@ Public Class ListaEntitaBuffer
     ''' Accoda un nuovo elemento alla lista
     ''' </summary>
     Public Sub Accoda(ByVal Tipo As Byte, ByVal periferica As Byte, ByVal Stato As Byte, ByVal dati() As Byte)
-        MyBase.Add(New EntitaBuffer(Tipo, periferica, Stato, dati))
+        SyncLock Me
+            MyBase.Add(New EntitaBuffer(Tipo, periferica, Stato, dati))
+        End SyncLock
     End Sub
 End Class

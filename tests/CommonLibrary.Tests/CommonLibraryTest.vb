@@ -116,6 +116,25 @@ Public Class CommonLibraryTest
     End Sub
 
     <Fact>
+    Public Sub AccodaEDecodaSuDueThreadNonPerdonoElementi()
+        Const n As Integer = 50000
+        Dim coda As New ListaEntitaBuffer()
+        Dim letti As New List(Of Integer)
+        Dim produttore = Threading.Tasks.Task.Run(Sub()
+                                                      For i = 0 To n - 1
+                                                          coda.Accoda(1, 0, 0, BitConverter.GetBytes(i))
+                                                      Next
+                                                  End Sub)
+        Dim fine = Date.Now.AddSeconds(30)
+        While letti.Count < n AndAlso Date.Now < fine
+            Dim e = coda.Decoda()
+            If e IsNot Nothing Then letti.Add(BitConverter.ToInt32(e.Buffer.ToArray(), 0))
+        End While
+        produttore.Wait()
+        Assert.Equal(Enumerable.Range(0, n), letti)
+    End Sub
+
+    <Fact>
     Public Sub ConfAdapterScriveELeggeAdapterXml()
         Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(dir)
