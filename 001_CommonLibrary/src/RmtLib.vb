@@ -36,7 +36,7 @@ Public Class RmtLib
     Public Shared ReadOnly Property BiosVersion() As String
         Get
             VediBios()
-            Return _BiosVersion(0)
+            Return _BiosVersion
         End Get
     End Property
     Public Shared ReadOnly Property BiosDate() As String
@@ -90,19 +90,19 @@ Public Class RmtLib
     Public Shared ReadOnly Property IpGateway() As String
         Get
             VediRete()
-            Return _IpGateway(0)
+            Return _IpGateway?(0)
         End Get
     End Property
     Public Shared ReadOnly Property Mask() As String
         Get
             VediRete()
-            Return _Mask(0)
+            Return _Mask?(0)
         End Get
     End Property
     Public Shared ReadOnly Property IpAddress() As String
         Get
             VediRete()
-            Return _IpPc(0)
+            Return _IpPc?(0)
         End Get
     End Property
     Public Shared ReadOnly Property Mac() As String
@@ -118,7 +118,7 @@ Public Class RmtLib
         End Get
     End Property
     Private Shared _SnDisco, _Captiondisco, _SnVolume, _ProcessorName, _ProcessorId, _BiosDate, _NomeHost, _NomeWork As String
-    Private Shared _BiosVersion() As String
+    Private Shared _BiosVersion As String
     Private Shared _NomeUser As String
     Private Shared _NomeSop As String
     Private Shared _NomeAdapter As New List(Of String)

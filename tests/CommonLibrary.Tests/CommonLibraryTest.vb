@@ -240,6 +240,15 @@ Public Class CommonLibraryTest
     End Sub
 
     <Fact>
+    Public Sub SenzaSchedaNeBiosLettiRmtLibRestituisceNothing()
+        ' qui WMI non risponde: nessuna scheda trovata, nessun BIOS letto
+        Assert.Null(RmtLib.IpGateway)
+        Assert.Null(RmtLib.Mask)
+        Assert.Null(RmtLib.IpAddress)
+        Assert.Null(RmtLib.BiosVersion)
+    End Sub
+
+    <Fact>
     Public Sub ValidaIpAccettaSoloQuattroNumeriFinoA255()
         For Each ip In {"192.168.1.10", "0.0.0.0", "255.255.255.255"}
             Assert.True(RmtLib.ValidaIp(ip), ip)
