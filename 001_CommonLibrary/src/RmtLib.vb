@@ -483,7 +483,7 @@ Public Class TLVRiassemblatore
     Public Function GetMessate() As Byte()
         Dim length As Integer
         Dim message As Byte()
-        If Me.buffer.Count < 8 Then Return Nothing
+        If Me.buffer.Count < 7 Then Return Nothing
         Using stream As MemoryStream = New MemoryStream(Me.buffer.ToArray())
             Dim reader As BinaryReader = New BinaryReader(stream)
             Dim [type] As Byte = reader.ReadByte()

@@ -113,6 +113,8 @@ Public Class CommonLibraryTest
         Assert.Null(coda.Decoda())
         coda.Accoda(5, 8, 0, Encoding.ASCII.GetBytes("APRI"))
         Assert.Equal(CByte(8), coda.Decoda().Periferica)
+        r.Add(New EntitaBuffer(CByte(EnumTipo.Controllo), CmdControllo.ReloadMainScreen, 0, {}).ToSendTLV()) ' frame senza dati, da solo
+        Assert.Equal(CByte(CmdControllo.ReloadMainScreen), EntitaBuffer.ParseTLV(r.GetMessate()).Periferica)
     End Sub
 
     <Fact>
