@@ -342,7 +342,7 @@ Public Class RmtLib
                     Continue For
                 End If
 
-                If NuovoDhcp.ToUpper = "TRUE" Then
+                If NuovoDhcp.ToUpper <> "TRUE" Then
 
                     objMgmtMethodParams = objMO.GetMethodParameters("EnableStatic")
 
