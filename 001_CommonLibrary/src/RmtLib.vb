@@ -222,7 +222,7 @@ Public Class RmtLib
             Dim outParams As ManagementBaseObject = classInstance.InvokeMethod("rename", inParams, Nothing)
             classInstance.Dispose()
             inParams.Dispose()
-            Return True
+            Return CInt(outParams("ReturnValue")) = 0
         Catch use As ManagementException
             Return False
         End Try
@@ -237,12 +237,12 @@ Public Class RmtLib
                 prepar(0) = Password
                 prepar(1) = User
                 prepar(2) = "0"
-                objItem.InvokeMethod("PrepareDomain", prepar)
+                objItem.InvokeMethod("UnjoinDomainOrWorkgroup", prepar)
 
                 inpuParams(0) = NomeWork
                 inpuParams(1) = Password
                 inpuParams(2) = User
-                objItem.InvokeMethod("JoinWorkgroup", inpuParams)
+                If CInt(objItem.InvokeMethod("JoinDomainOrWorkgroup", inpuParams)) <> 0 Then Return False
             Next
             Return True
         Catch ex As Exception
@@ -350,6 +350,7 @@ Public Class RmtLib
                     objMgmtMethodParams("SubnetMask") = New String() {NuovaNetMask}
 
                     result = objMO.InvokeMethod("EnableStatic", objMgmtMethodParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False ' 1: riuscito, serve il riavvio
 
                     ' Set the gateway address and metric.
                     objMgmtMethodBaseParams = objMO.GetMethodParameters("SetGateways")
@@ -357,9 +358,11 @@ Public Class RmtLib
                     objMgmtMethodBaseParams("GatewayCostMetric") = New Integer() {1}
 
                     result = objMO.InvokeMethod("SetGateways", objMgmtMethodBaseParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False
                 Else
                     objMgmtMethodParams = objMO.GetMethodParameters("EnableDHCP")
                     result = objMO.InvokeMethod("EnableDHCP", objMgmtMethodParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False
                 End If
 
                 Exit For
@@ -382,6 +385,7 @@ Public Class RmtLib
             inParams("Reserved") = "0"
             For Each objOS As ManagementObject In classInstance.GetInstances()
                 outParams = objOS.InvokeMethod("Win32Shutdown", inParams, Nothing)
+                If CInt(outParams("ReturnValue")) <> 0 Then Return False
             Next
             Return True
         Catch ex As Exception
