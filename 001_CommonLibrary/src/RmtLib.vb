@@ -36,7 +36,7 @@ Public Class RmtLib
     Public Shared ReadOnly Property BiosVersion() As String
         Get
             VediBios()
-            Return _BiosVersion(0)
+            Return _BiosVersion
         End Get
     End Property
     Public Shared ReadOnly Property BiosDate() As String
@@ -90,19 +90,19 @@ Public Class RmtLib
     Public Shared ReadOnly Property IpGateway() As String
         Get
             VediRete()
-            Return _IpGateway(0)
+            Return _IpGateway?(0)
         End Get
     End Property
     Public Shared ReadOnly Property Mask() As String
         Get
             VediRete()
-            Return _Mask(0)
+            Return _Mask?(0)
         End Get
     End Property
     Public Shared ReadOnly Property IpAddress() As String
         Get
             VediRete()
-            Return _IpPc(0)
+            Return _IpPc?(0)
         End Get
     End Property
     Public Shared ReadOnly Property Mac() As String
@@ -118,7 +118,7 @@ Public Class RmtLib
         End Get
     End Property
     Private Shared _SnDisco, _Captiondisco, _SnVolume, _ProcessorName, _ProcessorId, _BiosDate, _NomeHost, _NomeWork As String
-    Private Shared _BiosVersion() As String
+    Private Shared _BiosVersion As String
     Private Shared _NomeUser As String
     Private Shared _NomeSop As String
     Private Shared _NomeAdapter As New List(Of String)
@@ -222,7 +222,7 @@ Public Class RmtLib
             Dim outParams As ManagementBaseObject = classInstance.InvokeMethod("rename", inParams, Nothing)
             classInstance.Dispose()
             inParams.Dispose()
-            Return True
+            Return CInt(outParams("ReturnValue")) = 0
         Catch use As ManagementException
             Return False
         End Try
@@ -237,12 +237,12 @@ Public Class RmtLib
                 prepar(0) = Password
                 prepar(1) = User
                 prepar(2) = "0"
-                objItem.InvokeMethod("PrepareDomain", prepar)
+                objItem.InvokeMethod("UnjoinDomainOrWorkgroup", prepar)
 
                 inpuParams(0) = NomeWork
                 inpuParams(1) = Password
                 inpuParams(2) = User
-                objItem.InvokeMethod("JoinWorkgroup", inpuParams)
+                If CInt(objItem.InvokeMethod("JoinDomainOrWorkgroup", inpuParams)) <> 0 Then Return False
             Next
             Return True
         Catch ex As Exception
@@ -342,7 +342,7 @@ Public Class RmtLib
                     Continue For
                 End If
 
-                If NuovoDhcp.ToUpper = "TRUE" Then
+                If NuovoDhcp.ToUpper <> "TRUE" Then
 
                     objMgmtMethodParams = objMO.GetMethodParameters("EnableStatic")
 
@@ -350,6 +350,7 @@ Public Class RmtLib
                     objMgmtMethodParams("SubnetMask") = New String() {NuovaNetMask}
 
                     result = objMO.InvokeMethod("EnableStatic", objMgmtMethodParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False ' 1: riuscito, serve il riavvio
 
                     ' Set the gateway address and metric.
                     objMgmtMethodBaseParams = objMO.GetMethodParameters("SetGateways")
@@ -357,9 +358,11 @@ Public Class RmtLib
                     objMgmtMethodBaseParams("GatewayCostMetric") = New Integer() {1}
 
                     result = objMO.InvokeMethod("SetGateways", objMgmtMethodBaseParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False
                 Else
                     objMgmtMethodParams = objMO.GetMethodParameters("EnableDHCP")
                     result = objMO.InvokeMethod("EnableDHCP", objMgmtMethodParams, Nothing)
+                    If CInt(result("ReturnValue")) > 1 Then Return False
                 End If
 
                 Exit For
@@ -382,6 +385,7 @@ Public Class RmtLib
             inParams("Reserved") = "0"
             For Each objOS As ManagementObject In classInstance.GetInstances()
                 outParams = objOS.InvokeMethod("Win32Shutdown", inParams, Nothing)
+                If CInt(outParams("ReturnValue")) <> 0 Then Return False
             Next
             Return True
         Catch ex As Exception
@@ -483,7 +487,7 @@ Public Class TLVRiassemblatore
     Public Function GetMessate() As Byte()
         Dim length As Integer
         Dim message As Byte()
-        If Me.buffer.Count < 8 Then Return Nothing
+        If Me.buffer.Count < 7 Then Return Nothing
         Using stream As MemoryStream = New MemoryStream(Me.buffer.ToArray())
             Dim reader As BinaryReader = New BinaryReader(stream)
             Dim [type] As Byte = reader.ReadByte()

@@ -113,6 +113,27 @@ Public Class CommonLibraryTest
         Assert.Null(coda.Decoda())
         coda.Accoda(5, 8, 0, Encoding.ASCII.GetBytes("APRI"))
         Assert.Equal(CByte(8), coda.Decoda().Periferica)
+        r.Add(New EntitaBuffer(CByte(EnumTipo.Controllo), CmdControllo.ReloadMainScreen, 0, {}).ToSendTLV()) ' frame senza dati, da solo
+        Assert.Equal(CByte(CmdControllo.ReloadMainScreen), EntitaBuffer.ParseTLV(r.GetMessate()).Periferica)
+    End Sub
+
+    <Fact>
+    Public Sub AccodaEDecodaSuDueThreadNonPerdonoElementi()
+        Const n As Integer = 50000
+        Dim coda As New ListaEntitaBuffer()
+        Dim letti As New List(Of Integer)
+        Dim produttore = Threading.Tasks.Task.Run(Sub()
+                                                      For i = 0 To n - 1
+                                                          coda.Accoda(1, 0, 0, BitConverter.GetBytes(i))
+                                                      Next
+                                                  End Sub)
+        Dim fine = Date.Now.AddSeconds(30)
+        While letti.Count < n AndAlso Date.Now < fine
+            Dim e = coda.Decoda()
+            If e IsNot Nothing Then letti.Add(BitConverter.ToInt32(e.Buffer.ToArray(), 0))
+        End While
+        produttore.Wait()
+        Assert.Equal(Enumerable.Range(0, n), letti)
     End Sub
 
     <Fact>
@@ -218,6 +239,15 @@ Public Class CommonLibraryTest
         End Try
         Assert.Equal(0, LicenzaPalmari.Carica("SN", letta, msg))
         Assert.Equal(0, letta.NumeroLicenze)
+    End Sub
+
+    <Fact>
+    Public Sub SenzaSchedaNeBiosLettiRmtLibRestituisceNothing()
+        ' qui WMI non risponde: nessuna scheda trovata, nessun BIOS letto
+        Assert.Null(RmtLib.IpGateway)
+        Assert.Null(RmtLib.Mask)
+        Assert.Null(RmtLib.IpAddress)
+        Assert.Null(RmtLib.BiosVersion)
     End Sub
 
     <Fact>
