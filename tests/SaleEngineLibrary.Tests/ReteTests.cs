@@ -197,8 +197,8 @@ namespace SaleEngineLibrary.Tests
                 Assert.NotEqual("OK", CassaMaster.Invia(4, ordine.ToXmlString()));
                 Assert.EndsWith("<ItemSct", File.ReadAllText(tavolo));
                 // lo stesso per la comanda di un palmare
-                m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES ('PALM01', '2026-01-01')");
-                Assert.NotEqual("OK", CassaMaster.Invia(97, Comanda("PALM01", 64, "100:1:PANE")));
+                m.Sql("INSERT OR REPLACE INTO Palmari (IdPalmare, DataOraRegistrazione) VALUES ('PALM03', '2026-01-01')");
+                Assert.NotEqual("OK", CassaMaster.Invia(97, Comanda("PALM03", 64, "100:1:PANE")));
                 Assert.EndsWith("<ItemSct", File.ReadAllText(tavolo));
             }
             finally
