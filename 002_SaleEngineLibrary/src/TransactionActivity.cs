@@ -297,7 +297,7 @@ namespace SaleEngineLibrary {
             // The tick count appended to the name keeps copies and repeated commands from
             // overwriting each other's files.
             string pathToWrite = Path.Combine(Palmare.FromAndroid.comanda.SendPath , (string.Concat(nomefile , "_" , DateTime.Now.Ticks.ToString())));
-            if (CPBox.ToXmlFile(cpBox[x], Path.Combine(Palmare.FromAndroid.comanda.SendPath, pathToWrite), out error_msg) == 0) {
+            if (CPBox.ToXmlFile(cpBox[x], pathToWrite, out error_msg) == 0) {
               fileScritti.Add(pathToWrite);
             } else {
               scritti = false;
