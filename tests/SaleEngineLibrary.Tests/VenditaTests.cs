@@ -209,26 +209,8 @@ namespace SaleEngineLibrary.Tests
         {
             using (Cassa cassa = Apri())
             {
-                AppDomain dominio = AppDomain.CreateDomain("cassa", null, new AppDomainSetup
-                {
-                    ApplicationBase = cassa.Cartella,
-                    ConfigurationFile = Path.Combine(cassa.Cartella, "Esempio.exe.config")
-                });
-                string uscita;
-                try
-                {
-                    dominio.SetData("tasti", Tasti("7", "TslOperatore", "1234", "TslOperatore", "100", "TslMult", "TslContanti",
-                        "TslOperatore", "9999", "TslOperatore", "TslClear", "TslOperatore", "1234", "TslOperatore", "100", "TslMult"));
-                    dominio.DoCallBack(TastiDietroIlControllo.Collega);
-                    Assert.Throws<EndOfStreamException>(() => dominio.ExecuteAssembly(Path.Combine(cassa.Cartella, "Esempio.exe")));
-                    uscita = (string)dominio.GetData("uscita");
-                }
-                finally
-                {
-                    AppDomain.Unload(dominio);
-                }
-
-                string cassiere = Cassiere(uscita);
+                string cassiere = Cassiere(DietroIlControllo(cassa, "7", "TslOperatore", "1234", "TslOperatore", "100", "TslMult", "TslContanti",
+                    "TslOperatore", "9999", "TslOperatore", "TslClear", "TslOperatore", "1234", "TslOperatore", "100", "TslMult"));
                 Assert.StartsWith("[DPL CASSIERE 1] Attivo in cassa\n[DPL CASSIERE 1] Inserire articolo\n[DPL CASSIERE 1] Turno terminato\n", cassiere);   // logout forzato
                 Assert.Contains("[DPL CASSIERE 1] Attivo in cassa:\n[DPL CASSIERE 2] MARIO", cassiere);
                 Assert.Contains("[DPL CASSIERE 1] Dato non valido", cassiere);                                // password errata al logout
@@ -247,25 +229,32 @@ namespace SaleEngineLibrary.Tests
         {
             using (Cassa cassa = Apri())
             {
-                AppDomain dominio = AppDomain.CreateDomain("cassa", null, new AppDomainSetup
-                {
-                    ApplicationBase = cassa.Cartella,
-                    ConfigurationFile = Path.Combine(cassa.Cartella, "Esempio.exe.config")
-                });
-                string uscita;
-                try
-                {
-                    dominio.SetData("tasti", Tasti("7", "TslOperatore", "1234", "TslOperatore", "TslOperatore", "9999", "TslOperatore", "TslClear", "SCAN:7"));
-                    dominio.DoCallBack(TastiDietroIlControllo.Collega);
-                    Assert.Throws<EndOfStreamException>(() => dominio.ExecuteAssembly(Path.Combine(cassa.Cartella, "Esempio.exe")));
-                    uscita = Cassiere((string)dominio.GetData("uscita"));
-                }
-                finally
-                {
-                    AppDomain.Unload(dominio);
-                }
-
+                string uscita = Cassiere(DietroIlControllo(cassa, "7", "TslOperatore", "1234", "TslOperatore", "TslOperatore", "9999", "TslOperatore", "TslClear", "SCAN:7"));
                 Assert.True(uscita.IndexOf("Dato non valido") >= 0 && uscita.IndexOf("Dato non valido") < uscita.LastIndexOf("Turno terminato"), uscita);
+            }
+        }
+
+        /// <summary>
+        /// Esegue l'esempio in un dominio con la cartella della cassa, coi tasti da dietro il controllo
+        /// della licenza, e restituisce quanto ha mostrato.
+        /// </summary>
+        static string DietroIlControllo(Cassa cassa, params string[] tasti)
+        {
+            AppDomain dominio = AppDomain.CreateDomain("cassa", null, new AppDomainSetup
+            {
+                ApplicationBase = cassa.Cartella,
+                ConfigurationFile = Path.Combine(cassa.Cartella, "Esempio.exe.config")
+            });
+            try
+            {
+                dominio.SetData("tasti", Tasti(tasti));
+                dominio.DoCallBack(TastiDietroIlControllo.Collega);
+                Assert.Throws<EndOfStreamException>(() => dominio.ExecuteAssembly(Path.Combine(cassa.Cartella, "Esempio.exe")));
+                return (string)dominio.GetData("uscita");
+            }
+            finally
+            {
+                AppDomain.Unload(dominio);
             }
         }
 
