@@ -223,7 +223,7 @@ Public Class RmtLib
             classInstance.Dispose()
             inParams.Dispose()
             Return CInt(outParams("ReturnValue")) = 0
-        Catch use As ManagementException
+        Catch ex As ManagementException
             Return False
         End Try
     End Function
@@ -308,11 +308,11 @@ Public Class RmtLib
     Public Shared Sub VediRete()
         Dim objMgmtMethodParams As ManagementBaseObject = Nothing
         Dim objMgmtMethodBaseParams As ManagementBaseObject = Nothing
-        Dim planJumbo As String = ConfAdapter.Cfg.Adapter
+        Dim adapterConfigurato As String = ConfAdapter.Cfg.Adapter
         Try
             Dim objClass As ManagementClass = New ManagementClass("Win32_NetworkAdapterConfiguration")
             For Each objMO As ManagementObject In objClass.GetInstances()
-                If objMO("Description") <> planJumbo Then
+                If objMO("Description") <> adapterConfigurato Then
                     Continue For
                 End If
                 _DescrAdapter = CStr(objMO("Description"))
@@ -332,13 +332,13 @@ Public Class RmtLib
 
         Dim objMgmtMethodParams As ManagementBaseObject = Nothing
         Dim objMgmtMethodBaseParams As ManagementBaseObject = Nothing
-        Dim planJumbo As String = ConfAdapter.Cfg.Adapter
+        Dim adapterConfigurato As String = ConfAdapter.Cfg.Adapter
         Dim result As ManagementBaseObject = Nothing
 
         Try
             Dim objClass As New ManagementClass("Win32_NetworkAdapterConfiguration")
             For Each objMO As ManagementObject In objClass.GetInstances
-                If objMO("Description") <> planJumbo Then
+                If objMO("Description") <> adapterConfigurato Then
                     Continue For
                 End If
 
