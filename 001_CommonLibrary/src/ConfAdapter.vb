@@ -45,7 +45,6 @@ Public Class ConfAdapter
             End Using
 
         Catch ex As Exception
-            Dim msg As String = ex.Message
         End Try
     End Sub
     Public Shared Sub Save()

@@ -1,5 +1,4 @@
 Imports System.Security.Cryptography
-Imports System.Text
 Imports System.IO
 
 
@@ -45,7 +44,6 @@ Public Class GestioneCriptatura
     Public Function Decrypt(ByVal inputInBytes() As Byte, ByVal key() As Byte, ByVal iv() As Byte) As Byte()
 
         Try
-            Dim utf8 As New UTF8Encoding
             Dim tripleDes As New TripleDESCryptoServiceProvider
             tripleDes.Mode = CipherMode.ECB
             If (iv IsNot Nothing) Then
@@ -64,8 +62,6 @@ Public Class GestioneCriptatura
             Dim outputInBytes(CInt(outputStream.Length - 1)) As Byte
             outputStream.Read(outputInBytes, 0, CInt(outputStream.Length))
             cryptStream.Close()
-
-            Dim u8 As New UTF8Encoding()
 
             Return outputInBytes
 

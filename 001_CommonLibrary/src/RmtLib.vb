@@ -250,10 +250,7 @@ Public Class RmtLib
         End Try
     End Function
     Public Shared Sub VediSop()
-        Dim retVal As ManagementBaseObject = Nothing
-        Dim objOperatingSystem As ManagementBaseObject = Nothing
         Dim Win32_OperatingSystem As New ManagementClass("Win32_OperatingSystem")
-        Dim usaWmi As Boolean = False
         Try
             For Each objOs As ManagementObject In Win32_OperatingSystem.GetInstances()
                 Dim caption As String = objOs("Name")
@@ -270,8 +267,6 @@ Public Class RmtLib
         End Try
     End Sub
     Public Shared Sub VediAdapter()
-        Dim objMgmtMethodParams As ManagementBaseObject = Nothing
-        Dim objMgmtMethodBaseParams As ManagementBaseObject = Nothing
         Try
             _NomeAdapter.Clear()
             Dim Ricerca = New ManagementClass("Win32_NetworkAdapter")
@@ -306,8 +301,6 @@ Public Class RmtLib
         End Try
     End Sub
     Public Shared Sub VediRete()
-        Dim objMgmtMethodParams As ManagementBaseObject = Nothing
-        Dim objMgmtMethodBaseParams As ManagementBaseObject = Nothing
         Dim adapterConfigurato As String = ConfAdapter.Cfg.Adapter
         Try
             Dim objClass As ManagementClass = New ManagementClass("Win32_NetworkAdapterConfiguration")
