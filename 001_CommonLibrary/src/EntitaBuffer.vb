@@ -26,14 +26,13 @@ Public Class EntitaBuffer
         Using ms As New MemoryStream()
             Dim writer As New BinaryWriter(ms)
 
-            Dim bTipo As Byte = CByte(Me.Tipo)
             Dim lungTot As Integer = Me.Buffer.Count + 2
             ' scrivo Tipo
-            writer.Write(bTipo)
+            writer.Write(Me.Tipo)
             ' scrivo lunghezza pari al numero di byte in buffer + 2
             writer.Write(lungTot)
             writer.Write(Me.Periferica)
-            writer.Write(CByte(Me.Stato))
+            writer.Write(Me.Stato)
             ' scrivo il valore 
             writer.Write(Me.Buffer.ToArray())
             writer.Flush()
@@ -46,9 +45,8 @@ Public Class EntitaBuffer
         Dim entita As EntitaBuffer = New EntitaBuffer()
         Using ms As New MemoryStream(dati)
             Dim reader As New BinaryReader(ms)
-            Dim tipo As Byte = reader.ReadByte()
+            entita.Tipo = reader.ReadByte()
             Dim lun As Integer = reader.ReadInt32()
-            entita.Tipo = tipo
             entita.Periferica = reader.ReadByte()
             entita.Stato = reader.ReadByte()
             Dim i As Integer

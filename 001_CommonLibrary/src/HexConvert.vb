@@ -19,8 +19,8 @@ Public Class HexConvert
             c1 = Value.Chars(i)
             c2 = Value.Chars(i + 1)
 
-            Dim d As Byte = CByte(Byte.Parse(c1, Globalization.NumberStyles.HexNumber) << 4)
-            d = CByte(d Or CByte(Byte.Parse(c2, Globalization.NumberStyles.HexNumber)))
+            Dim d As Byte = Byte.Parse(c1, Globalization.NumberStyles.HexNumber) << 4
+            d = d Or Byte.Parse(c2, Globalization.NumberStyles.HexNumber)
             bReturn.Add(d)
         Next
 
