@@ -14,8 +14,8 @@ Public Class LicenzaPalmari
         Get
             Return _NumeroLicenze
         End Get
-        Set(ByVal h As Integer)
-            _NumeroLicenze = h
+        Set(ByVal value As Integer)
+            _NumeroLicenze = value
         End Set
     End Property
 
