@@ -48,7 +48,7 @@ namespace VRCaricaArchivi
             this.buttonStart.Text = "Start";
             this.buttonStart.TextAlign = System.Drawing.ContentAlignment.BottomCenter;
             this.buttonStart.UseVisualStyleBackColor = true;
-            this.buttonStart.Click += new System.EventHandler(this.button1_Click);
+            this.buttonStart.Click += new System.EventHandler(this.buttonStart_Click);
             // 
             // buttonScegliFile
             // 

@@ -442,7 +442,7 @@ namespace VRCaricaArchivi
             }
         }
 
-        private void button1_Click(object sender, EventArgs e)
+        private void buttonStart_Click(object sender, EventArgs e)
         {
             // The thread is not marked as background, so closing the form does not end the process
             // until the import finishes.
