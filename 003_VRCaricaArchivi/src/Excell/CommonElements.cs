@@ -64,15 +64,14 @@ namespace VRCaricaArchivi.Excell
         /// <returns></returns>
         public static Decimal ConvertToDecimal(String val)
         {
-            Decimal ret = new Decimal(0);
+            Decimal ret = 0m;
             try
             {
                 if (isNumeric(val))
                 {
-                    // This is 0.01 (value 1, scale 2); formatting it gives "0" plus the culture's
+                    // Formatting 0.01 gives "0" plus the culture's
                     // decimal separator plus "01", so index 1 is that separator.
-                    Decimal d1 = new Decimal(1, 0, 0, false, 2);
-                    Char DecSep = d1.ToString("0.00").ToCharArray()[1];
+                    Char DecSep = 0.01m.ToString("0.00").ToCharArray()[1];
                     // With both ',' and '.' the last one is the decimal separator and the other
                     // one, the thousands separator, is dropped: "1.234,50" and "1,234.50" give
                     // 1234.50. Then both ',' and '.' become the local separator, so "1,50" and
