@@ -124,7 +124,6 @@ namespace VRCaricaArchivi.Excell
 
 
                             Boolean Ok = true;
-                            String sErr = String.Empty;
 
                             // A row is rejected unless the price, department code and product code
                             // are numeric and the description is not empty; the EAN is never

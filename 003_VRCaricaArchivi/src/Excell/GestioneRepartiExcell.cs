@@ -89,7 +89,6 @@ namespace VRCaricaArchivi.Excell
                                 Col3 = row[(int)CampiFileXml.Aliquota_iva].ToString();
 
                             Boolean Ok = true;
-                            String sErr = String.Empty;
 
                             // A row is kept only if the code and VAT rate are numeric and the
                             // description is not empty.
