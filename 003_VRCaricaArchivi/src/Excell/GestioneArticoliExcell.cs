@@ -198,17 +198,17 @@ namespace VRCaricaArchivi.Excell
             int ritorno = 0;
 
             // Anything outside 0 to 8, including non-numeric text, becomes 0 (Generico).
-            switch (numero)
+            switch ((TipologieArticoli)numero)
             { //forzo 0
-                case 0:
-                case 1:
-                case 2:
-                case 3:
-                case 4:
-                case 5:
-                case 6:
-                case 7:
-                case 8:
+                case TipologieArticoli.Generico:
+                case TipologieArticoli.Cod6Prez5:
+                case TipologieArticoli.Cod6Qta5:
+                case TipologieArticoli.Cod6Prez6:
+                case TipologieArticoli.Cod6Qta6:
+                case TipologieArticoli.Cod7Prez5:
+                case TipologieArticoli.Cod7Qta5:
+                case TipologieArticoli.Gratta_e_Vinci:
+                case TipologieArticoli.Coperto:
                     ritorno = numero;
                     break;
                 default:
