@@ -23,7 +23,7 @@ namespace VisualRetail.DriverPeriferiche.TOUCH
 
         public enum NumeroTasto
         {
-            /// <summary>Pannello del conto (8), come in TransactionActivity.4.cs e .5.cs.</summary>
+            /// <summary>Pannello del conto (8), come in TransactionActivity.FatturazioneSlaveTavoli.cs e .DivisioneContoPalmari.cs.</summary>
             CHIUDI = 8
         }
 

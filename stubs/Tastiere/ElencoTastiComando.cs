@@ -3,7 +3,7 @@
 namespace VisualRetail.DriverPeriferiche.Tastiere
 {
     /// <summary>
-    /// Codici dei tasti. I nomi principali sono quelli del dispatcher dei tasti (TransactionActivity.8);
+    /// Codici dei tasti. I nomi principali sono quelli del dispatcher dei tasti (TransactionActivity.TastieraScanner);
     /// in fondo gli altri nomi con cui gli altri file chiamano gli stessi tasti.
     /// </summary>
     public enum ElencoTastiComando

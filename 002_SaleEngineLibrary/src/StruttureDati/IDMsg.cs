@@ -22,7 +22,7 @@ namespace StruttureDati
         NO_ERROR = OK,
         TuttoOK = OK,
         OperazioneEseguitaCorrettamente = OK,
-        /// <summary>Esito delle visualizzazioni riuscite (TransactionActivity.14).</summary>
+        /// <summary>Esito delle visualizzazioni riuscite (TransactionActivity.VisualizzazioneDPL).</summary>
         ExNumero = OK,
 
         #endregion
