@@ -281,7 +281,7 @@ namespace SaleEngineLibrary
                 {
                     // Only one split may be added; otherwise message 99998 is shown.
                     if (!_IA.Scontrino.CanAddContoAllaRomana)
-                        VisualizzaErrore((IDMsg)99998, true);
+                        VisualizzaErrore(IDMsg.OPERAZIONE_NON_CONSENTITA, true);
                     else
                     {
                         ContoAllaRomana eRomana = new ContoAllaRomana();
@@ -304,7 +304,7 @@ namespace SaleEngineLibrary
             catch (Exception e)
             {
                 CommonElements.LogErrori(e.ToString());
-                VisualizzaErrore((IDMsg)99999, true);
+                VisualizzaErrore(IDMsg.ERRORE_GENERICO, true);
             }
         }
         private FPU.TipoPagamento paytype(TipologiaPagamento tipo)

@@ -28,22 +28,22 @@ namespace SaleEngineLibrary
             Dictionary<string, object[]> dictionary2 = new Dictionary<string, object[]>();
             // The pending quantity and price are reset before use, because _PrezzoImpostato is
             // reused here as the card payment amount.
-            this._qtaImpostata = new decimal(0U);
-            this._PrezzoImpostato = new decimal(0U);
+            this._qtaImpostata = 0m;
+            this._PrezzoImpostato = 0m;
             if (text == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             // The same card code can be used only once per receipt. A second swipe of a card
             // already present as a CartaPrepagataSct item is refused before the database is read.
-            if (idmsg == (IDMsg)0U && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == text).Count<ItemSct>() > 0)
+            if (idmsg == IDMsg.Ok && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == text).Count<ItemSct>() > 0)
             {
-                idmsg = (IDMsg)10102U;
+                idmsg = IDMsg.CartaPrepagataGiaUtilizzata;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 this._db.LeggiCartaPrepagata(text, ref cartePrepagate, ref idmsg);
-                if (idmsg == (IDMsg)0U)
+                if (idmsg == IDMsg.Ok)
                 {
                     List<string> list = (from s in cartePrepagate.LinkCartePrepagate_Articoli
                                          select s.CodiceArticolo).ToList<string>();
@@ -53,15 +53,15 @@ namespace SaleEngineLibrary
                         // residues, not on the card balance. A card whose residues add up to zero
                         // or less is refused even if its overall balance is positive.
                         if ((from s in cartePrepagate.LinkCartePrepagate_Articoli
-                             select (decimal)(double)s.Residuo).Sum() <= new decimal(0U))
+                             select (decimal)s.Residuo).Sum() <= 0m)
                         {
-                            idmsg = (IDMsg)10103U;
+                            idmsg = IDMsg.CartaPrepagataSenzaCredito;
                         }
                         else if (this._IA.Scontrino.Articoli != null)
                         {
                             dictionary = this.CPLinkQtaArt(list, cartePrepagate);
                             dictionary2 = this.CPLinkValArt(list, cartePrepagate);
-                            this._PrezzoImpostato = new decimal(0U);
+                            this._PrezzoImpostato = 0m;
                             // The payment amount is the sum of the first element of every entry
                             // from both the quantity-based and the value-based article maps. If no
                             // receipt articles exist, the amount stays zero and is rejected below.
@@ -71,9 +71,9 @@ namespace SaleEngineLibrary
                                                       select (decimal)l[0]).Sum();
                         }
                     }
-                    else if (cartePrepagate.Saldo <= new decimal(0U))
+                    else if (cartePrepagate.Saldo <= 0m)
                     {
-                        idmsg = (IDMsg)10103U;
+                        idmsg = IDMsg.CartaPrepagataSenzaCredito;
                     }
                     else
                     {
@@ -82,11 +82,11 @@ namespace SaleEngineLibrary
                         // 30.00 due, it pays 20.00.
                         this._PrezzoImpostato = ((cartePrepagate.Saldo >= this._IA.Scontrino.RimanenzaDaPagare) ? this._IA.Scontrino.RimanenzaDaPagare : cartePrepagate.Saldo);
                     }
-                    if (idmsg == (IDMsg)0U)
+                    if (idmsg == IDMsg.Ok)
                     {
-                        if (this._PrezzoImpostato == new decimal(0U))
+                        if (this._PrezzoImpostato == 0m)
                         {
-                            idmsg = (IDMsg)205U;
+                            idmsg = IDMsg.NessunImportoDaPagareConCarta;
                         }
                         else
                         {
@@ -96,7 +96,7 @@ namespace SaleEngineLibrary
                                 CodicePagamento = "PREPAY",
                                 DescrizionePagamento = "CARTA PREPAGATA",
                                 AmmontarePagamento = this._PrezzoImpostato,
-                                TipoPagamento = (TipologiaPagamento)9
+                                TipoPagamento = TipologiaPagamento.PrePay
                             };
                             // The payment goes to the fiscal layer first. The card item is added
                             // afterwards only if that call succeeded; a failure surfaces through
@@ -111,7 +111,7 @@ namespace SaleEngineLibrary
                                 TipologiaCarta = ((list.Count == 0) ? 0 : 1),
                                 DataOraVendita = DateTime.Now,
                                 ProgressivoNelloScontrino = this._IA.Scontrino.ProgressivoSCTAttuale + 1,
-                                Validita = (FlagValidita)86
+                                Validita = FlagValidita.Valido
                             };
                             // Each linked article is stored as "code|1|value0|value1" for
                             // quantity-based links, and as "code|0|…" for value-based links at
@@ -134,7 +134,7 @@ namespace SaleEngineLibrary
                             })).ToList<string>());
                             // The item is added only if an equal item is not already on the
                             // receipt.
-                            if (idmsg == (IDMsg)0U && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
+                            if (idmsg == IDMsg.Ok && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
                             {
                                 this._IA.Scontrino.AddItemSct(cartaPrepagataSct);
                             }
@@ -143,7 +143,7 @@ namespace SaleEngineLibrary
                             // operation can change it. The receipt is printed only when it has
                             // reached the state checked here.
                             StatiScontrino statOld = this._IA.Scontrino.StatoScontrinoFiscale;
-                            if (statOld == (StatiScontrino)6)
+                            if (statOld == StatiScontrino.StampaPossibile)
                             {
                                 this.StampaScontrinoFiscale();
                             }
@@ -151,7 +151,7 @@ namespace SaleEngineLibrary
                     }
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -162,42 +162,42 @@ namespace SaleEngineLibrary
             this.Clear(ElencoTastiComando.CommandX);
             // Drawer and credit sequences may start only in the three receipt states listed. Any
             // other state is refused before the sequence is changed.
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
             // The touch screen is sent a false flag before the sequence switches. The same call
             // appears in all three cash sequence starters.
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.CashOUT;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6004U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Uscita_Cassa) }, true, false);
         }
 
         private void IniziaVersamento()
         {
             this.Clear(ElencoTastiComando.CommandX);
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.CashIN;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6005U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Entrata_Cassa) }, true, false);
         }
 
         private void IniziaRecuperoCrediti()
         {
             this.Clear(ElencoTastiComando.CommandX);
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.Recupero_crediti;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6006U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Recupero_credito) }, true, false);
         }
 
         private void AttivaCorrezione()
@@ -210,23 +210,23 @@ namespace SaleEngineLibrary
         {
             this.Clear(ElencoTastiComando.CommandX);
             this._sequenzaAttiva = Sequenze.Reso;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)27U) + ":" }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Reso) + ":" }, true, false);
         }
 
         private void Moltiplica(bool Visualizza)
         {
             string text = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // An empty or non-positive quantity is rejected. int.Parse throws on non-numeric
                 // text or text too long for an int, and that exception is not caught here.
                 if (text == string.Empty || int.Parse(text) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
                 return;
@@ -242,14 +242,14 @@ namespace SaleEngineLibrary
         {
             string text = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 if (text == string.Empty || int.Parse(text) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // The price is keyed in cents, so "1250" becomes 12.50.
                 this._PrezzoImpostato = Convert.ToDecimal(text) / 100m;
@@ -259,9 +259,9 @@ namespace SaleEngineLibrary
                     return;
                 }
             }
-            else if (AccettaValoreZero && idmsg == (IDMsg)6U)
+            else if (AccettaValoreZero && idmsg == IDMsg.Formato_dati_errato)
             {
-                idmsg = (IDMsg)0U;
+                idmsg = IDMsg.Ok;
             }
             else
             {
@@ -278,14 +278,14 @@ namespace SaleEngineLibrary
         {
             string text = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 if (text == string.Empty || int.Parse(text) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 this._PercScontoImpostata = Convert.ToDecimal(text) / 100m;
                 // Input is keyed in hundredths. "1500" becomes 15.00%, and "15" becomes 0.15,
@@ -311,19 +311,19 @@ namespace SaleEngineLibrary
         {
             string text = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 if (text == string.Empty || int.Parse(text) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 this._ModificatoreImpostato = Convert.ToDecimal(text) / 100m;
                 // An amount modifier keyed in cents is multiplied by the pending quantity: "150"
                 // with quantity 2 gives 3.00.
-                if (this._qtaImpostata != new decimal(0U))
+                if (this._qtaImpostata != 0m)
                 {
                     this._ModificatoreImpostato *= this._qtaImpostata;
                     return;
@@ -342,7 +342,7 @@ namespace SaleEngineLibrary
             Modificatori modificatori = new Modificatori();
             if (text == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
@@ -350,17 +350,17 @@ namespace SaleEngineLibrary
                 // This is rejected only when neither a default value nor an operator value exists.
                 // The check at line 332 also catches a value that is still zero after the later
                 // scaling.
-                if (modificatori.ValorePredefinito == new decimal(0U) && this._ModificatoreImpostato == new decimal(0U))
+                if (modificatori.ValorePredefinito == 0m && this._ModificatoreImpostato == 0m)
                 {
-                    idmsg = (IDMsg)203U;
+                    idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
                 }
                 // A non-zero default on the modifier record always replaces any value the operator
                 // keyed before. The multiplier quantity then scales it, so a default of 2.00 with
                 // quantity 3 gives 6.00.
-                if (modificatori.ValorePredefinito != new decimal(0U))
+                if (modificatori.ValorePredefinito != 0m)
                 {
                     this._ModificatoreImpostato = modificatori.ValorePredefinito;
-                    if (this._qtaImpostata != new decimal(0U))
+                    if (this._qtaImpostata != 0m)
                     {
                         this._ModificatoreImpostato *= this._qtaImpostata;
                     }
@@ -369,12 +369,12 @@ namespace SaleEngineLibrary
                 {
                     this._ModificatoreImpostato *= 100m;
                 }
-                if (this._ModificatoreImpostato == new decimal(0U))
+                if (this._ModificatoreImpostato == 0m)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // While the correction sequence is active, the same modifier is sent as a
                 // correction instead of a positive operation.
@@ -384,7 +384,7 @@ namespace SaleEngineLibrary
                     tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
                 }
                 ItemSct itemSct = new ItemSct();
-                decimal num = new decimal(0);
+                decimal num = 0m;
                 TipologiaSconto tipologia = (TipologiaSconto)modificatori.Tipologia;
                 switch (tipologia)
                 {
@@ -398,7 +398,7 @@ namespace SaleEngineLibrary
                     case (TipologiaSconto)4:
                         if (this._IA.Scontrino.Articoli == null || this._IA.Scontrino.Articoli.Length == 0)
                         {
-                            idmsg = (IDMsg)37U;
+                            idmsg = IDMsg.NessunArticoloNelloScontrino;
                         }
                         else
                         {
@@ -407,11 +407,11 @@ namespace SaleEngineLibrary
                             ArticoloSct articoloSct = this._IA.Scontrino.Articoli.Last<ArticoloSct>();
                             if (CommonElements.EsenzioneIVA(articoloSct.AliquotaIva))
                             {
-                                idmsg = (IDMsg)908U;
+                                idmsg = IDMsg.ArticoloEsenteIva;
                             }
-                            else if (articoloSct.PrezzoFinale == new decimal(0U))
+                            else if (articoloSct.PrezzoFinale == 0m)
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else if (modificatori.Tipologia == 2)
                             {
@@ -421,7 +421,7 @@ namespace SaleEngineLibrary
                             }
                             else if (this._ModificatoreImpostato > articoloSct.PrezzoFinale && modificatori.Segno == "-")
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else
                             {
@@ -436,7 +436,7 @@ namespace SaleEngineLibrary
                             // no upper limit.
                             if (this._ModificatoreImpostato > this._IA.Scontrino.SubTotaleFiscale)
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else
                             {
@@ -449,7 +449,7 @@ namespace SaleEngineLibrary
                         }
                         break;
                 }
-                if (idmsg == (IDMsg)0U)
+                if (idmsg == IDMsg.Ok)
                 {
                     // The sign decides whether a ScontoSct or a MaggiorazioneSct is built, so a
                     // discount is stored as a positive amount with its own item type.
@@ -481,7 +481,7 @@ namespace SaleEngineLibrary
                     this.VisualizzaOutput();
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -494,17 +494,17 @@ namespace SaleEngineLibrary
             // Only fixed-amount and percentage types are accepted for manual subtotal modifiers.
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
-                idmsg = (IDMsg)99997U;
+                idmsg = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
             }
-            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= 0m)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else if (text == string.Empty)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 ScontoSct scontoSct = new ScontoSct
                 {
@@ -513,7 +513,7 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoSconto = tipo
                 };
-                decimal num = new decimal(0);
+                decimal num = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
                 TipologiaSconto tipologiaSconto = tipo;
                 if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
@@ -525,7 +525,7 @@ namespace SaleEngineLibrary
                         {
                             num *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto) + ": " + num.ToString() + "%");
                         // The typed digits are divided by 100 and, if the result is below 1,
                         // multiplied by 100 again, so the operator can key either "15" or "1500"
                         // for 15%. The result is then truncated against the subtotal: 15% of 20.07
@@ -536,7 +536,7 @@ namespace SaleEngineLibrary
                 else
                 {
                     num = Convert.ToDecimal(text) / 100m;
-                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U));
+                    stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto));
                 }
                 scontoSct.DescrizioneSconto = stringBuilder.ToString();
                 scontoSct.TotaleSconto = num;
@@ -548,7 +548,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, scontoSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -560,17 +560,17 @@ namespace SaleEngineLibrary
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out s);
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
-                idmsg = (IDMsg)99997U;
+                idmsg = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
             }
-            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= 0m)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else if (s == string.Empty)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 MaggiorazioneSct maggiorazioneSct = new MaggiorazioneSct
                 {
@@ -579,7 +579,7 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoMaggiorazione = tipo
                 };
-                decimal num = new decimal(0);
+                decimal num = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
                 TipologiaSconto tipologiaSconto = tipo;
                 if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
@@ -591,7 +591,7 @@ namespace SaleEngineLibrary
                         {
                             num *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione) + ": " + num.ToString() + "%");
                         // This uses the same two-step scaling and truncation as the manual
                         // subtotal discount. The label text is built before num is overwritten, so
                         // the printed percentage is the rate and not the amount.
@@ -601,7 +601,7 @@ namespace SaleEngineLibrary
                 else
                 {
                     num = Convert.ToDecimal(s) / 100m;
-                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U));
+                    stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione));
                 }
                 maggiorazioneSct.DescrizioneMaggiorazione = stringBuilder.ToString();
                 maggiorazioneSct.TotaleMaggiorazione = num;
@@ -613,7 +613,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, maggiorazioneSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -626,19 +626,19 @@ namespace SaleEngineLibrary
             CausaliCassetto causaliCassetto = new CausaliCassetto();
             // A drawer movement needs an amount keyed first through the price entry and a reason
             // code typed now. The code must be numeric, or Convert.ToInt32 throws.
-            if (this._PrezzoImpostato == new decimal(0U))
+            if (this._PrezzoImpostato == 0m)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
             else if (text == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
                 this._db.LeggiCausaleMovimento(Convert.ToInt32(text), ref causaliCassetto, ref idmsg);
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // With cents disabled, a value below 1 is read as having been keyed in whole units
                 // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when a remaining
@@ -656,12 +656,12 @@ namespace SaleEngineLibrary
                 }
                 // The quantity multiplier is applied after the cents scaling, so 0.05 with
                 // quantity 4 gives 20.00 when cents are off.
-                if (this._qtaImpostata != new decimal(0U))
+                if (this._qtaImpostata != 0m)
                 {
                     this._PrezzoImpostato *= this._qtaImpostata;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
                 MovimentoCassettoSct movimentoCassettoSct = new MovimentoCassettoSct
@@ -677,7 +677,7 @@ namespace SaleEngineLibrary
                 this.VisualizzaOutput();
                 // A receipt is printed only for cash-in and cash-out; other operation kinds print
                 // nothing here. A movement refused by the fiscal call prints nothing.
-                if (idmsg == (IDMsg)0U)
+                if (idmsg == IDMsg.Ok)
                     switch (tipoOperazioneFiscale)
                     {
                         case ItemActivity.TipoOperazioneFiscale.CashIN:
@@ -688,7 +688,7 @@ namespace SaleEngineLibrary
                             break;
                     }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -696,13 +696,13 @@ namespace SaleEngineLibrary
 
         private void AttivaOperatoreDaBarCode(string CodiceOperatore)
         {
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99998U, true);
+                this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                 return;
             }
             Operatori r = this._operatore;
-            IDMsg idmsg = (IDMsg)0U;
+            IDMsg idmsg = IDMsg.Ok;
             Operatori operatori;
             TransactionActivity.Sequenze sequenzaAttiva = this._sequenzaAttiva;
             // Barcode sign-in and sign-out are allowed only when no sequence is active. With no
@@ -741,7 +741,7 @@ namespace SaleEngineLibrary
                     };
                     this.VisualizzaMsg(new string[]
                     {
-                        this._messaggi.Messaggio((IDMsg)305U) + ":",
+                        this._messaggi.Messaggio(IDMsg.Attivoin) + ":",
                         this._operatore.Descrizione
                     }, true, false);
                     return;
@@ -749,7 +749,7 @@ namespace SaleEngineLibrary
                 operatori = new Operatori();
                 if (this._db.LeggiOperatore(CodiceOperatore, ref operatori, ref idmsg) == InterfacciaDB.RisultatiDB.OK)
                 {
-                    if (idmsg != (IDMsg)0U)
+                    if (idmsg != IDMsg.Ok)
                     {
                         this.VisualizzaErrore(idmsg, true);
                         return;
@@ -761,12 +761,12 @@ namespace SaleEngineLibrary
                         this._operatore.AttivoInTransazione = false;
                         this.VisualizzaMsg(new string[]
                         {
-                    this._messaggi.Messaggio((IDMsg)308U)}, true, false);
+                    this._messaggi.Messaggio(IDMsg.TerminatoDa)}, true, false);
                         return;
                     }
                     else
                     {
-                        this.VisualizzaErrore((IDMsg)99998U, true);
+                        this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                         return;
                     }
                 }
@@ -774,7 +774,7 @@ namespace SaleEngineLibrary
             }
             else
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
             }
         }
 
@@ -850,7 +850,7 @@ namespace SaleEngineLibrary
                 }
                 if (num == 0)
                 {
-                    decimal creditoResiduo = new decimal(0);
+                    decimal creditoResiduo = 0m;
                     // A failure reading the remaining credit fails the whole payments report. Any
                     // non-zero result from the earlier steps is also reported as 99999.
                     if (this._db.LeggiCredito(ref creditoResiduo, ref msgErr) != InterfacciaDB.RisultatiDB.OK)

@@ -158,9 +158,9 @@ namespace SaleEngineLibrary
                         this._sf.Output.driverDplCassiere.SendToDisplay(1, str.PadRight(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
                         this._sf.Output.driverDplCassiere.SendToDisplay(2, str2.PadLeft(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
                     }
-                    // 0x23 is 35 columns, the same width as the amount lines in
+                    // 35 columns is the same width as the amount lines in
                     // VisualizzaTastiSuDisplay.
-                    byte[] info = System.Text.Encoding.UTF8.GetBytes(str.PadRight(0x23) + "\r\n" + str2.PadLeft(0x23));
+                    byte[] info = System.Text.Encoding.UTF8.GetBytes(str.PadRight(35) + "\r\n" + str2.PadLeft(35));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 4, info);
                     info = Encoding.UTF8.GetBytes(CommonElements.Centratura("-".PadRight(10, '-'), 40));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 3, info);

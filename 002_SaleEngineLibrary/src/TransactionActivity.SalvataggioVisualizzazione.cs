@@ -100,7 +100,7 @@ namespace SaleEngineLibrary
         /// </summary>
         public void BeginCashOUT()
         {
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 0x02, BitConverter.GetBytes(true));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 2, BitConverter.GetBytes(true));
 
             HeaderSct hsct = new HeaderSct();
             // A slave register takes its register number from the first slave entry; any other
@@ -125,7 +125,7 @@ namespace SaleEngineLibrary
         /// </summary>
         public void BeginCashIN()
         {
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 0x02, BitConverter.GetBytes(true));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 2, BitConverter.GetBytes(true));
 
             HeaderSct hsct = new HeaderSct();
             hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.Slave) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
@@ -149,7 +149,7 @@ namespace SaleEngineLibrary
         /// </summary>
         public void BeginRecuperoCrediti()
         {
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 0x02, BitConverter.GetBytes(true));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 2, BitConverter.GetBytes(true));
 
             HeaderSct hsct = new HeaderSct();
             hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.Slave) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
@@ -541,7 +541,7 @@ namespace SaleEngineLibrary
 
                 if (!_IA.Scontrino.ElementiScontrino[i].Visualizzato)
                 {
-                    IDMsg retval = 0;
+                    IDMsg retval = IDMsg.Messaggio_OK;
                     bool first = true;
                     do
                     {
@@ -609,7 +609,7 @@ namespace SaleEngineLibrary
             // once per request.
             if (_StampaRigaFineInsieme)
             {
-                VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x03, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
+                VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 3, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
                 _StampaRigaFineInsieme = false;
             }
         }
@@ -621,7 +621,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaTastiSequenza(VisualRetail.DriverPeriferiche.Tastiere.ElencoTastiComando[] tasti)
         {
-            IDMsg retVal = 0;
+            IDMsg retVal = IDMsg.Messaggio_OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -695,7 +695,7 @@ namespace SaleEngineLibrary
                     // in this file.
                     riga2 = sb.ToString().PadLeft(35);
 
-                    VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x04,
+                    VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 4,
                         Encoding.UTF8.GetBytes(riga1 + "\r\n" + riga2));
                 }
 
@@ -709,7 +709,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaImpostazionePrezzo()
         {
-            IDMsg retVal = 0;
+            IDMsg retVal = IDMsg.Messaggio_OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -729,7 +729,7 @@ namespace SaleEngineLibrary
                 _sf.Output.driverDplCassiere.SendToDisplay(2, riga2.PadLeft(_sf.Output.driverDplCassiere.ColonneDisplay), false);
             }
 
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x04,
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 4,
                         Encoding.UTF8.GetBytes(riga1.PadRight(35) + "\r\n" + riga2.PadLeft(35)));
             return retVal;
         }
@@ -740,7 +740,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaImpostazioneScontoPerc()
         {
-            IDMsg retVal = 0;
+            IDMsg retVal = IDMsg.Messaggio_OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -757,14 +757,14 @@ namespace SaleEngineLibrary
                 _sf.Output.driverDplCassiere.SendToDisplay(2, riga2.PadLeft(_sf.Output.driverDplCassiere.ColonneDisplay), false);
             }
 
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x04,
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 4,
                 Encoding.UTF8.GetBytes(riga1.PadRight(35) + "\r\n" + riga2.PadLeft(35)));
             return retVal;
         }
 
         private IDMsg VisualizzaMoltiplicazione()
         {
-            IDMsg retVal = 0;
+            IDMsg retVal = IDMsg.Messaggio_OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -784,7 +784,7 @@ namespace SaleEngineLibrary
                 _sf.Output.driverDplCassiere.SendToDisplay(2, riga2.PadLeft(_sf.Output.driverDplCassiere.ColonneDisplay), false);
             }
 
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x04,
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 4,
                       Encoding.UTF8.GetBytes(riga1.PadRight(35) + "\r\n" + riga2.PadLeft(35)));
             return retVal;
         }
@@ -795,7 +795,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaCorrezione()
         {
-            IDMsg retVal = 0;
+            IDMsg retVal = IDMsg.Messaggio_OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -813,7 +813,7 @@ namespace SaleEngineLibrary
                 _sf.Output.driverDplCassiere.SendToDisplay(2, riga2.PadLeft(_sf.Output.driverDplCassiere.ColonneDisplay), false);
             }
 
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 0x04,
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendSempreAperto, 4,
                       Encoding.UTF8.GetBytes(riga1.PadRight(35) + "\r\n" + riga2.PadLeft(35)));
             return retVal;
         }

@@ -718,11 +718,11 @@ namespace SaleEngineLibrary
                 {
                     string codice = dati.Replace("\r\n", string.Empty);
                     bool richiamaUtilizzoScannerVendita = true;
-                    // Only codes of 11 or 16 characters (0x10) are checked as Italian fiscal
+                    // Only codes of 11 or 16 characters are checked as Italian fiscal
                     // identifiers. Any other length, or a code of either length that DeterminaTipo
                     // does not classify as a person or a company, falls through to the normal
                     // barcode sale path.
-                    if ((codice.Length == 11) || (codice.Length == 0x10))
+                    if ((codice.Length == 11) || (codice.Length == 16))
                     {
                         switch (VerificaDatiFiscali.DeterminaTipo(codice, "IT"))
                         {

@@ -641,7 +641,7 @@ namespace SaleEngineLibrary
                     if (soloart.CodiceProdotto == lnk.codArt)
                     {
                         if (!valForLinks.ContainsKey(soloart.CodiceProdotto))
-                            valForLinks.Add(lnk.codArt, new object[] { new decimal(0), new decimal(0) });
+                            valForLinks.Add(lnk.codArt, new object[] { 0m, 0m });
 
                         // A line whose quantity is all still covered counts at its own price.
                         if (QRestanti >= soloart.QuantitaVenduta)
@@ -705,7 +705,7 @@ namespace SaleEngineLibrary
             foreach (var lnk in lnks)
             {
                 if (!valForLinks.ContainsKey(lnk.codArt))
-                    valForLinks.Add(lnk.codArt, new object[] { new decimal(0), new decimal(0) });
+                    valForLinks.Add(lnk.codArt, new object[] { 0m, 0m });
 
                 valForLinks[lnk.codArt][0] = (decimal)valForLinks[lnk.codArt][0] + lnk.SumQ;
                 valForLinks[lnk.codArt][1] = (decimal)valForLinks[lnk.codArt][1] + lnk.vendprec;

@@ -122,7 +122,7 @@ namespace SaleEngineLibrary
                                 // becomes " -3 x ", which still fits the 6-character prefix up to
                                 // -99. A quantity of exactly 1 falls into the blank prefix below,
                                 // so no sign is shown for it.
-                                riga.Append((new decimal(-1) * reso.QuantitaVenduta).ToString().PadLeft(3, ' ') + " x ");
+                                riga.Append((-1m * reso.QuantitaVenduta).ToString().PadLeft(3, ' ') + " x ");
                             }
                             else
                             {
@@ -137,7 +137,7 @@ namespace SaleEngineLibrary
                                 riga.Append(reso.DescrizioneArticolo.PadRight(20));
                             }
                             riga.Append('€');
-                            riga.Append((new decimal(-1) * reso.PrezzoFinale).ToString("###,##0.00").PadLeft(13));
+                            riga.Append((-1m * reso.PrezzoFinale).ToString("###,##0.00").PadLeft(13));
                             TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(riga.ToString()));
                         }
 
@@ -302,7 +302,7 @@ namespace SaleEngineLibrary
                             riga.Append('€');
                             // A corrected sale is shown on the receipt with a negated price, while
                             // the customer and cashier displays keep the positive PrezzoFinale.
-                            riga.Append((new decimal(-1) * art.PrezzoFinale).ToString("###,##0.00").PadLeft(13));
+                            riga.Append((-1m * art.PrezzoFinale).ToString("###,##0.00").PadLeft(13));
                             TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(riga.ToString()));
                             // stampo prima riga di comemnto con i dati dellì "articolo padre"
                             string rc = CommonElements.CaricaDescrizioneVarianti(art, _IA.Scontrino);
@@ -390,13 +390,13 @@ namespace SaleEngineLibrary
                     {
                         // For example, a TotaleSconto of 5 gives -5.00 on a normal line. Flipping
                         // it again for a corrected line gives 5.00.
-                        decimal totaleSconto = new decimal(-1) * scontoSct.TotaleSconto;
+                        decimal totaleSconto = -1m * scontoSct.TotaleSconto;
                         //Preparo la visualizzazione per il CLIENTE
                         string dplClienteR1 = scontoSct.DescrizioneSconto;
                         if (scontoSct.Validita == FlagValidita.CORRETTO)
                         {
                             // imposto lo sconto "in avvio per il display"
-                            totaleSconto = new decimal(-1) * totaleSconto;
+                            totaleSconto = -1m * totaleSconto;
                             dplClienteR1 = "[CORR]" + dplClienteR1;
                         }
                         string dplClienteR2 = '€'.ToString() + " " + totaleSconto.ToString("###,##0.00");

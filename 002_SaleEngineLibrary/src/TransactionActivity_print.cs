@@ -108,14 +108,14 @@ namespace SaleEngineLibrary
                                                     // movement is written, so the database update
                                                     // follows a document the printer has already closed.
                                                     this.SalvaDATACollection();
-                                                    decimal TotaleCredito = new decimal(0);
+                                                    decimal TotaleCredito = 0m;
                                                     if (this._IA.Scontrino.Pagamenti != null)
                                                     {
                                                         TotaleCredito = (from StruttureDati.PagamentoSct p in this._IA.Scontrino.Pagamenti where p.Validita == StruttureDati.FlagValidita.AttivoEliminabile select p.AmmontarePagamento).Sum();
                                                     }
                                                     // A zero total writes no credit movement, which also
                                                     // covers a receipt with no active payments.
-                                                    if (TotaleCredito != new decimal(0))
+                                                    if (TotaleCredito != 0m)
                                                     {
                                                         string Errore = string.Empty;
                                                         // The sum of active payments is stored with the sign
@@ -123,7 +123,7 @@ namespace SaleEngineLibrary
                                                         // 50.00 records a credit movement of -50.00.
                                                         // The receipt is already printed: a failed write is
                                                         // logged and shown to the operator.
-                                                        if (this._db.MemorizzaCredito(new decimal(-1) * TotaleCredito, ref Errore) != vrdbInterface.InterfacciaDB.RisultatiDB.OK)
+                                                        if (this._db.MemorizzaCredito(-1m * TotaleCredito, ref Errore) != vrdbInterface.InterfacciaDB.RisultatiDB.OK)
                                                         {
                                                             StruttureDati.CommonElements.LogErrori("Movimento di credito non registrato: " + Errore);
                                                             this.VisualizzaErrore(IDMsg.ImpossibileScriverRecord, true);
