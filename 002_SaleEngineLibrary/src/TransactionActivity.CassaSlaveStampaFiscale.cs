@@ -394,7 +394,7 @@ namespace SaleEngineLibrary
             int result = 0;
             string errMsg = string.Empty;
             _InStampa = true;
-            System.Text.StringBuilder _Descrizione = new System.Text.StringBuilder(string.Empty,40);
+            StringBuilder _Descrizione = new StringBuilder(string.Empty,40);
             // A receipt whose total is zero, holding only free items, on a printer that cannot
             // sell at zero price, is saved without printing.
             if (!StampaScontrino())

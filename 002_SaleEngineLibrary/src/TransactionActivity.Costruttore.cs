@@ -150,7 +150,7 @@ namespace SaleEngineLibrary
             {
                 // The handheld server is queued on the thread pool; the production centre and bill
                 // notification starts are called directly on this thread.
-                System.Threading.ThreadPool.QueueUserWorkItem(StartServerPalmari);
+                ThreadPool.QueueUserWorkItem(StartServerPalmari);
                 StartInvioCentriProduzione();
                 StartNotificheConto();
             }

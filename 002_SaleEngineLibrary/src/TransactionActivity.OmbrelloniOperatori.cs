@@ -83,7 +83,7 @@ namespace SaleEngineLibrary
                         // 35-column right-aligned amount, e.g. keys 1,2,3,4,5 give "123.45" and
                         // 1,2,3,4,5,6,7 give "12,345.67". Eight or more digits are left as the raw
                         // digit string. The separators follow the current culture.
-                        decimal num = System.Convert.ToDecimal(builder.ToString()) / 100M;
+                        decimal num = Convert.ToDecimal(builder.ToString()) / 100M;
                         builder.Clear();
                         builder.Append(num.ToString("###,##0.00").PadLeft(35));
                     }
@@ -114,7 +114,7 @@ namespace SaleEngineLibrary
                         this._sf.Output.driverDplCassiere.SendToDisplay(1, builder.ToString(), false);
                         // Two 35-column lines, the amount and a blank line, in the same layout
                         // that VisualizzaClienteFattura sends on channel 4.
-                        byte[] info = System.Text.Encoding.UTF8.GetBytes(builder.ToString().PadRight(35) + "\r\n" + string.Empty.PadRight(35));
+                        byte[] info = Encoding.UTF8.GetBytes(builder.ToString().PadRight(35) + "\r\n" + string.Empty.PadRight(35));
                         VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.NotificaMessaggio, 4, info);
                     }
 
@@ -160,7 +160,7 @@ namespace SaleEngineLibrary
                     }
                     // 35 columns is the same width as the amount lines in
                     // VisualizzaTastiSuDisplay.
-                    byte[] info = System.Text.Encoding.UTF8.GetBytes(str.PadRight(35) + "\r\n" + str2.PadLeft(35));
+                    byte[] info = Encoding.UTF8.GetBytes(str.PadRight(35) + "\r\n" + str2.PadLeft(35));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 4, info);
                     info = Encoding.UTF8.GetBytes(CommonElements.Centratura("-".PadRight(10, '-'), 40));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 3, info);
@@ -358,7 +358,7 @@ namespace SaleEngineLibrary
                 // or reuse the last scanned EAN.
                 this._NeedInit = false;
                 this._UltimoEAN = string.Empty;
-                byte[] info = System.Text.Encoding.ASCII.GetBytes("CHIUDI");
+                byte[] info = Encoding.ASCII.GetBytes("CHIUDI");
                 VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.NotificaMessaggio, 8, info);
             }
         }

@@ -415,9 +415,9 @@ namespace SaleEngineLibrary
             string errMsg = string.Empty;
             // The Vendite folder is created on first use so that the load below has a folder to
             // read from.
-            string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory,"Vendite");
-            if (!System.IO.Directory.Exists(path))
-                System.IO.Directory.CreateDirectory(path);
+            string path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory,"Vendite");
+            if (!Directory.Exists(path))
+                Directory.CreateDirectory(path);
             if (dc.Carica(Path.Combine(path, "dcwork.xml"), ref errMsg) == 0)
                 _mySct.NumeroScontrinoProgressivo = dc.ElencoScontrini.Count() + 1;
             int NumScontrinoLetto = 0;
@@ -779,7 +779,7 @@ namespace SaleEngineLibrary
                 // For example, room 2, table 15 gives "C_S2_T15_*.*". The underscore after the
                 // number keeps table 1 from matching table 15's files.
                 string filetoDelete = "C_S" + t.Sala.ToString() + "_T" + t.Numero.ToString() + "_*.*";
-                if (System.IO.Directory.Exists(Palmare.FromAndroid.comanda.WorkPath))
+                if (Directory.Exists(Palmare.FromAndroid.comanda.WorkPath))
                 {
 
                     // Orders that were received but not yet processed are deleted, and each one is
@@ -793,7 +793,7 @@ namespace SaleEngineLibrary
                     }
 
                 }
-                if (System.IO.Directory.Exists(Palmare.FromAndroid.comanda.SendPath))
+                if (Directory.Exists(Palmare.FromAndroid.comanda.SendPath))
                 {
                     // Orders that were queued for sending but never sent are deleted the same way.
                     string[] files = Directory.GetFiles(Palmare.FromAndroid.comanda.SendPath, filetoDelete, SearchOption.TopDirectoryOnly);

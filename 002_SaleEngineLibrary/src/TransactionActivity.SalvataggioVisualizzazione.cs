@@ -593,7 +593,7 @@ namespace SaleEngineLibrary
                             // failures for this element.
                             VisualizzaErrore(retval, first);
                             first = false;
-                            System.Threading.Thread.Sleep(50);
+                            Thread.Sleep(50);
                         }
                         else
                         {

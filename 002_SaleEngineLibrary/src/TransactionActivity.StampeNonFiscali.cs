@@ -720,7 +720,7 @@ namespace SaleEngineLibrary
             {
                 // The working folder sits under the application base directory in
                 // Fatturazione\WORKING and is created if it is missing.
-                string srcDir = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione", "WORKING");
+                string srcDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione", "WORKING");
                 if (!Directory.Exists(srcDir))
                     Directory.CreateDirectory(srcDir);
                 // The file list is taken as a snapshot before deleting. Subfolders are not
@@ -749,13 +749,13 @@ namespace SaleEngineLibrary
             {
 
                 //La cartella dove devono essere esportati i file di fattura
-                string srcDir = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione", "WORKING");
+                string srcDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione", "WORKING");
                 if (!Directory.Exists(srcDir))
                     Directory.CreateDirectory(srcDir);
 
                 // The copy keeps the source file name and overwrites an existing file with the
                 // same name in the working folder.
-                System.IO.File.Copy(FileDaFatturare, System.IO.Path.Combine(srcDir, System.IO.Path.GetFileName(FileDaFatturare)), true);
+                File.Copy(FileDaFatturare, Path.Combine(srcDir, Path.GetFileName(FileDaFatturare)), true);
             }
             catch (Exception ex)
             {

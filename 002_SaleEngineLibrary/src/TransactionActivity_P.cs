@@ -146,7 +146,7 @@ namespace SaleEngineLibrary
                         // keeps repeated sends from overwriting files that have not yet been
                         // collected.
                         string tmpFile = "C_PAGAM_" + lstBox[i].Alfa + "_" + (j + 1).ToString("000");
-                        file = System.IO.Path.Combine(Palmare.FromAndroid.comanda.SendPath, tmpFile + "_" + DateTime.Now.Ticks.ToString());
+                        file = Path.Combine(Palmare.FromAndroid.comanda.SendPath, tmpFile + "_" + DateTime.Now.Ticks.ToString());
 
                         Palmare.FromAndroid.CPBox.ToXmlFile(lstBox[i], file, out ErrMsg);
                     }
