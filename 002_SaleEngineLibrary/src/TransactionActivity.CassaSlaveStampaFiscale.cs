@@ -29,26 +29,26 @@ namespace SaleEngineLibrary
                 _sincRicezioneComande.WaitOne();
                 bool IsAggiuntaArticoli = false;
                 IEnumerable<ItemSct> sospensioni = datiricevuti.ElementiScontrino.Where<ItemSct>(s => s.GetType() == typeof(SospensioneSct));
-                String stringaSalaTavolo = String.Empty;
-                String SalaTavolo = String.Empty;
+                String stringaSala = String.Empty;
+                String stringaTavolo = String.Empty;
                 if (sospensioni.Count<ItemSct>() > 0)
                 {
                     // The last suspension's reason is expected as "SALA:<n> TAVOLO:<m>". If
                     // "TAVOLO:" is missing, motivazione[1] throws, and the catch turns that into
                     // retVal -1.
                     List<String> motivazione = new List<string>(((SospensioneSct)sospensioni.Last()).Motivazione.Split(new string[] { "TAVOLO:" }, StringSplitOptions.None));
-                    stringaSalaTavolo = motivazione[0].Replace("SALA:", string.Empty).Trim();
-                    SalaTavolo = motivazione[1].Replace("TAVOLO:", string.Empty).Trim();
+                    stringaSala = motivazione[0].Replace("SALA:", string.Empty).Trim();
+                    stringaTavolo = motivazione[1].Replace("TAVOLO:", string.Empty).Trim();
                 }
 
                 // With no suspension item, both strings stay empty, so the order is rejected as an
                 // invalid room and table.
-                if (!CommonElements.isNumeric(stringaSalaTavolo))
+                if (!CommonElements.isNumeric(stringaSala))
                 {
                     retVal = -1;
                     errMsg += "SALA NON VALIDA\r\n";
                 }
-                if(!CommonElements.isNumeric(SalaTavolo))
+                if(!CommonElements.isNumeric(stringaTavolo))
                 {
                     retVal = -1;
                     errMsg += "TAVOLO NON VALIDA\r\n";
@@ -56,10 +56,10 @@ namespace SaleEngineLibrary
                 if (retVal == 0)
                 {
                     Scontrino ScontrinoDaElavorare = new Scontrino();
-                    int Sala = Convert.ToInt32(stringaSalaTavolo);
+                    int Sala = Convert.ToInt32(stringaSala);
                     // Orders for a table joined to others are filed under its main table. The
                     // state check below still uses the table number as received.
-                    int Tavolo = appoWorkDB.GetNumTavoloPrincipale(Sala, Convert.ToInt32(SalaTavolo));
+                    int Tavolo = appoWorkDB.GetNumTavoloPrincipale(Sala, Convert.ToInt32(stringaTavolo));
                     int tavoloPrincipale = Tavolo;
 
                     String mssDiag = string.Empty;
@@ -68,7 +68,7 @@ namespace SaleEngineLibrary
                     int ProgSct = 1;
                     if (retVal == 0)
                     {
-                        switch (elementiGestioneTavoli.stato(Convert.ToInt32(stringaSalaTavolo), Convert.ToInt32(SalaTavolo)))
+                        switch (elementiGestioneTavoli.stato(Convert.ToInt32(stringaSala), Convert.ToInt32(stringaTavolo)))
                         {
                             case SituazioneTavolo.OCCUPATO:
                                 fileNamePre = elementiGestioneTavoli.FileTavoloOccupato(Sala, Tavolo);

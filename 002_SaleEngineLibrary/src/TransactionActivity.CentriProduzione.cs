@@ -275,21 +275,21 @@ namespace SaleEngineLibrary
 
             foreach (string path in lista)
             {
-                CPBox d = new CPBox();
+                CPBox box = new CPBox();
                 // A file that cannot be read, or that has no departments, is neither sent nor
                 // deleted. It stays in the folder and is seen again on every call.
-                if (CPBox.FromXmlFile(ref d, path, out outmsg) == 0 && d.elencoReparti.Count > 0)
+                if (CPBox.FromXmlFile(ref box, path, out outmsg) == 0 && box.elencoReparti.Count > 0)
                 {
                     // The continuous ticket is sent first. The pre-ruled tickets are attempted
                     // only if it succeeded.
-                    int Invio = InvioContinui(ref d, out outmsg);
+                    int Invio = InvioContinui(ref box, out outmsg);
 
                     // Once the continuous ticket is printed, only the pre-ruled departments stay in
                     // the box.
                     if (Invio == 0)
                     {
-                        d.elencoReparti.RemoveAll(p => p.Fincatura != true);
-                        Invio = InvioPrefincati(ref d, out outmsg);
+                        box.elencoReparti.RemoveAll(p => p.Fincatura != true);
+                        Invio = InvioPrefincati(ref box, out outmsg);
                     }
 
                     // On any failure the box, less the departments already printed, is written
@@ -298,7 +298,7 @@ namespace SaleEngineLibrary
                     if (Invio != 0)
                     {
                         // se errore scrivo il file in locale
-                        CPBox.ToXmlFile(d, path, out outmsg);
+                        CPBox.ToXmlFile(box, path, out outmsg);
                     }
                     else
                     {

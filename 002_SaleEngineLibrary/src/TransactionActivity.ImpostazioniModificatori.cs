@@ -15,39 +15,39 @@ namespace SaleEngineLibrary
         private void EffettuaPagamentoConCartaPrepagata(string codcarta)
         {
             IDMsg idmsg;
-            string text = string.Empty;
-            idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codice = string.Empty;
+            idmsg = this.ElaboraSequenzaNumerica(out codice);
             // A code passed in, for example from a scan, takes priority over digits typed on the
             // keypad. Blank or whitespace-only codes fall back to the keypad text.
             if (!string.IsNullOrEmpty(codcarta) && !string.IsNullOrWhiteSpace(codcarta))
             {
-                text = codcarta;
+                codice = codcarta;
             }
             CartePrepagate cartePrepagate = new CartePrepagate();
-            Dictionary<string, object[]> dictionary = new Dictionary<string, object[]>();
-            Dictionary<string, object[]> dictionary2 = new Dictionary<string, object[]>();
+            Dictionary<string, object[]> linkPerQta = new Dictionary<string, object[]>();
+            Dictionary<string, object[]> linkPerValore = new Dictionary<string, object[]>();
             // The pending quantity and price are reset before use, because _PrezzoImpostato is
             // reused here as the card payment amount.
             this._qtaImpostata = 0m;
             this._PrezzoImpostato = 0m;
-            if (text == string.Empty)
+            if (codice == string.Empty)
             {
                 idmsg = IDMsg.OperazioneNonConsentita;
             }
             // The same card code can be used only once per receipt. A second swipe of a card
             // already present as a CartaPrepagataSct item is refused before the database is read.
-            if (idmsg == IDMsg.Ok && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == text).Count<ItemSct>() > 0)
+            if (idmsg == IDMsg.Ok && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == codice).Count<ItemSct>() > 0)
             {
                 idmsg = IDMsg.CartaPrepagataGiaUtilizzata;
             }
             if (idmsg == IDMsg.Ok)
             {
-                this._db.LeggiCartaPrepagata(text, ref cartePrepagate, ref idmsg);
+                this._db.LeggiCartaPrepagata(codice, ref cartePrepagate, ref idmsg);
                 if (idmsg == IDMsg.Ok)
                 {
-                    List<string> list = (from s in cartePrepagate.LinkCartePrepagate_Articoli
+                    List<string> articoliCollegati = (from s in cartePrepagate.LinkCartePrepagate_Articoli
                                          select s.CodiceArticolo).ToList<string>();
-                    if (list.Count > 0)
+                    if (articoliCollegati.Count > 0)
                     {
                         // Cards linked to articles are checked on the sum of the per-article
                         // residues, not on the card balance. A card whose residues add up to zero
@@ -59,15 +59,15 @@ namespace SaleEngineLibrary
                         }
                         else if (this._IA.Scontrino.Articoli != null)
                         {
-                            dictionary = this.CPLinkQtaArt(list, cartePrepagate);
-                            dictionary2 = this.CPLinkValArt(list, cartePrepagate);
+                            linkPerQta = this.CPLinkQtaArt(articoliCollegati, cartePrepagate);
+                            linkPerValore = this.CPLinkValArt(articoliCollegati, cartePrepagate);
                             this._PrezzoImpostato = 0m;
                             // The payment amount is the sum of the first element of every entry
                             // from both the quantity-based and the value-based article maps. If no
                             // receipt articles exist, the amount stays zero and is rejected below.
-                            this._PrezzoImpostato += (from l in dictionary.Values
+                            this._PrezzoImpostato += (from l in linkPerQta.Values
                                                       select (decimal)l[0]).Sum();
-                            this._PrezzoImpostato += (from l in dictionary2.Values
+                            this._PrezzoImpostato += (from l in linkPerValore.Values
                                                       select (decimal)l[0]).Sum();
                         }
                     }
@@ -108,7 +108,7 @@ namespace SaleEngineLibrary
                                 CodiceCarta = cartePrepagate.Barcode,
                                 ImportoPagato = pagamentoSct.AmmontarePagamento,
                                 RagSocTitolare = (cartePrepagate.Cognome_Ragsoc + " " + cartePrepagate.Nome).Trim(),
-                                TipologiaCarta = ((list.Count == 0) ? 0 : 1),
+                                TipologiaCarta = ((articoliCollegati.Count == 0) ? 0 : 1),
                                 DataOraVendita = DateTime.Now,
                                 ProgressivoNelloScontrino = this._IA.Scontrino.ProgressivoSCTAttuale + 1,
                                 Validita = FlagValidita.Valido
@@ -116,21 +116,21 @@ namespace SaleEngineLibrary
                             // Each linked article is stored as "code|1|value0|value1" for
                             // quantity-based links, and as "code|0|…" for value-based links at
                             // line 110. The second element must be a decimal, or the cast throws.
-                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary.Keys.Select((string item) => string.Concat(new object[]
+                            cartaPrepagataSct.ElencoArticoli.AddRange(linkPerQta.Keys.Select((string item) => string.Concat(new object[]
                             {
                         item,
                         "|1|",
-                        dictionary[item][0].ToString(),
+                        linkPerQta[item][0].ToString(),
                         "|",
-                        ((decimal)dictionary[item][1]).ToString()
+                        ((decimal)linkPerQta[item][1]).ToString()
                             })).ToList<string>());
-                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary2.Keys.Select((string item) => string.Concat(new object[]
+                            cartaPrepagataSct.ElencoArticoli.AddRange(linkPerValore.Keys.Select((string item) => string.Concat(new object[]
                             {
                         item,
                         "|0|",
-                        dictionary2[item][0].ToString(),
+                        linkPerValore[item][0].ToString(),
                         "|",
-                        ((decimal)dictionary2[item][1]).ToString()
+                        ((decimal)linkPerValore[item][1]).ToString()
                             })).ToList<string>());
                             // The item is added only if an equal item is not already on the
                             // receipt.
@@ -215,13 +215,13 @@ namespace SaleEngineLibrary
 
         private void Moltiplica(bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string quantita = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out quantita);
             if (idmsg == IDMsg.Ok)
             {
                 // An empty or non-positive quantity is rejected. int.Parse throws on non-numeric
                 // text or text too long for an int, and that exception is not caught here.
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (quantita == string.Empty || int.Parse(quantita) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
@@ -231,7 +231,7 @@ namespace SaleEngineLibrary
                 this.VisualizzaErrore(idmsg, true);
                 return;
             }
-            this._qtaImpostata = Convert.ToDecimal(text);
+            this._qtaImpostata = Convert.ToDecimal(quantita);
             if (Visualizza)
             {
                 this.VisualizzaMoltiplicazione();
@@ -240,11 +240,11 @@ namespace SaleEngineLibrary
 
         private void ImpostaPrezzo(bool AccettaValoreZero, bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string prezzo = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out prezzo);
             if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (prezzo == string.Empty || int.Parse(prezzo) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
@@ -252,7 +252,7 @@ namespace SaleEngineLibrary
             if (idmsg == IDMsg.Ok)
             {
                 // The price is keyed in cents, so "1250" becomes 12.50.
-                this._PrezzoImpostato = Convert.ToDecimal(text) / 100m;
+                this._PrezzoImpostato = Convert.ToDecimal(prezzo) / 100m;
                 if (Visualizza)
                 {
                     this.VisualizzaImpostazionePrezzo();
@@ -276,18 +276,18 @@ namespace SaleEngineLibrary
 
         private void ImpostaPercSconto(bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string percentuale = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out percentuale);
             if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (percentuale == string.Empty || int.Parse(percentuale) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
             if (idmsg == IDMsg.Ok)
             {
-                this._PercScontoImpostata = Convert.ToDecimal(text) / 100m;
+                this._PercScontoImpostata = Convert.ToDecimal(percentuale) / 100m;
                 // Input is keyed in hundredths. "1500" becomes 15.00%, and "15" becomes 0.15,
                 // which is scaled back to 15%. A true fraction of a percent below 1 can therefore
                 // never be entered.
@@ -309,18 +309,18 @@ namespace SaleEngineLibrary
 
         private void ImpostaValoreModificatore()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
             if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (valore == string.Empty || int.Parse(valore) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
             if (idmsg == IDMsg.Ok)
             {
-                this._ModificatoreImpostato = Convert.ToDecimal(text) / 100m;
+                this._ModificatoreImpostato = Convert.ToDecimal(valore) / 100m;
                 // An amount modifier keyed in cents is multiplied by the pending quantity: "150"
                 // with quantity 2 gives 3.00.
                 if (this._qtaImpostata != 0m)
@@ -337,16 +337,16 @@ namespace SaleEngineLibrary
 
         private void EffettuaModificatore()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codiceModificatore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out codiceModificatore);
             Modificatori modificatori = new Modificatori();
-            if (text == string.Empty)
+            if (codiceModificatore == string.Empty)
             {
                 idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
-                InterfacciaDB.RisultatiDB risultatiDB = this._db.LeggiModificatore(text, ref modificatori, ref idmsg);
+                InterfacciaDB.RisultatiDB risultatiDB = this._db.LeggiModificatore(codiceModificatore, ref modificatori, ref idmsg);
                 // This is rejected only when neither a default value nor an operator value exists.
                 // The check at line 332 also catches a value that is still zero after the later
                 // scaling.
@@ -384,7 +384,7 @@ namespace SaleEngineLibrary
                     tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
                 }
                 ItemSct itemSct = new ItemSct();
-                decimal num = 0m;
+                decimal importo = 0m;
                 TipologiaSconto tipologia = (TipologiaSconto)modificatori.Tipologia;
                 switch (tipologia)
                 {
@@ -392,7 +392,7 @@ namespace SaleEngineLibrary
                         // Percentage discounts are truncated, not rounded, to two decimals: a
                         // subtotal of 12.35 at 15% gives 1.8525, which becomes 185.25 and is cut
                         // to 185, so the discount is 1.85.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * this._ModificatoreImpostato * 100m) / 100m;
                         break;
                     case (TipologiaSconto)2:
                     case (TipologiaSconto)4:
@@ -417,7 +417,7 @@ namespace SaleEngineLibrary
                             {
                                 // The same truncation applies to the last item's final price: a
                                 // price of 9.99 at 10% gives 0.999, which is cut to 0.99.
-                                num = Math.Truncate(articoloSct.PrezzoFinale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                                importo = Math.Truncate(articoloSct.PrezzoFinale / 100m * this._ModificatoreImpostato * 100m) / 100m;
                             }
                             else if (this._ModificatoreImpostato > articoloSct.PrezzoFinale && modificatori.Segno == "-")
                             {
@@ -425,7 +425,7 @@ namespace SaleEngineLibrary
                             }
                             else
                             {
-                                num = this._ModificatoreImpostato;
+                                importo = this._ModificatoreImpostato;
                             }
                         }
                         break;
@@ -440,12 +440,12 @@ namespace SaleEngineLibrary
                             }
                             else
                             {
-                                num = this._ModificatoreImpostato;
+                                importo = this._ModificatoreImpostato;
                             }
                         }
                         else
                         {
-                            num = this._ModificatoreImpostato;
+                            importo = this._ModificatoreImpostato;
                         }
                         break;
                 }
@@ -462,7 +462,7 @@ namespace SaleEngineLibrary
                             NumeroScatti = 1,
                             TipoSconto = (TipologiaSconto)modificatori.Tipologia,
                             DescrizioneSconto = modificatori.Descrizione,
-                            TotaleSconto = num
+                            TotaleSconto = importo
                         };
                     }
                     else
@@ -474,7 +474,7 @@ namespace SaleEngineLibrary
                             NumeroScatti = 1,
                             TipoMaggiorazione = (TipologiaSconto)modificatori.Tipologia,
                             DescrizioneMaggiorazione = modificatori.Descrizione,
-                            TotaleMaggiorazione = num
+                            TotaleMaggiorazione = importo
                         };
                     }
                     idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, itemSct);
@@ -489,8 +489,8 @@ namespace SaleEngineLibrary
 
         private void ScontoManualeAlSubtotale(TipologiaSconto tipo)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
             // Only fixed-amount and percentage types are accepted for manual subtotal modifiers.
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
@@ -500,7 +500,7 @@ namespace SaleEngineLibrary
             {
                 idmsg = IDMsg.OperazioneNonConsentita;
             }
-            else if (text == string.Empty)
+            else if (valore == string.Empty)
             {
                 idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
@@ -513,33 +513,33 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoSconto = tipo
                 };
-                decimal num = 0m;
+                decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
                 TipologiaSconto tipologiaSconto = tipo;
                 if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
                 {
                     if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
                     {
-                        num = Convert.ToDecimal(text) / 100m;
-                        if (num < 1m)
+                        importo = Convert.ToDecimal(valore) / 100m;
+                        if (importo < 1m)
                         {
-                            num *= 100m;
+                            importo *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto) + ": " + importo.ToString() + "%");
                         // The typed digits are divided by 100 and, if the result is below 1,
                         // multiplied by 100 again, so the operator can key either "15" or "1500"
                         // for 15%. The result is then truncated against the subtotal: 15% of 20.07
                         // is 3.0105, which becomes 3.01.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * importo * 100m) / 100m;
                     }
                 }
                 else
                 {
-                    num = Convert.ToDecimal(text) / 100m;
+                    importo = Convert.ToDecimal(valore) / 100m;
                     stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto));
                 }
                 scontoSct.DescrizioneSconto = stringBuilder.ToString();
-                scontoSct.TotaleSconto = num;
+                scontoSct.TotaleSconto = importo;
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
                 if (this._sequenzaAttiva == Sequenze.Correzione)
                 {
@@ -556,8 +556,8 @@ namespace SaleEngineLibrary
 
         private void MaggiorazioneManualeAlSubtotale(TipologiaSconto tipo)
         {
-            string s = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out s);
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
                 idmsg = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
@@ -566,7 +566,7 @@ namespace SaleEngineLibrary
             {
                 idmsg = IDMsg.OperazioneNonConsentita;
             }
-            else if (s == string.Empty)
+            else if (valore == string.Empty)
             {
                 idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
@@ -579,32 +579,32 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoMaggiorazione = tipo
                 };
-                decimal num = 0m;
+                decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
                 TipologiaSconto tipologiaSconto = tipo;
                 if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
                 {
                     if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
                     {
-                        num = Convert.ToDecimal(s) / 100m;
-                        if (num < 1m)
+                        importo = Convert.ToDecimal(valore) / 100m;
+                        if (importo < 1m)
                         {
-                            num *= 100m;
+                            importo *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione) + ": " + importo.ToString() + "%");
                         // This uses the same two-step scaling and truncation as the manual
-                        // subtotal discount. The label text is built before num is overwritten, so
+                        // subtotal discount. The label text is built before importo is overwritten, so
                         // the printed percentage is the rate and not the amount.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * importo * 100m) / 100m;
                     }
                 }
                 else
                 {
-                    num = Convert.ToDecimal(s) / 100m;
+                    importo = Convert.ToDecimal(valore) / 100m;
                     stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione));
                 }
                 maggiorazioneSct.DescrizioneMaggiorazione = stringBuilder.ToString();
-                maggiorazioneSct.TotaleMaggiorazione = num;
+                maggiorazioneSct.TotaleMaggiorazione = importo;
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
                 if (this._sequenzaAttiva == Sequenze.Correzione)
                 {
@@ -621,8 +621,8 @@ namespace SaleEngineLibrary
 
         private void EffettuaMovimentoCassetto()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codiceCausale = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out codiceCausale);
             CausaliCassetto causaliCassetto = new CausaliCassetto();
             // A drawer movement needs an amount keyed first through the price entry and a reason
             // code typed now. The code must be numeric, or Convert.ToInt32 throws.
@@ -630,13 +630,13 @@ namespace SaleEngineLibrary
             {
                 idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            else if (text == string.Empty)
+            else if (codiceCausale == string.Empty)
             {
                 idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
-                this._db.LeggiCausaleMovimento(Convert.ToInt32(text), ref causaliCassetto, ref idmsg);
+                this._db.LeggiCausaleMovimento(Convert.ToInt32(codiceCausale), ref causaliCassetto, ref idmsg);
             }
             if (idmsg == IDMsg.Ok)
             {
@@ -701,7 +701,7 @@ namespace SaleEngineLibrary
                 this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                 return;
             }
-            Operatori r = this._operatore;
+            Operatori operatoreLetto = this._operatore;
             IDMsg idmsg = IDMsg.Ok;
             Operatori operatori;
             TransactionActivity.Sequenze sequenzaAttiva = this._sequenzaAttiva;
@@ -713,7 +713,7 @@ namespace SaleEngineLibrary
                 if (!this._operatore.AttivoInTransazione)
                 {
                     // On a failed lookup, the current operator's code and password are cleared.
-                    if (this._db.LeggiOperatore(CodiceOperatore, ref r, ref idmsg) != InterfacciaDB.RisultatiDB.OK)
+                    if (this._db.LeggiOperatore(CodiceOperatore, ref operatoreLetto, ref idmsg) != InterfacciaDB.RisultatiDB.OK)
                     {
                         this._operatore.Codice = string.Empty;
                         this._operatore.PWD = string.Empty;
@@ -724,20 +724,20 @@ namespace SaleEngineLibrary
                     // come from the record and not from any earlier session.
                     this._operatore = new OperatoreTransazione
                     {
-                        Attivo = r.Attivo,
+                        Attivo = operatoreLetto.Attivo,
                         AttivoInTransazione = true,
-                        AutorizzaAnnulloSct = r.AutorizzaAnnulloSct,
-                        AutorizzaAperturaCassetto = r.AutorizzaAperturaCassetto,
-                        AutorizzaCorrezione = r.AutorizzaCorrezione,
-                        AutorizzaMaggManuali = r.AutorizzaMaggManuali,
-                        AutorizzaPrezziAlternativi = r.AutorizzaPrezziAlternativi,
-                        AutorizzaScontiManuali = r.AutorizzaScontiManuali,
-                        AutorizzaSospensioneSct = r.AutorizzaSospensioneSct,
-                        AutorizzaSupLimitiTender = r.AutorizzaSupLimitiTender,
-                        Codice = r.Codice,
-                        Descrizione = r.Descrizione,
-                        Livello = r.Livello,
-                        PWD = r.PWD
+                        AutorizzaAnnulloSct = operatoreLetto.AutorizzaAnnulloSct,
+                        AutorizzaAperturaCassetto = operatoreLetto.AutorizzaAperturaCassetto,
+                        AutorizzaCorrezione = operatoreLetto.AutorizzaCorrezione,
+                        AutorizzaMaggManuali = operatoreLetto.AutorizzaMaggManuali,
+                        AutorizzaPrezziAlternativi = operatoreLetto.AutorizzaPrezziAlternativi,
+                        AutorizzaScontiManuali = operatoreLetto.AutorizzaScontiManuali,
+                        AutorizzaSospensioneSct = operatoreLetto.AutorizzaSospensioneSct,
+                        AutorizzaSupLimitiTender = operatoreLetto.AutorizzaSupLimitiTender,
+                        Codice = operatoreLetto.Codice,
+                        Descrizione = operatoreLetto.Descrizione,
+                        Livello = operatoreLetto.Livello,
+                        PWD = operatoreLetto.PWD
                     };
                     this.VisualizzaMsg(new string[]
                     {
@@ -780,7 +780,7 @@ namespace SaleEngineLibrary
 
         private int RapportoVenditeArticoli(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
@@ -789,95 +789,95 @@ namespace SaleEngineLibrary
                 // Every report loads the working receipt collection first. Each step runs only if
                 // the previous one returned 0, and any exception becomes 99999 with the full
                 // exception text.
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportArticoli(collectedStatistica);
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
 
         private int RapportoVenditeReparti(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
                 StatisticaVendutoReparti collectedStatistica = new StatisticaVendutoReparti();
                 DataCollection deviceScontriniDCToRead = new DataCollection();
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportReparti(collectedStatistica);
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
 
         private int RapportoPagamenti(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
                 StatisticaPagamenti statisticaPagamenti = new StatisticaPagamenti();
                 DataCollection deviceScontriniDCToRead = new DataCollection();
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = statisticaPagamenti.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = statisticaPagamenti.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     decimal creditoResiduo = 0m;
                     // A failure reading the remaining credit fails the whole payments report. Any
                     // non-zero result from the earlier steps is also reported as 99999.
                     if (this._db.LeggiCredito(ref creditoResiduo, ref msgErr) != InterfacciaDB.RisultatiDB.OK)
                     {
-                        num = 99999;
+                        esito = 99999;
                     }
                     else
                     {
                         statisticaPagamenti.CreditoResiduo = creditoResiduo;
                     }
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportPagamenti(statisticaPagamenti);
                 }
                 else
                 {
-                    num = 99999;
+                    esito = 99999;
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
     }
 }

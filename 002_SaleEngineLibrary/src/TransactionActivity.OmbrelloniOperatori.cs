@@ -83,22 +83,22 @@ namespace SaleEngineLibrary
                         // 35-column right-aligned amount, e.g. keys 1,2,3,4,5 give "123.45" and
                         // 1,2,3,4,5,6,7 give "12,345.67". Eight or more digits are left as the raw
                         // digit string. The separators follow the current culture.
-                        decimal num = Convert.ToDecimal(builder.ToString()) / 100M;
+                        decimal importo = Convert.ToDecimal(builder.ToString()) / 100M;
                         builder.Clear();
-                        builder.Append(num.ToString("###,##0.00").PadLeft(35));
+                        builder.Append(importo.ToString("###,##0.00").PadLeft(35));
                     }
 
             
             IDMsg idmsg;
             idmsg = IDMsg.Nessun_Messaggio;
-           bool flag = false;
+           bool pezziPresenti = false;
                     // Tells the touch screen, on channel 3, whether the current receipt already
                     // holds at least one piece. This is sent before either display is written.
                     if (this._IA.Scontrino.ContatorePezzi > 0)
                     {
-                        flag = true;
+                        pezziPresenti = true;
                     }
-                    VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.CRITICO, 3, BitConverter.GetBytes(flag));
+                    VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.CRITICO, 3, BitConverter.GetBytes(pezziPresenti));
                     this._sf.Output.driverDplCliente.Clear_All();
                     idmsg = (IDMsg)this._sf.Output.driverDplCliente.SendToDisplay(1, builder.ToString(), false);
                     // If the customer display reports an error, the cashier display and the touch
@@ -139,32 +139,32 @@ namespace SaleEngineLibrary
                 }
                 else
                 {
-                    string str = this._messaggi.Messaggio(IDMsg.IntestarsiAl);
+                    string riga1 = this._messaggi.Messaggio(IDMsg.IntestarsiAl);
                     // The second line is always blank. Padding it to the full width clears
                     // whatever was left on row 2.
-                    string str2 = string.Empty;
+                    string riga2 = string.Empty;
                     // VisuCLi only controls the customer display and the fiscal unit's display.
                     // The cashier display and the touch screen are updated either way.
                     if (VisuCLi)
                     {
-                        this._sf.Output.driverDplCliente.SendToDisplay(1, str.PadRight(this._sf.Output.driverDplCliente.ColonneDisplay), false);
-                        this._sf.Output.driverDplCliente.SendToDisplay(2, str2.PadLeft(this._sf.Output.driverDplCliente.ColonneDisplay), false);
-                        string str3;
-                        this._sf.Output.driverFPU.RigaCommentoDPL(str.PadRight(this._sf.Output.driverFPU.ColonneDPL), 1, out str3);
-                        this._sf.Output.driverFPU.RigaCommentoDPL(str2.PadLeft(this._sf.Output.driverFPU.ColonneDPL), 2, out str3);
+                        this._sf.Output.driverDplCliente.SendToDisplay(1, riga1.PadRight(this._sf.Output.driverDplCliente.ColonneDisplay), false);
+                        this._sf.Output.driverDplCliente.SendToDisplay(2, riga2.PadLeft(this._sf.Output.driverDplCliente.ColonneDisplay), false);
+                        string msgErr;
+                        this._sf.Output.driverFPU.RigaCommentoDPL(riga1.PadRight(this._sf.Output.driverFPU.ColonneDPL), 1, out msgErr);
+                        this._sf.Output.driverFPU.RigaCommentoDPL(riga2.PadLeft(this._sf.Output.driverFPU.ColonneDPL), 2, out msgErr);
                     }
                     if (this._sf.Output.driverDplCassiere.CanaleDisplayAperto && this._sf.Output.driverDplCassiere.CavoDisplayConnesso)
                     {
-                        this._sf.Output.driverDplCassiere.SendToDisplay(1, str.PadRight(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
-                        this._sf.Output.driverDplCassiere.SendToDisplay(2, str2.PadLeft(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
+                        this._sf.Output.driverDplCassiere.SendToDisplay(1, riga1.PadRight(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
+                        this._sf.Output.driverDplCassiere.SendToDisplay(2, riga2.PadLeft(this._sf.Output.driverDplCassiere.ColonneDisplay), false);
                     }
                     // 35 columns is the same width as the amount lines in
                     // VisualizzaTastiSuDisplay.
-                    byte[] info = Encoding.UTF8.GetBytes(str.PadRight(35) + "\r\n" + str2.PadLeft(35));
+                    byte[] info = Encoding.UTF8.GetBytes(riga1.PadRight(35) + "\r\n" + riga2.PadLeft(35));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 4, info);
                     info = Encoding.UTF8.GetBytes(CommonElements.Centratura("-".PadRight(10, '-'), 40));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 3, info);
-                    info = Encoding.UTF8.GetBytes(CommonElements.Centratura(str, 40));
+                    info = Encoding.UTF8.GetBytes(CommonElements.Centratura(riga1, 40));
                     TouchScreen.InviaAlTouch(EnumTipo.NotificaMessaggio, 3, info);
                     // Empty fields get no line, so the summary between the two dash rules has
                     // between one and four lines.
@@ -199,38 +199,38 @@ namespace SaleEngineLibrary
         /// </summary>
         private void GestisciOmbrellone()
         {
-            string str = string.Empty;
-            IDMsg sequenzaNumerica = ElaboraSequenzaNumerica(out str);
-            Ombrellone o = new Ombrellone();
-            if (sequenzaNumerica == IDMsg.Nessun_Messaggio)
+            string sequenza = string.Empty;
+            IDMsg esito = ElaboraSequenzaNumerica(out sequenza);
+            Ombrellone ombrellone = new Ombrellone();
+            if (esito == IDMsg.Nessun_Messaggio)
             {
-                if ((string.IsNullOrEmpty(str) || !CommonElements.isNumeric(str)))
+                if ((string.IsNullOrEmpty(sequenza) || !CommonElements.isNumeric(sequenza)))
                 {
-                    sequenzaNumerica = IDMsg.Formato_dati_errato;
+                    esito = IDMsg.Formato_dati_errato;
                 }
-                else if (str.Length < 8)
+                else if (sequenza.Length < 8)
                 {
-                    if (Int32.Parse(str) <= 0)
+                    if (Int32.Parse(sequenza) <= 0)
                     {
-                        sequenzaNumerica = IDMsg.Formato_dati_errato;
+                        esito = IDMsg.Formato_dati_errato;
                     }
                     else
                     {
-                        o.Fila = 0;
-                        o.Numero = Int32.Parse(str);
+                        ombrellone.Fila = 0;
+                        ombrellone.Numero = Int32.Parse(sequenza);
                     }
                 }
                 else
                 {
                     // An 8-digit entry is not checked for zero, so "00000000" gives row 0,
                     // umbrella 0.
-                    o.Fila= Int32.Parse(str.Substring(0, 4));
-                    o.Numero = Int32.Parse(str.Substring(4, 4));
+                    ombrellone.Fila= Int32.Parse(sequenza.Substring(0, 4));
+                    ombrellone.Numero = Int32.Parse(sequenza.Substring(4, 4));
                 }
             }
-            if (sequenzaNumerica != IDMsg.Nessun_Messaggio)
+            if (esito != IDMsg.Nessun_Messaggio)
             {
-                VisualizzaErrore(sequenzaNumerica, true);
+                VisualizzaErrore(esito, true);
             }
             else
             {
@@ -242,20 +242,20 @@ namespace SaleEngineLibrary
                     !_operatore.Attivo.GetValueOrDefault() || 
                     !_operatore.Attivo.HasValue)
                 {
-                    sequenzaNumerica = IDMsg.OperazioneNonConsentita;
-                    VisualizzaErrore(sequenzaNumerica, true);
+                    esito = IDMsg.OperazioneNonConsentita;
+                    VisualizzaErrore(esito, true);
                 }
                 else
                 {
-                    SituazioneOmbrellone situazioneOmbrellone = elementiGestioneOmbrelloni.stato(o.Fila, o.Numero);
+                    SituazioneOmbrellone situazioneOmbrellone = elementiGestioneOmbrelloni.stato(ombrellone.Fila, ombrellone.Numero);
                     // A free umbrella takes the receipt now being entered.
                     if (situazioneOmbrellone == SituazioneOmbrellone.Nessuno)
                     {
-                        this.SospendiScontrino(o);
+                        this.SospendiScontrino(ombrellone);
                     }
                     else if (_IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.Fiscalizzato_ECF || _IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.NumeratoPerAnnullo || _IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.NumeratoPerReso)
                     {
-                        this.RichiamaScontrino(o);
+                        this.RichiamaScontrino(ombrellone);
                     }
                     else
                     {
@@ -263,13 +263,13 @@ namespace SaleEngineLibrary
                         // parked earlier, so the two are matched by their sale timestamp. Only an
                         // exact match lets the receipt be parked again. Any other receipt means
                         // the umbrella is occupied.
-                        String xmlFile = elementiGestioneOmbrelloni.NomeFileSemaforo(o.Fila, o.Numero);
+                        String xmlFile = elementiGestioneOmbrelloni.NomeFileSemaforo(ombrellone.Fila, ombrellone.Numero);
                         Scontrino sct = new Scontrino();
                         String msg = string.Empty;
                         Scontrino.LeggiFileScontrin(xmlFile, ref sct, ref msg);
                         if (sct.Header.DataOraVendita.CompareTo(_IA.Scontrino.Header.DataOraVendita) == 0)
                         {
-                            this.SospendiScontrino(o);
+                            this.SospendiScontrino(ombrellone);
                         }
                         else
                         {

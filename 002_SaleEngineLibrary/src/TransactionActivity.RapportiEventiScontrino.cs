@@ -193,7 +193,7 @@ namespace SaleEngineLibrary
                     VisualizzaErrore(IDMsg.SequenzaProgrammaErrata, true);
                     return;
                 }
-                IDMsg iidd = IDMsg.NoError;
+                IDMsg esito = IDMsg.NoError;
                 string msg = string.Empty;
                 VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.AttenderePrego) }, true, false);
                 // The sequence is the digits typed, in order. For example, keys 0 then 1 select
@@ -202,61 +202,61 @@ namespace SaleEngineLibrary
                 {                    
                     case "99": // Azzeramento stat ecr
                         RapportoZ = true;
-                        iidd = (IDMsg)_sf.Output.driverFPU.AzzeraStatistiche(TagClearStats.StampaStat, out msg);
-                        if (iidd == IDMsg.NoError)
+                        esito = (IDMsg)_sf.Output.driverFPU.AzzeraStatistiche(TagClearStats.StampaStat, out msg);
+                        if (esito == IDMsg.NoError)
                             LogAzzeraStatECR();
                         break;                    
                     // Each optional report runs only if every earlier step succeeded. The daily
                     // closing comes last and is skipped if any report failed.
                     case "01": // Rapporto zeta
-                        if (iidd == IDMsg.NoError && _tcfg.StampaStatRepartiInChiusura)
-                            iidd = (IDMsg)RapportoVenditeReparti(out msg);
-                        if (iidd == IDMsg.NoError && _tcfg.StampaStatPagamentiInChiusura)
-                            iidd = (IDMsg)RapportoPagamenti(out msg);
-                        if (iidd == IDMsg.NoError && _tcfg.StampaStatRiepilogoIncassiInChiusura)
-                            iidd = (IDMsg)RapportoRiepilogativo(out msg);
-                        if (iidd == IDMsg.NoError && _tcfg.StampaStatSuddivisioneIncassiInChiusura)
-                            iidd = (IDMsg)RapportoSuddivisioneIncassi(out msg);
-                        if (iidd == IDMsg.NoError && _tcfg.StampaStatEcrInChiusura)
-                            iidd = (IDMsg)_sf.Output.driverFPU.StampaStatistiche(out msg);
-                        if (iidd == IDMsg.NoError)
+                        if (esito == IDMsg.NoError && _tcfg.StampaStatRepartiInChiusura)
+                            esito = (IDMsg)RapportoVenditeReparti(out msg);
+                        if (esito == IDMsg.NoError && _tcfg.StampaStatPagamentiInChiusura)
+                            esito = (IDMsg)RapportoPagamenti(out msg);
+                        if (esito == IDMsg.NoError && _tcfg.StampaStatRiepilogoIncassiInChiusura)
+                            esito = (IDMsg)RapportoRiepilogativo(out msg);
+                        if (esito == IDMsg.NoError && _tcfg.StampaStatSuddivisioneIncassiInChiusura)
+                            esito = (IDMsg)RapportoSuddivisioneIncassi(out msg);
+                        if (esito == IDMsg.NoError && _tcfg.StampaStatEcrInChiusura)
+                            esito = (IDMsg)_sf.Output.driverFPU.StampaStatistiche(out msg);
+                        if (esito == IDMsg.NoError)
                         {
                             // The setting is read before the closing. Suspended tables and
                             // umbrellas are cleared further down, only when the closing also
                             // succeeds.
                             clearArray = _tcfg.EODClearSctSospesi;
-                            iidd = (IDMsg)ChiusuraGiornaliera(out msg);
+                            esito = (IDMsg)ChiusuraGiornaliera(out msg);
                         }
                         break;
                     case "02": // Rapporto X o Rapporto Y
-                        iidd = (IDMsg)_sf.Output.driverFPU.LetturaGiornaliera(out msg);
+                        esito = (IDMsg)_sf.Output.driverFPU.LetturaGiornaliera(out msg);
                         break;
                     case "03": // Rapporto Statistiche ECR StampaRapportoSTATECR
-                        iidd = (IDMsg)_sf.Output.driverFPU.StampaStatistiche(out msg);
+                        esito = (IDMsg)_sf.Output.driverFPU.StampaStatistiche(out msg);
                         break; 
                     case "04":// Rapporto limitato articoli
-                        iidd = (IDMsg)RapportoVenditeArticoli(out msg);
+                        esito = (IDMsg)RapportoVenditeArticoli(out msg);
                         break;
                     case "05":// Rapportolimitato Reparti
-                        iidd = (IDMsg)RapportoVenditeReparti(out msg);
+                        esito = (IDMsg)RapportoVenditeReparti(out msg);
                         break;
                     case "06":// Rapporto limitato Pagamenti
-                        iidd = (IDMsg)RapportoPagamenti(out msg);
+                        esito = (IDMsg)RapportoPagamenti(out msg);
                         break;
                     case "07":// Rapporto Riepilogativo
-                        iidd = (IDMsg)RapportoRiepilogativo(out msg);
+                        esito = (IDMsg)RapportoRiepilogativo(out msg);
                         break;
                     case "08":// Rapporto suddivisione incassi per reparto
-                        iidd = (IDMsg)RapportoSuddivisioneIncassi(out msg);
+                        esito = (IDMsg)RapportoSuddivisioneIncassi(out msg);
                         break; 
-                    // An unknown sequence does nothing. iidd stays NoError, so the normal
+                    // An unknown sequence does nothing. esito stays NoError, so the normal
                     // end-of-report message is still shown.
                     default:
                         break;
                 }
-                if (iidd != IDMsg.NoError)
+                if (esito != IDMsg.NoError)
                 {
-                    VisualizzaErrore(iidd, true);
+                    VisualizzaErrore(esito, true);
                     return;
                 }
                 // This is reached only on success, so a failed closing keeps the suspended tables

@@ -299,7 +299,7 @@ namespace SaleEngineLibrary
                 TimeSpan ts = new TimeSpan(fromDate.Ticks - toDate.Ticks);
                 // Since both dates are midnights, days equals numeroGiorni.
                 long days = (long)ts.TotalDays;
-                List<string> filesdelete = new List<string>();
+                List<string> fileDaTenere = new List<string>();
                 string appoFilePath = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Vendite");
                 if (!System.IO.Directory.Exists(appoFilePath))
                 {
@@ -308,7 +308,7 @@ namespace SaleEngineLibrary
                 // Builds the names to keep, counting backwards from today to toDate.
                 for (long i = days; i >= 0; i--)
                 {
-                    filesdelete.Add(System.IO.Path.Combine(appoFilePath, "SC" + toDate.AddDays(i).ToString("ddMMyy") + ".xml"));
+                    fileDaTenere.Add(System.IO.Path.Combine(appoFilePath, "SC" + toDate.AddDays(i).ToString("ddMMyy") + ".xml"));
                 }
 
                 List<string> existedDC = new List<string>(System.IO.Directory.GetFiles(appoFilePath, "SC*.xml").ToList());
@@ -316,7 +316,7 @@ namespace SaleEngineLibrary
 
                 // Compared as full path strings. GetFiles returns paths built on the same folder,
                 // so the names match the ones built above.
-                fileDelOK = existedDC.Except(filesdelete.Select(dcok => dcok)).Select(dc => { return dc; }).ToList();
+                fileDelOK = existedDC.Except(fileDaTenere.Select(dcok => dcok)).Select(dc => { return dc; }).ToList();
 
                 foreach (var item in fileDelOK)
                 {

@@ -783,16 +783,16 @@ namespace SaleEngineLibrary
 
                 // Only invoiceable customers are considered, and among them the last one in the
                 // list decides.
-                var guasti = from cli in _IA.Scontrino.ClientiFiscali
+                var fatturabili = from cli in _IA.Scontrino.ClientiFiscali
                              where cli.CanFattura == true
                              select cli;
 
                 // Returns 1 only when that last invoiceable customer wants the receipt saved. It
                 // returns 0 otherwise, including when there is no invoiceable customer.
-                if (guasti.Count() > 0 && guasti.Last().SalvaScontrino)
+                if (fatturabili.Count() > 0 && fatturabili.Last().SalvaScontrino)
                 {
                     result++;
-                    dati = guasti.Last();
+                    dati = fatturabili.Last();
                 }
             }
             catch (Exception ex)

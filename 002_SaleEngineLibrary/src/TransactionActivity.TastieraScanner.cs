@@ -651,15 +651,15 @@ namespace SaleEngineLibrary
         /// </summary>
         private void UtilizzoScannerVendita(string dati)
         {
-            Type d = this._db.IdentificaBarcode(dati, this.licenza.GestioneCartePrepagate);
-            if (d == typeof(Operatori))
+            Type tipoBarcode = this._db.IdentificaBarcode(dati, this.licenza.GestioneCartePrepagate);
+            if (tipoBarcode == typeof(Operatori))
             {
                 this.InizializzaSct();
                 this.AttivaOperatoreDaBarCode(dati);
             }
             else
             {
-                if (d == typeof(vrcorelib.CartePrepagate))
+                if (tipoBarcode == typeof(vrcorelib.CartePrepagate))
                 {
                     // A prepaid card returns early, so its digits go through
                     // UtilizzoCartaPrepagata only and are not queued twice.
@@ -673,7 +673,7 @@ namespace SaleEngineLibrary
                 {
                     this.VisualizzaErrore(IDMsg.Errore_generico, true);
                 }
-                else if (d == typeof(Articoli))
+                else if (tipoBarcode == typeof(Articoli))
                 {
                     this.InizializzaSct();
                     // Only an article barcode starts a sale. For any other recognised type, the
@@ -890,10 +890,10 @@ namespace SaleEngineLibrary
         private TipoTransazione TipoSct()
         {
             TipoTransazione tipo = TipoTransazione.Vendita;
-            List<HeaderSct> aa = (from valore in this._IA.Scontrino.ElementiScontrino
+            List<HeaderSct> intestazioni = (from valore in this._IA.Scontrino.ElementiScontrino
                                   where (valore.GetType() == typeof(HeaderSct))
                                   select ((HeaderSct)valore)).ToList<HeaderSct>();
-            foreach (HeaderSct h in aa)
+            foreach (HeaderSct h in intestazioni)
             {
                 tipo = h.TipologiaTransazione;
             }

@@ -167,12 +167,12 @@ namespace SaleEngineLibrary
 
             if (err == IDMsg.Ok)
             {
-                ClienteSct ippo = new ClienteSct();
+                ClienteSct appo = new ClienteSct();
 
-                ippo.PartitaIVA = Appo;
-                _IA.Scontrino.AddItemSct(ippo);
-                if (this.VisualizzaPartitaIVA(false, ippo) == IDMsg.Ok)
-                    ippo.Visualizzato = true;
+                appo.PartitaIVA = Appo;
+                _IA.Scontrino.AddItemSct(appo);
+                if (this.VisualizzaPartitaIVA(false, appo) == IDMsg.Ok)
+                    appo.Visualizzato = true;
             }
             if (err != IDMsg.Ok)
                 this.VisualizzaErrore(err, true);                

@@ -307,9 +307,9 @@ namespace SaleEngineLibrary
                             // stampo prima riga di comemnto con i dati dellì "articolo padre"
                             string rc = CommonElements.CaricaDescrizioneVarianti(art, _IA.Scontrino);
                             // stampare le eventuali righe di commento
-                            foreach (string syncB in CommonElements.RigheCommentoVariazione(40, rc))
+                            foreach (string rigaCommento in CommonElements.RigheCommentoVariazione(40, rc))
                             {
-                                TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(syncB));
+                                TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(rigaCommento));
                             }
                         }
                         else
@@ -342,9 +342,9 @@ namespace SaleEngineLibrary
                             // stampo prima riga di comemnto con i dati dellì "articolo padre"
                             string rc = CommonElements.CaricaDescrizioneVarianti(art, _IA.Scontrino);
                             // stampare le eventuali righe di commento
-                            foreach (string syncB in CommonElements.RigheCommentoVariazione(40, rc))
+                            foreach (string rigaCommento in CommonElements.RigheCommentoVariazione(40, rc))
                             {
-                                TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(syncB));
+                                TouchScreen.InviaAlTouch(EnumTipo.DISPLAY_CLIENTE, (byte)DC_OPCODE.RIGA_DIRIGA, Encoding.UTF8.GetBytes(rigaCommento));
                             }
                         }
 
