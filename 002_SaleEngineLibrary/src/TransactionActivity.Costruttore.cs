@@ -201,7 +201,6 @@ namespace SaleEngineLibrary
             }
             else
             {
-                ElencoTastiComando tn = t;
                 switch (_sequenzaAttiva)
                 {
                     // Cash in, cash out and credit recovery take only amount entry: digits, comma,
@@ -212,7 +211,7 @@ namespace SaleEngineLibrary
                     case Sequenze.Recupero_crediti:
                         {
 
-                            switch (tn)
+                            switch (t)
                             {
                                 case ElencoTastiComando.Zero:
                                 case ElencoTastiComando.Uno:

@@ -90,7 +90,6 @@ namespace SaleEngineLibrary
                         }
                         else
                         {
-                            StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
                             PagamentoSct pagamentoSct = new PagamentoSct
                             {
                                 CodicePagamento = "PREPAY",
@@ -142,8 +141,7 @@ namespace SaleEngineLibrary
                             // The state is read again after the payment because the fiscal
                             // operation can change it. The receipt is printed only when it has
                             // reached the state checked here.
-                            StatiScontrino statOld = this._IA.Scontrino.StatoScontrinoFiscale;
-                            if (statOld == StatiScontrino.StampaPossibile)
+                            if (this._IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.StampaPossibile)
                             {
                                 this.StampaScontrinoFiscale();
                             }
@@ -346,7 +344,7 @@ namespace SaleEngineLibrary
             }
             else
             {
-                InterfacciaDB.RisultatiDB risultatiDB = this._db.LeggiModificatore(codiceModificatore, ref modificatori, ref idmsg);
+                this._db.LeggiModificatore(codiceModificatore, ref modificatori, ref idmsg);
                 // This is rejected only when neither a default value nor an operator value exists.
                 // The check at line 332 also catches a value that is still zero after the later
                 // scaling.
@@ -385,8 +383,7 @@ namespace SaleEngineLibrary
                 }
                 ItemSct itemSct = new ItemSct();
                 decimal importo = 0m;
-                TipologiaSconto tipologia = (TipologiaSconto)modificatori.Tipologia;
-                switch (tipologia)
+                switch ((TipologiaSconto)modificatori.Tipologia)
                 {
                     case TipologiaSconto.Sconto_a_percentuale:
                         // Percentage discounts are truncated, not rounded, to two decimals: a
@@ -515,10 +512,9 @@ namespace SaleEngineLibrary
                 };
                 decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
-                TipologiaSconto tipologiaSconto = tipo;
-                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                if (tipo != TipologiaSconto.Sconto_a_importo)
                 {
-                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    if (tipo == TipologiaSconto.Sconto_a_percentuale)
                     {
                         importo = Convert.ToDecimal(valore) / 100m;
                         if (importo < 1m)
@@ -581,10 +577,9 @@ namespace SaleEngineLibrary
                 };
                 decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
-                TipologiaSconto tipologiaSconto = tipo;
-                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                if (tipo != TipologiaSconto.Sconto_a_importo)
                 {
-                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    if (tipo == TipologiaSconto.Sconto_a_percentuale)
                     {
                         importo = Convert.ToDecimal(valore) / 100m;
                         if (importo < 1m)
@@ -663,7 +658,6 @@ namespace SaleEngineLibrary
             }
             if (idmsg == IDMsg.Ok)
             {
-                StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
                 MovimentoCassettoSct movimentoCassettoSct = new MovimentoCassettoSct
                 {
                     Causale = causaliCassetto.id.ToString(),
@@ -704,11 +698,10 @@ namespace SaleEngineLibrary
             Operatori operatoreLetto = this._operatore;
             IDMsg idmsg = IDMsg.Ok;
             Operatori operatori;
-            TransactionActivity.Sequenze sequenzaAttiva = this._sequenzaAttiva;
             // Barcode sign-in and sign-out are allowed only when no sequence is active. With no
             // operator in the transaction, the scan signs one in; otherwise the scan must match
             // the current operator to sign them out.
-            if (sequenzaAttiva == Sequenze.Nessuna)
+            if (this._sequenzaAttiva == Sequenze.Nessuna)
             {
                 if (!this._operatore.AttivoInTransazione)
                 {

@@ -19,14 +19,13 @@ namespace SaleEngineLibrary
             
            
                 builder = new StringBuilder(string.Empty,40);
-                ElencoTastiComando[] comandoArray = tasti;
 
                
                     // Only the digit keys add to the text. Every other command key in the array is
                     // skipped, so an array with no digits leaves the builder empty.
-                    for (int i = 0; i < comandoArray.Length; i++)
+                    for (int i = 0; i < tasti.Length; i++)
                     {
-                     ElencoTastiComando comando = comandoArray[i];
+                     ElencoTastiComando comando = tasti[i];
                      
                      switch (comando)
                      {

@@ -546,12 +546,10 @@ namespace SaleEngineLibrary
 
         private void GestisciDivisioneConto()
         {
-            IDMsg returnMsg;
             // A null Attivo counts as not active.
             if (!(this._operatore.Attivo.HasValue && this._operatore.Attivo.GetValueOrDefault()))
             {
-                returnMsg = IDMsg.Errore_generico;
-                this.VisualizzaErrore(returnMsg, true);
+                this.VisualizzaErrore(IDMsg.Errore_generico, true);
             }
             else if (!File.Exists(CommonElements.FilePorzioneConto))
             {

@@ -25,7 +25,7 @@ namespace SaleEngineLibrary
             _codaTasti.Enqueue(t);
 
             string s = string.Empty;
-            var numerr = this.ElaboraSequenzaNumerica(out s);
+            this.ElaboraSequenzaNumerica(out s);
 
             if (!_operatore.AttivoInTransazione)
             {
@@ -84,7 +84,7 @@ namespace SaleEngineLibrary
             _codaTasti.Enqueue(t);
 
             string s = string.Empty;
-            var numerr = this.ElaboraSequenzaNumerica(out s);
+            this.ElaboraSequenzaNumerica(out s);
         }
 
         /// <summary>
@@ -548,7 +548,6 @@ namespace SaleEngineLibrary
 
             if(err == IDMsg.Ok)
             {
-                StatiScontrino sconPrec = _IA.Scontrino.StatoScontrinoFiscale;
                 PagamentoSct appo = new PagamentoSct();
                 appo.CodicePagamento = codPAG;
                 appo.AmmontarePagamento = this._PrezzoImpostato;
@@ -608,16 +607,11 @@ namespace SaleEngineLibrary
                          Value = grps.Sum(g => g.PrezzoFinale)   // mi genera il foreach quindi prendo tutto
                      }).ToList();
 
-            int icq = q.Count();
-
             // Only quantity-type links with a positive residual count here. Value-type links are
             // handled in CPLinkValArt.
             var linkss = (from lnk in pagmDB.LinkCartePrepagate_Articoli.Where(lq => lq.TipoLegame == (int)CartePrepagate.TipoLinkResiduo.Quantita && lq.Residuo > 0)
                           select new { CodiceArticolo = lnk.CodiceArticolo, Residuo = lnk.Residuo }
                           ).ToList();
-
-            int icl = linkss.Count();
-
 
             var lnks = from LnQ in q
                        join lnk in linkss on LnQ.codArt equals lnk.CodiceArticolo
