@@ -121,7 +121,7 @@ namespace SaleEngineLibrary
             errMsg = string.Empty;
             if (!dati.elencoReparti.Any(p => p.Fincatura != true))
                 return 0;
-            return DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, lista.ToArray(), true, out errMsg);
+            return DriverCDP.InviaComando(dati.Ip, dati.Porta, lista.ToArray(), true, out errMsg);
         }
 
         /// <summary>
@@ -181,7 +181,7 @@ namespace SaleEngineLibrary
                     // errMsg keeps the message from the send that failed.
                     if (Invio == 0)
                     {
-                        Invio = DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, ritorno.ToArray(), true, out errMsg);
+                        Invio = DriverCDP.InviaComando(dati.Ip, dati.Porta, ritorno.ToArray(), true, out errMsg);
                         // Once printed, the department leaves the box, so a box saved back after
                         // a later failure holds only what is still to print.
                         if (Invio == 0)
@@ -242,7 +242,7 @@ namespace SaleEngineLibrary
 
                     if (Invio == 0)
                     {
-                        Invio = DriverCDP.InviaComando(((CPBox)dati).Ip, ((CPBox)dati).Porta, ritorno.ToArray(), true, out errMsg);
+                        Invio = DriverCDP.InviaComando(dati.Ip, dati.Porta, ritorno.ToArray(), true, out errMsg);
                         // Once printed, the department leaves the box, so a box saved back after
                         // a later failure holds only what is still to print.
                         if (Invio == 0)

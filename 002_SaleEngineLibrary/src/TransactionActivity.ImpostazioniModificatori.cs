@@ -663,7 +663,7 @@ namespace SaleEngineLibrary
                     Causale = causaliCassetto.id.ToString(),
                     CodicePagamento = causaliCassetto.CodiceTender,
                     AmmontarePagamento = this._PrezzoImpostato,
-                    TipoMCC = (TipologiaMCC)(byte)causaliCassetto.TipoCausale,
+                    TipoMCC = (TipologiaMCC)causaliCassetto.TipoCausale,
                     DescrizioneCausale = causaliCassetto.AlfaCausale
                 };
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = this.OperazionePagamento();
