@@ -113,8 +113,8 @@ namespace SaleEngineLibrary
                                 Validita = FlagValidita.Valido
                             };
                             // Each linked article is stored as "code|1|value0|value1" for
-                            // quantity-based links, and as "code|0|…" for value-based links at
-                            // line 110. The second element must be a decimal, or the cast throws.
+                            // quantity-based links, and as "code|0|…" for value-based links.
+                            // The second element must be a decimal, or the cast throws.
                             cartaPrepagataSct.ElencoArticoli.AddRange(linkPerQta.Keys.Select((string item) => string.Concat(new object[]
                             {
                         item,
@@ -346,7 +346,7 @@ namespace SaleEngineLibrary
             {
                 this._db.LeggiModificatore(codiceModificatore, ref modificatori, ref idmsg);
                 // This is rejected only when neither a default value nor an operator value exists.
-                // The check at line 332 also catches a value that is still zero after the later
+                // The zero check below also catches a value that is still zero after the later
                 // scaling.
                 if (modificatori.ValorePredefinito == 0m && this._ModificatoreImpostato == 0m)
                 {
