@@ -15,65 +15,65 @@ namespace SaleEngineLibrary
         private void EffettuaPagamentoConCartaPrepagata(string codcarta)
         {
             IDMsg idmsg;
-            string text = string.Empty;
-            idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codice = string.Empty;
+            idmsg = this.ElaboraSequenzaNumerica(out codice);
             // A code passed in, for example from a scan, takes priority over digits typed on the
             // keypad. Blank or whitespace-only codes fall back to the keypad text.
             if (!string.IsNullOrEmpty(codcarta) && !string.IsNullOrWhiteSpace(codcarta))
             {
-                text = codcarta;
+                codice = codcarta;
             }
             CartePrepagate cartePrepagate = new CartePrepagate();
-            Dictionary<string, object[]> dictionary = new Dictionary<string, object[]>();
-            Dictionary<string, object[]> dictionary2 = new Dictionary<string, object[]>();
+            Dictionary<string, object[]> linkPerQta = new Dictionary<string, object[]>();
+            Dictionary<string, object[]> linkPerValore = new Dictionary<string, object[]>();
             // The pending quantity and price are reset before use, because _PrezzoImpostato is
             // reused here as the card payment amount.
-            this._qtaImpostata = new decimal(0U);
-            this._PrezzoImpostato = new decimal(0U);
-            if (text == string.Empty)
+            this._qtaImpostata = 0m;
+            this._PrezzoImpostato = 0m;
+            if (codice == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             // The same card code can be used only once per receipt. A second swipe of a card
             // already present as a CartaPrepagataSct item is refused before the database is read.
-            if (idmsg == (IDMsg)0U && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == text).Count<ItemSct>() > 0)
+            if (idmsg == IDMsg.Ok && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == codice).Count<ItemSct>() > 0)
             {
-                idmsg = (IDMsg)10102U;
+                idmsg = IDMsg.CartaPrepagataGiaUtilizzata;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
-                this._db.LeggiCartaPrepagata(text, ref cartePrepagate, ref idmsg);
-                if (idmsg == (IDMsg)0U)
+                this._db.LeggiCartaPrepagata(codice, ref cartePrepagate, ref idmsg);
+                if (idmsg == IDMsg.Ok)
                 {
-                    List<string> list = (from s in cartePrepagate.LinkCartePrepagate_Articoli
+                    List<string> articoliCollegati = (from s in cartePrepagate.LinkCartePrepagate_Articoli
                                          select s.CodiceArticolo).ToList<string>();
-                    if (list.Count > 0)
+                    if (articoliCollegati.Count > 0)
                     {
                         // Cards linked to articles are checked on the sum of the per-article
                         // residues, not on the card balance. A card whose residues add up to zero
                         // or less is refused even if its overall balance is positive.
                         if ((from s in cartePrepagate.LinkCartePrepagate_Articoli
-                             select (decimal)(double)s.Residuo).Sum() <= new decimal(0U))
+                             select (decimal)s.Residuo).Sum() <= 0m)
                         {
-                            idmsg = (IDMsg)10103U;
+                            idmsg = IDMsg.CartaPrepagataSenzaCredito;
                         }
                         else if (this._IA.Scontrino.Articoli != null)
                         {
-                            dictionary = this.CPLinkQtaArt(list, cartePrepagate);
-                            dictionary2 = this.CPLinkValArt(list, cartePrepagate);
-                            this._PrezzoImpostato = new decimal(0U);
+                            linkPerQta = this.CPLinkQtaArt(articoliCollegati, cartePrepagate);
+                            linkPerValore = this.CPLinkValArt(articoliCollegati, cartePrepagate);
+                            this._PrezzoImpostato = 0m;
                             // The payment amount is the sum of the first element of every entry
                             // from both the quantity-based and the value-based article maps. If no
                             // receipt articles exist, the amount stays zero and is rejected below.
-                            this._PrezzoImpostato += (from l in dictionary.Values
+                            this._PrezzoImpostato += (from l in linkPerQta.Values
                                                       select (decimal)l[0]).Sum();
-                            this._PrezzoImpostato += (from l in dictionary2.Values
+                            this._PrezzoImpostato += (from l in linkPerValore.Values
                                                       select (decimal)l[0]).Sum();
                         }
                     }
-                    else if (cartePrepagate.Saldo <= new decimal(0U))
+                    else if (cartePrepagate.Saldo <= 0m)
                     {
-                        idmsg = (IDMsg)10103U;
+                        idmsg = IDMsg.CartaPrepagataSenzaCredito;
                     }
                     else
                     {
@@ -82,21 +82,20 @@ namespace SaleEngineLibrary
                         // 30.00 due, it pays 20.00.
                         this._PrezzoImpostato = ((cartePrepagate.Saldo >= this._IA.Scontrino.RimanenzaDaPagare) ? this._IA.Scontrino.RimanenzaDaPagare : cartePrepagate.Saldo);
                     }
-                    if (idmsg == (IDMsg)0U)
+                    if (idmsg == IDMsg.Ok)
                     {
-                        if (this._PrezzoImpostato == new decimal(0U))
+                        if (this._PrezzoImpostato == 0m)
                         {
-                            idmsg = (IDMsg)205U;
+                            idmsg = IDMsg.NessunImportoDaPagareConCarta;
                         }
                         else
                         {
-                            StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
                             PagamentoSct pagamentoSct = new PagamentoSct
                             {
                                 CodicePagamento = "PREPAY",
                                 DescrizionePagamento = "CARTA PREPAGATA",
                                 AmmontarePagamento = this._PrezzoImpostato,
-                                TipoPagamento = (TipologiaPagamento)9
+                                TipoPagamento = TipologiaPagamento.PrePay
                             };
                             // The payment goes to the fiscal layer first. The card item is added
                             // afterwards only if that call succeeded; a failure surfaces through
@@ -108,33 +107,33 @@ namespace SaleEngineLibrary
                                 CodiceCarta = cartePrepagate.Barcode,
                                 ImportoPagato = pagamentoSct.AmmontarePagamento,
                                 RagSocTitolare = (cartePrepagate.Cognome_Ragsoc + " " + cartePrepagate.Nome).Trim(),
-                                TipologiaCarta = ((list.Count == 0) ? 0 : 1),
+                                TipologiaCarta = ((articoliCollegati.Count == 0) ? 0 : 1),
                                 DataOraVendita = DateTime.Now,
                                 ProgressivoNelloScontrino = this._IA.Scontrino.ProgressivoSCTAttuale + 1,
-                                Validita = (FlagValidita)86
+                                Validita = FlagValidita.Valido
                             };
                             // Each linked article is stored as "code|1|value0|value1" for
-                            // quantity-based links, and as "code|0|…" for value-based links at
-                            // line 110. The second element must be a decimal, or the cast throws.
-                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary.Keys.Select((string item) => string.Concat(new object[]
+                            // quantity-based links, and as "code|0|…" for value-based links.
+                            // The second element must be a decimal, or the cast throws.
+                            cartaPrepagataSct.ElencoArticoli.AddRange(linkPerQta.Keys.Select((string item) => string.Concat(new object[]
                             {
                         item,
                         "|1|",
-                        dictionary[item][0].ToString(),
+                        linkPerQta[item][0].ToString(),
                         "|",
-                        ((decimal)dictionary[item][1]).ToString()
+                        ((decimal)linkPerQta[item][1]).ToString()
                             })).ToList<string>());
-                            cartaPrepagataSct.ElencoArticoli.AddRange(dictionary2.Keys.Select((string item) => string.Concat(new object[]
+                            cartaPrepagataSct.ElencoArticoli.AddRange(linkPerValore.Keys.Select((string item) => string.Concat(new object[]
                             {
                         item,
                         "|0|",
-                        dictionary2[item][0].ToString(),
+                        linkPerValore[item][0].ToString(),
                         "|",
-                        ((decimal)dictionary2[item][1]).ToString()
+                        ((decimal)linkPerValore[item][1]).ToString()
                             })).ToList<string>());
                             // The item is added only if an equal item is not already on the
                             // receipt.
-                            if (idmsg == (IDMsg)0U && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
+                            if (idmsg == IDMsg.Ok && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
                             {
                                 this._IA.Scontrino.AddItemSct(cartaPrepagataSct);
                             }
@@ -142,8 +141,7 @@ namespace SaleEngineLibrary
                             // The state is read again after the payment because the fiscal
                             // operation can change it. The receipt is printed only when it has
                             // reached the state checked here.
-                            StatiScontrino statOld = this._IA.Scontrino.StatoScontrinoFiscale;
-                            if (statOld == (StatiScontrino)6)
+                            if (this._IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.StampaPossibile)
                             {
                                 this.StampaScontrinoFiscale();
                             }
@@ -151,7 +149,7 @@ namespace SaleEngineLibrary
                     }
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -162,42 +160,42 @@ namespace SaleEngineLibrary
             this.Clear(ElencoTastiComando.CommandX);
             // Drawer and credit sequences may start only in the three receipt states listed. Any
             // other state is refused before the sequence is changed.
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
             // The touch screen is sent a false flag before the sequence switches. The same call
             // appears in all three cash sequence starters.
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.CashOUT;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6004U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Uscita_Cassa) }, true, false);
         }
 
         private void IniziaVersamento()
         {
             this.Clear(ElencoTastiComando.CommandX);
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.CashIN;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6005U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Entrata_Cassa) }, true, false);
         }
 
         private void IniziaRecuperoCrediti()
         {
             this.Clear(ElencoTastiComando.CommandX);
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
                 return;
             }
-            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch((EnumTipo)2, 3, BitConverter.GetBytes(false));
+            VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.CRITICO, 3, BitConverter.GetBytes(false));
             this._sequenzaAttiva = Sequenze.Recupero_crediti;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)6006U) }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Recupero_credito) }, true, false);
         }
 
         private void AttivaCorrezione()
@@ -210,28 +208,28 @@ namespace SaleEngineLibrary
         {
             this.Clear(ElencoTastiComando.CommandX);
             this._sequenzaAttiva = Sequenze.Reso;
-            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio((IDMsg)27U) + ":" }, true, false);
+            this.VisualizzaMsg(new string[] { this._messaggi.Messaggio(IDMsg.Reso) + ":" }, true, false);
         }
 
         private void Moltiplica(bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            string quantita = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out quantita);
+            if (idmsg == IDMsg.Ok)
             {
                 // An empty or non-positive quantity is rejected. int.Parse throws on non-numeric
                 // text or text too long for an int, and that exception is not caught here.
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (quantita == string.Empty || int.Parse(quantita) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
                 return;
             }
-            this._qtaImpostata = Convert.ToDecimal(text);
+            this._qtaImpostata = Convert.ToDecimal(quantita);
             if (Visualizza)
             {
                 this.VisualizzaMoltiplicazione();
@@ -240,28 +238,28 @@ namespace SaleEngineLibrary
 
         private void ImpostaPrezzo(bool AccettaValoreZero, bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            string prezzo = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out prezzo);
+            if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (prezzo == string.Empty || int.Parse(prezzo) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // The price is keyed in cents, so "1250" becomes 12.50.
-                this._PrezzoImpostato = Convert.ToDecimal(text) / 100m;
+                this._PrezzoImpostato = Convert.ToDecimal(prezzo) / 100m;
                 if (Visualizza)
                 {
                     this.VisualizzaImpostazionePrezzo();
                     return;
                 }
             }
-            else if (AccettaValoreZero && idmsg == (IDMsg)6U)
+            else if (AccettaValoreZero && idmsg == IDMsg.Formato_dati_errato)
             {
-                idmsg = (IDMsg)0U;
+                idmsg = IDMsg.Ok;
             }
             else
             {
@@ -276,18 +274,18 @@ namespace SaleEngineLibrary
 
         private void ImpostaPercSconto(bool Visualizza)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            string percentuale = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out percentuale);
+            if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (percentuale == string.Empty || int.Parse(percentuale) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
-                this._PercScontoImpostata = Convert.ToDecimal(text) / 100m;
+                this._PercScontoImpostata = Convert.ToDecimal(percentuale) / 100m;
                 // Input is keyed in hundredths. "1500" becomes 15.00%, and "15" becomes 0.15,
                 // which is scaled back to 15%. A true fraction of a percent below 1 can therefore
                 // never be entered.
@@ -309,21 +307,21 @@ namespace SaleEngineLibrary
 
         private void ImpostaValoreModificatore()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
-            if (idmsg == (IDMsg)0U)
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
+            if (idmsg == IDMsg.Ok)
             {
-                if (text == string.Empty || int.Parse(text) <= 0)
+                if (valore == string.Empty || int.Parse(valore) <= 0)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
-                this._ModificatoreImpostato = Convert.ToDecimal(text) / 100m;
+                this._ModificatoreImpostato = Convert.ToDecimal(valore) / 100m;
                 // An amount modifier keyed in cents is multiplied by the pending quantity: "150"
                 // with quantity 2 gives 3.00.
-                if (this._qtaImpostata != new decimal(0U))
+                if (this._qtaImpostata != 0m)
                 {
                     this._ModificatoreImpostato *= this._qtaImpostata;
                     return;
@@ -337,30 +335,30 @@ namespace SaleEngineLibrary
 
         private void EffettuaModificatore()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codiceModificatore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out codiceModificatore);
             Modificatori modificatori = new Modificatori();
-            if (text == string.Empty)
+            if (codiceModificatore == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
-                InterfacciaDB.RisultatiDB risultatiDB = this._db.LeggiModificatore(text, ref modificatori, ref idmsg);
+                this._db.LeggiModificatore(codiceModificatore, ref modificatori, ref idmsg);
                 // This is rejected only when neither a default value nor an operator value exists.
-                // The check at line 332 also catches a value that is still zero after the later
+                // The zero check below also catches a value that is still zero after the later
                 // scaling.
-                if (modificatori.ValorePredefinito == new decimal(0U) && this._ModificatoreImpostato == new decimal(0U))
+                if (modificatori.ValorePredefinito == 0m && this._ModificatoreImpostato == 0m)
                 {
-                    idmsg = (IDMsg)203U;
+                    idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
                 }
                 // A non-zero default on the modifier record always replaces any value the operator
                 // keyed before. The multiplier quantity then scales it, so a default of 2.00 with
                 // quantity 3 gives 6.00.
-                if (modificatori.ValorePredefinito != new decimal(0U))
+                if (modificatori.ValorePredefinito != 0m)
                 {
                     this._ModificatoreImpostato = modificatori.ValorePredefinito;
-                    if (this._qtaImpostata != new decimal(0U))
+                    if (this._qtaImpostata != 0m)
                     {
                         this._ModificatoreImpostato *= this._qtaImpostata;
                     }
@@ -369,12 +367,12 @@ namespace SaleEngineLibrary
                 {
                     this._ModificatoreImpostato *= 100m;
                 }
-                if (this._ModificatoreImpostato == new decimal(0U))
+                if (this._ModificatoreImpostato == 0m)
                 {
-                    idmsg = (IDMsg)6U;
+                    idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // While the correction sequence is active, the same modifier is sent as a
                 // correction instead of a positive operation.
@@ -384,21 +382,20 @@ namespace SaleEngineLibrary
                     tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.Correzione;
                 }
                 ItemSct itemSct = new ItemSct();
-                decimal num = new decimal(0);
-                TipologiaSconto tipologia = (TipologiaSconto)modificatori.Tipologia;
-                switch (tipologia)
+                decimal importo = 0m;
+                switch ((TipologiaSconto)modificatori.Tipologia)
                 {
                     case TipologiaSconto.Sconto_a_percentuale:
                         // Percentage discounts are truncated, not rounded, to two decimals: a
                         // subtotal of 12.35 at 15% gives 1.8525, which becomes 185.25 and is cut
                         // to 185, so the discount is 1.85.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * this._ModificatoreImpostato * 100m) / 100m;
                         break;
                     case (TipologiaSconto)2:
                     case (TipologiaSconto)4:
                         if (this._IA.Scontrino.Articoli == null || this._IA.Scontrino.Articoli.Length == 0)
                         {
-                            idmsg = (IDMsg)37U;
+                            idmsg = IDMsg.NessunArticoloNelloScontrino;
                         }
                         else
                         {
@@ -407,25 +404,25 @@ namespace SaleEngineLibrary
                             ArticoloSct articoloSct = this._IA.Scontrino.Articoli.Last<ArticoloSct>();
                             if (CommonElements.EsenzioneIVA(articoloSct.AliquotaIva))
                             {
-                                idmsg = (IDMsg)908U;
+                                idmsg = IDMsg.ArticoloEsenteIva;
                             }
-                            else if (articoloSct.PrezzoFinale == new decimal(0U))
+                            else if (articoloSct.PrezzoFinale == 0m)
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else if (modificatori.Tipologia == 2)
                             {
                                 // The same truncation applies to the last item's final price: a
                                 // price of 9.99 at 10% gives 0.999, which is cut to 0.99.
-                                num = Math.Truncate(articoloSct.PrezzoFinale / 100m * this._ModificatoreImpostato * 100m) / 100m;
+                                importo = Math.Truncate(articoloSct.PrezzoFinale / 100m * this._ModificatoreImpostato * 100m) / 100m;
                             }
                             else if (this._ModificatoreImpostato > articoloSct.PrezzoFinale && modificatori.Segno == "-")
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else
                             {
-                                num = this._ModificatoreImpostato;
+                                importo = this._ModificatoreImpostato;
                             }
                         }
                         break;
@@ -436,20 +433,20 @@ namespace SaleEngineLibrary
                             // no upper limit.
                             if (this._ModificatoreImpostato > this._IA.Scontrino.SubTotaleFiscale)
                             {
-                                idmsg = (IDMsg)909U;
+                                idmsg = IDMsg.ValoreModificatoreNonValido;
                             }
                             else
                             {
-                                num = this._ModificatoreImpostato;
+                                importo = this._ModificatoreImpostato;
                             }
                         }
                         else
                         {
-                            num = this._ModificatoreImpostato;
+                            importo = this._ModificatoreImpostato;
                         }
                         break;
                 }
-                if (idmsg == (IDMsg)0U)
+                if (idmsg == IDMsg.Ok)
                 {
                     // The sign decides whether a ScontoSct or a MaggiorazioneSct is built, so a
                     // discount is stored as a positive amount with its own item type.
@@ -462,7 +459,7 @@ namespace SaleEngineLibrary
                             NumeroScatti = 1,
                             TipoSconto = (TipologiaSconto)modificatori.Tipologia,
                             DescrizioneSconto = modificatori.Descrizione,
-                            TotaleSconto = num
+                            TotaleSconto = importo
                         };
                     }
                     else
@@ -474,14 +471,14 @@ namespace SaleEngineLibrary
                             NumeroScatti = 1,
                             TipoMaggiorazione = (TipologiaSconto)modificatori.Tipologia,
                             DescrizioneMaggiorazione = modificatori.Descrizione,
-                            TotaleMaggiorazione = num
+                            TotaleMaggiorazione = importo
                         };
                     }
                     idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, itemSct);
                     this.VisualizzaOutput();
                 }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -489,22 +486,22 @@ namespace SaleEngineLibrary
 
         private void ScontoManualeAlSubtotale(TipologiaSconto tipo)
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
             // Only fixed-amount and percentage types are accepted for manual subtotal modifiers.
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
-                idmsg = (IDMsg)99997U;
+                idmsg = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
             }
-            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= 0m)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
-            else if (text == string.Empty)
+            else if (valore == string.Empty)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 ScontoSct scontoSct = new ScontoSct
                 {
@@ -513,33 +510,32 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoSconto = tipo
                 };
-                decimal num = new decimal(0);
+                decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
-                TipologiaSconto tipologiaSconto = tipo;
-                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                if (tipo != TipologiaSconto.Sconto_a_importo)
                 {
-                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    if (tipo == TipologiaSconto.Sconto_a_percentuale)
                     {
-                        num = Convert.ToDecimal(text) / 100m;
-                        if (num < 1m)
+                        importo = Convert.ToDecimal(valore) / 100m;
+                        if (importo < 1m)
                         {
-                            num *= 100m;
+                            importo *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto) + ": " + importo.ToString() + "%");
                         // The typed digits are divided by 100 and, if the result is below 1,
                         // multiplied by 100 again, so the operator can key either "15" or "1500"
                         // for 15%. The result is then truncated against the subtotal: 15% of 20.07
                         // is 3.0105, which becomes 3.01.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * importo * 100m) / 100m;
                     }
                 }
                 else
                 {
-                    num = Convert.ToDecimal(text) / 100m;
-                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)901U));
+                    importo = Convert.ToDecimal(valore) / 100m;
+                    stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Sconto));
                 }
                 scontoSct.DescrizioneSconto = stringBuilder.ToString();
-                scontoSct.TotaleSconto = num;
+                scontoSct.TotaleSconto = importo;
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
                 if (this._sequenzaAttiva == Sequenze.Correzione)
                 {
@@ -548,7 +544,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, scontoSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -556,21 +552,21 @@ namespace SaleEngineLibrary
 
         private void MaggiorazioneManualeAlSubtotale(TipologiaSconto tipo)
         {
-            string s = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out s);
+            string valore = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
             if (tipo != TipologiaSconto.Sconto_a_importo && tipo != TipologiaSconto.Sconto_a_percentuale)
             {
-                idmsg = (IDMsg)99997U;
+                idmsg = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
             }
-            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= new decimal(0U))
+            else if (tipo == TipologiaSconto.Sconto_a_percentuale && this._IA.Scontrino.RimanenzaDaPagare <= 0m)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
-            else if (s == string.Empty)
+            else if (valore == string.Empty)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 MaggiorazioneSct maggiorazioneSct = new MaggiorazioneSct
                 {
@@ -579,32 +575,31 @@ namespace SaleEngineLibrary
                     NumeroScatti = 1,
                     TipoMaggiorazione = tipo
                 };
-                decimal num = new decimal(0);
+                decimal importo = 0m;
                 StringBuilder stringBuilder = new StringBuilder(string.Empty, 40);
-                TipologiaSconto tipologiaSconto = tipo;
-                if (tipologiaSconto != TipologiaSconto.Sconto_a_importo)
+                if (tipo != TipologiaSconto.Sconto_a_importo)
                 {
-                    if (tipologiaSconto == TipologiaSconto.Sconto_a_percentuale)
+                    if (tipo == TipologiaSconto.Sconto_a_percentuale)
                     {
-                        num = Convert.ToDecimal(s) / 100m;
-                        if (num < 1m)
+                        importo = Convert.ToDecimal(valore) / 100m;
+                        if (importo < 1m)
                         {
-                            num *= 100m;
+                            importo *= 100m;
                         }
-                        stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U) + ": " + num.ToString() + "%");
+                        stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione) + ": " + importo.ToString() + "%");
                         // This uses the same two-step scaling and truncation as the manual
-                        // subtotal discount. The label text is built before num is overwritten, so
+                        // subtotal discount. The label text is built before importo is overwritten, so
                         // the printed percentage is the rate and not the amount.
-                        num = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * num * 100m) / 100m;
+                        importo = Math.Truncate(this._IA.Scontrino.SubTotaleFiscale / 100m * importo * 100m) / 100m;
                     }
                 }
                 else
                 {
-                    num = Convert.ToDecimal(s) / 100m;
-                    stringBuilder.Append(this._messaggi.Messaggio((IDMsg)904U));
+                    importo = Convert.ToDecimal(valore) / 100m;
+                    stringBuilder.Append(this._messaggi.Messaggio(IDMsg.Maggiorazione));
                 }
                 maggiorazioneSct.DescrizioneMaggiorazione = stringBuilder.ToString();
-                maggiorazioneSct.TotaleMaggiorazione = num;
+                maggiorazioneSct.TotaleMaggiorazione = importo;
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
                 if (this._sequenzaAttiva == Sequenze.Correzione)
                 {
@@ -613,7 +608,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, maggiorazioneSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -621,24 +616,24 @@ namespace SaleEngineLibrary
 
         private void EffettuaMovimentoCassetto()
         {
-            string text = string.Empty;
-            IDMsg idmsg = this.ElaboraSequenzaNumerica(out text);
+            string codiceCausale = string.Empty;
+            IDMsg idmsg = this.ElaboraSequenzaNumerica(out codiceCausale);
             CausaliCassetto causaliCassetto = new CausaliCassetto();
             // A drawer movement needs an amount keyed first through the price entry and a reason
             // code typed now. The code must be numeric, or Convert.ToInt32 throws.
-            if (this._PrezzoImpostato == new decimal(0U))
+            if (this._PrezzoImpostato == 0m)
             {
-                idmsg = (IDMsg)203U;
+                idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            else if (text == string.Empty)
+            else if (codiceCausale == string.Empty)
             {
-                idmsg = (IDMsg)99998U;
+                idmsg = IDMsg.OperazioneNonConsentita;
             }
             else
             {
-                this._db.LeggiCausaleMovimento(Convert.ToInt32(text), ref causaliCassetto, ref idmsg);
+                this._db.LeggiCausaleMovimento(Convert.ToInt32(codiceCausale), ref causaliCassetto, ref idmsg);
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
                 // With cents disabled, a value below 1 is read as having been keyed in whole units
                 // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when a remaining
@@ -656,20 +651,19 @@ namespace SaleEngineLibrary
                 }
                 // The quantity multiplier is applied after the cents scaling, so 0.05 with
                 // quantity 4 gives 20.00 when cents are off.
-                if (this._qtaImpostata != new decimal(0U))
+                if (this._qtaImpostata != 0m)
                 {
                     this._PrezzoImpostato *= this._qtaImpostata;
                 }
             }
-            if (idmsg == (IDMsg)0U)
+            if (idmsg == IDMsg.Ok)
             {
-                StatiScontrino statoScontrinoFiscale = this._IA.Scontrino.StatoScontrinoFiscale;
                 MovimentoCassettoSct movimentoCassettoSct = new MovimentoCassettoSct
                 {
                     Causale = causaliCassetto.id.ToString(),
                     CodicePagamento = causaliCassetto.CodiceTender,
                     AmmontarePagamento = this._PrezzoImpostato,
-                    TipoMCC = (TipologiaMCC)(byte)causaliCassetto.TipoCausale,
+                    TipoMCC = (TipologiaMCC)causaliCassetto.TipoCausale,
                     DescrizioneCausale = causaliCassetto.AlfaCausale
                 };
                 ItemActivity.TipoOperazioneFiscale tipoOperazioneFiscale = this.OperazionePagamento();
@@ -677,7 +671,7 @@ namespace SaleEngineLibrary
                 this.VisualizzaOutput();
                 // A receipt is printed only for cash-in and cash-out; other operation kinds print
                 // nothing here. A movement refused by the fiscal call prints nothing.
-                if (idmsg == (IDMsg)0U)
+                if (idmsg == IDMsg.Ok)
                     switch (tipoOperazioneFiscale)
                     {
                         case ItemActivity.TipoOperazioneFiscale.CashIN:
@@ -688,7 +682,7 @@ namespace SaleEngineLibrary
                             break;
                     }
             }
-            if (idmsg != (IDMsg)0U)
+            if (idmsg != IDMsg.Ok)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -696,24 +690,23 @@ namespace SaleEngineLibrary
 
         private void AttivaOperatoreDaBarCode(string CodiceOperatore)
         {
-            if (this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)1 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)6 && this._IA.Scontrino.StatoScontrinoFiscale != (StatiScontrino)8)
+            if (this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerReso && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.Fiscalizzato_ECF && this._IA.Scontrino.StatoScontrinoFiscale != StatiScontrino.NumeratoPerAnnullo)
             {
-                this.VisualizzaErrore((IDMsg)99998U, true);
+                this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                 return;
             }
-            Operatori r = this._operatore;
-            IDMsg idmsg = (IDMsg)0U;
+            Operatori operatoreLetto = this._operatore;
+            IDMsg idmsg = IDMsg.Ok;
             Operatori operatori;
-            TransactionActivity.Sequenze sequenzaAttiva = this._sequenzaAttiva;
             // Barcode sign-in and sign-out are allowed only when no sequence is active. With no
             // operator in the transaction, the scan signs one in; otherwise the scan must match
             // the current operator to sign them out.
-            if (sequenzaAttiva == Sequenze.Nessuna)
+            if (this._sequenzaAttiva == Sequenze.Nessuna)
             {
                 if (!this._operatore.AttivoInTransazione)
                 {
                     // On a failed lookup, the current operator's code and password are cleared.
-                    if (this._db.LeggiOperatore(CodiceOperatore, ref r, ref idmsg) != InterfacciaDB.RisultatiDB.OK)
+                    if (this._db.LeggiOperatore(CodiceOperatore, ref operatoreLetto, ref idmsg) != InterfacciaDB.RisultatiDB.OK)
                     {
                         this._operatore.Codice = string.Empty;
                         this._operatore.PWD = string.Empty;
@@ -724,24 +717,24 @@ namespace SaleEngineLibrary
                     // come from the record and not from any earlier session.
                     this._operatore = new OperatoreTransazione
                     {
-                        Attivo = r.Attivo,
+                        Attivo = operatoreLetto.Attivo,
                         AttivoInTransazione = true,
-                        AutorizzaAnnulloSct = r.AutorizzaAnnulloSct,
-                        AutorizzaAperturaCassetto = r.AutorizzaAperturaCassetto,
-                        AutorizzaCorrezione = r.AutorizzaCorrezione,
-                        AutorizzaMaggManuali = r.AutorizzaMaggManuali,
-                        AutorizzaPrezziAlternativi = r.AutorizzaPrezziAlternativi,
-                        AutorizzaScontiManuali = r.AutorizzaScontiManuali,
-                        AutorizzaSospensioneSct = r.AutorizzaSospensioneSct,
-                        AutorizzaSupLimitiTender = r.AutorizzaSupLimitiTender,
-                        Codice = r.Codice,
-                        Descrizione = r.Descrizione,
-                        Livello = r.Livello,
-                        PWD = r.PWD
+                        AutorizzaAnnulloSct = operatoreLetto.AutorizzaAnnulloSct,
+                        AutorizzaAperturaCassetto = operatoreLetto.AutorizzaAperturaCassetto,
+                        AutorizzaCorrezione = operatoreLetto.AutorizzaCorrezione,
+                        AutorizzaMaggManuali = operatoreLetto.AutorizzaMaggManuali,
+                        AutorizzaPrezziAlternativi = operatoreLetto.AutorizzaPrezziAlternativi,
+                        AutorizzaScontiManuali = operatoreLetto.AutorizzaScontiManuali,
+                        AutorizzaSospensioneSct = operatoreLetto.AutorizzaSospensioneSct,
+                        AutorizzaSupLimitiTender = operatoreLetto.AutorizzaSupLimitiTender,
+                        Codice = operatoreLetto.Codice,
+                        Descrizione = operatoreLetto.Descrizione,
+                        Livello = operatoreLetto.Livello,
+                        PWD = operatoreLetto.PWD
                     };
                     this.VisualizzaMsg(new string[]
                     {
-                        this._messaggi.Messaggio((IDMsg)305U) + ":",
+                        this._messaggi.Messaggio(IDMsg.Attivoin) + ":",
                         this._operatore.Descrizione
                     }, true, false);
                     return;
@@ -749,7 +742,7 @@ namespace SaleEngineLibrary
                 operatori = new Operatori();
                 if (this._db.LeggiOperatore(CodiceOperatore, ref operatori, ref idmsg) == InterfacciaDB.RisultatiDB.OK)
                 {
-                    if (idmsg != (IDMsg)0U)
+                    if (idmsg != IDMsg.Ok)
                     {
                         this.VisualizzaErrore(idmsg, true);
                         return;
@@ -761,12 +754,12 @@ namespace SaleEngineLibrary
                         this._operatore.AttivoInTransazione = false;
                         this.VisualizzaMsg(new string[]
                         {
-                    this._messaggi.Messaggio((IDMsg)308U)}, true, false);
+                    this._messaggi.Messaggio(IDMsg.TerminatoDa)}, true, false);
                         return;
                     }
                     else
                     {
-                        this.VisualizzaErrore((IDMsg)99998U, true);
+                        this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                         return;
                     }
                 }
@@ -774,13 +767,13 @@ namespace SaleEngineLibrary
             }
             else
             {
-                this.VisualizzaErrore((IDMsg)99997U, true);
+                this.VisualizzaErrore(IDMsg.MSG_FUNZIONE_NON_DISPONIBILE, true);
             }
         }
 
         private int RapportoVenditeArticoli(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
@@ -789,95 +782,95 @@ namespace SaleEngineLibrary
                 // Every report loads the working receipt collection first. Each step runs only if
                 // the previous one returned 0, and any exception becomes 99999 with the full
                 // exception text.
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportArticoli(collectedStatistica);
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
 
         private int RapportoVenditeReparti(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
                 StatisticaVendutoReparti collectedStatistica = new StatisticaVendutoReparti();
                 DataCollection deviceScontriniDCToRead = new DataCollection();
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = collectedStatistica.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportReparti(collectedStatistica);
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
 
         private int RapportoPagamenti(out string msgErr)
         {
-            int num = 0;
+            int esito = 0;
             msgErr = string.Empty;
             try
             {
                 StatisticaPagamenti statisticaPagamenti = new StatisticaPagamenti();
                 DataCollection deviceScontriniDCToRead = new DataCollection();
-                num = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
-                if (num == 0)
+                esito = CommonElements.CaricaScontriniDCWORK(ref deviceScontriniDCToRead, ref msgErr);
+                if (esito == 0)
                 {
-                    num = statisticaPagamenti.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
+                    esito = statisticaPagamenti.CaricaDati(true, deviceScontriniDCToRead, ref msgErr);
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
-                    decimal creditoResiduo = new decimal(0);
+                    decimal creditoResiduo = 0m;
                     // A failure reading the remaining credit fails the whole payments report. Any
                     // non-zero result from the earlier steps is also reported as 99999.
                     if (this._db.LeggiCredito(ref creditoResiduo, ref msgErr) != InterfacciaDB.RisultatiDB.OK)
                     {
-                        num = 99999;
+                        esito = 99999;
                     }
                     else
                     {
                         statisticaPagamenti.CreditoResiduo = creditoResiduo;
                     }
                 }
-                if (num == 0)
+                if (esito == 0)
                 {
                     this.StampaReportPagamenti(statisticaPagamenti);
                 }
                 else
                 {
-                    num = 99999;
+                    esito = 99999;
                 }
             }
             catch (Exception ex)
             {
-                num = 99999;
+                esito = 99999;
                 msgErr = ex.ToString();
                 CommonElements.LogErrori(ex.ToString());
             }
-            return num;
+            return esito;
         }
     }
 }

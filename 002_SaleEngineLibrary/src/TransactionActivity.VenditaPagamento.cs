@@ -25,7 +25,7 @@ namespace SaleEngineLibrary
             _codaTasti.Enqueue(t);
 
             string s = string.Empty;
-            var numerr = this.ElaboraSequenzaNumerica(out s);
+            this.ElaboraSequenzaNumerica(out s);
 
             if (!_operatore.AttivoInTransazione)
             {
@@ -84,7 +84,7 @@ namespace SaleEngineLibrary
             _codaTasti.Enqueue(t);
 
             string s = string.Empty;
-            var numerr = this.ElaboraSequenzaNumerica(out s);
+            this.ElaboraSequenzaNumerica(out s);
         }
 
         /// <summary>
@@ -167,12 +167,12 @@ namespace SaleEngineLibrary
 
             if (err == IDMsg.Ok)
             {
-                ClienteSct ippo = new ClienteSct();
+                ClienteSct appo = new ClienteSct();
 
-                ippo.PartitaIVA = Appo;
-                _IA.Scontrino.AddItemSct(ippo);
-                if (this.VisualizzaPartitaIVA(false, ippo) == IDMsg.Ok)
-                    ippo.Visualizzato = true;
+                appo.PartitaIVA = Appo;
+                _IA.Scontrino.AddItemSct(appo);
+                if (this.VisualizzaPartitaIVA(false, appo) == IDMsg.Ok)
+                    appo.Visualizzato = true;
             }
             if (err != IDMsg.Ok)
                 this.VisualizzaErrore(err, true);                
@@ -548,7 +548,6 @@ namespace SaleEngineLibrary
 
             if(err == IDMsg.Ok)
             {
-                StatiScontrino sconPrec = _IA.Scontrino.StatoScontrinoFiscale;
                 PagamentoSct appo = new PagamentoSct();
                 appo.CodicePagamento = codPAG;
                 appo.AmmontarePagamento = this._PrezzoImpostato;
@@ -608,16 +607,11 @@ namespace SaleEngineLibrary
                          Value = grps.Sum(g => g.PrezzoFinale)   // mi genera il foreach quindi prendo tutto
                      }).ToList();
 
-            int icq = q.Count();
-
             // Only quantity-type links with a positive residual count here. Value-type links are
             // handled in CPLinkValArt.
             var linkss = (from lnk in pagmDB.LinkCartePrepagate_Articoli.Where(lq => lq.TipoLegame == (int)CartePrepagate.TipoLinkResiduo.Quantita && lq.Residuo > 0)
                           select new { CodiceArticolo = lnk.CodiceArticolo, Residuo = lnk.Residuo }
                           ).ToList();
-
-            int icl = linkss.Count();
-
 
             var lnks = from LnQ in q
                        join lnk in linkss on LnQ.codArt equals lnk.CodiceArticolo
@@ -641,7 +635,7 @@ namespace SaleEngineLibrary
                     if (soloart.CodiceProdotto == lnk.codArt)
                     {
                         if (!valForLinks.ContainsKey(soloart.CodiceProdotto))
-                            valForLinks.Add(lnk.codArt, new object[] { new decimal(0), new decimal(0) });
+                            valForLinks.Add(lnk.codArt, new object[] { 0m, 0m });
 
                         // A line whose quantity is all still covered counts at its own price.
                         if (QRestanti >= soloart.QuantitaVenduta)
@@ -705,7 +699,7 @@ namespace SaleEngineLibrary
             foreach (var lnk in lnks)
             {
                 if (!valForLinks.ContainsKey(lnk.codArt))
-                    valForLinks.Add(lnk.codArt, new object[] { new decimal(0), new decimal(0) });
+                    valForLinks.Add(lnk.codArt, new object[] { 0m, 0m });
 
                 valForLinks[lnk.codArt][0] = (decimal)valForLinks[lnk.codArt][0] + lnk.SumQ;
                 valForLinks[lnk.codArt][1] = (decimal)valForLinks[lnk.codArt][1] + lnk.vendprec;

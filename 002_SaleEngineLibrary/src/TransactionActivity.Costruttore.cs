@@ -150,7 +150,7 @@ namespace SaleEngineLibrary
             {
                 // The handheld server is queued on the thread pool; the production centre and bill
                 // notification starts are called directly on this thread.
-                System.Threading.ThreadPool.QueueUserWorkItem(StartServerPalmari);
+                ThreadPool.QueueUserWorkItem(StartServerPalmari);
                 StartInvioCentriProduzione();
                 StartNotificheConto();
             }
@@ -201,7 +201,6 @@ namespace SaleEngineLibrary
             }
             else
             {
-                ElencoTastiComando tn = t;
                 switch (_sequenzaAttiva)
                 {
                     // Cash in, cash out and credit recovery take only amount entry: digits, comma,
@@ -212,7 +211,7 @@ namespace SaleEngineLibrary
                     case Sequenze.Recupero_crediti:
                         {
 
-                            switch (tn)
+                            switch (t)
                             {
                                 case ElencoTastiComando.Zero:
                                 case ElencoTastiComando.Uno:

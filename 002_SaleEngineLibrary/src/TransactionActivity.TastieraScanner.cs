@@ -546,12 +546,10 @@ namespace SaleEngineLibrary
 
         private void GestisciDivisioneConto()
         {
-            IDMsg returnMsg;
             // A null Attivo counts as not active.
             if (!(this._operatore.Attivo.HasValue && this._operatore.Attivo.GetValueOrDefault()))
             {
-                returnMsg = IDMsg.Errore_generico;
-                this.VisualizzaErrore(returnMsg, true);
+                this.VisualizzaErrore(IDMsg.Errore_generico, true);
             }
             else if (!File.Exists(CommonElements.FilePorzioneConto))
             {
@@ -651,15 +649,15 @@ namespace SaleEngineLibrary
         /// </summary>
         private void UtilizzoScannerVendita(string dati)
         {
-            Type d = this._db.IdentificaBarcode(dati, this.licenza.GestioneCartePrepagate);
-            if (d == typeof(Operatori))
+            Type tipoBarcode = this._db.IdentificaBarcode(dati, this.licenza.GestioneCartePrepagate);
+            if (tipoBarcode == typeof(Operatori))
             {
                 this.InizializzaSct();
                 this.AttivaOperatoreDaBarCode(dati);
             }
             else
             {
-                if (d == typeof(vrcorelib.CartePrepagate))
+                if (tipoBarcode == typeof(vrcorelib.CartePrepagate))
                 {
                     // A prepaid card returns early, so its digits go through
                     // UtilizzoCartaPrepagata only and are not queued twice.
@@ -673,7 +671,7 @@ namespace SaleEngineLibrary
                 {
                     this.VisualizzaErrore(IDMsg.Errore_generico, true);
                 }
-                else if (d == typeof(Articoli))
+                else if (tipoBarcode == typeof(Articoli))
                 {
                     this.InizializzaSct();
                     // Only an article barcode starts a sale. For any other recognised type, the
@@ -718,11 +716,11 @@ namespace SaleEngineLibrary
                 {
                     string codice = dati.Replace("\r\n", string.Empty);
                     bool richiamaUtilizzoScannerVendita = true;
-                    // Only codes of 11 or 16 characters (0x10) are checked as Italian fiscal
+                    // Only codes of 11 or 16 characters are checked as Italian fiscal
                     // identifiers. Any other length, or a code of either length that DeterminaTipo
                     // does not classify as a person or a company, falls through to the normal
                     // barcode sale path.
-                    if ((codice.Length == 11) || (codice.Length == 0x10))
+                    if ((codice.Length == 11) || (codice.Length == 16))
                     {
                         switch (VerificaDatiFiscali.DeterminaTipo(codice, "IT"))
                         {
@@ -890,10 +888,10 @@ namespace SaleEngineLibrary
         private TipoTransazione TipoSct()
         {
             TipoTransazione tipo = TipoTransazione.Vendita;
-            List<HeaderSct> aa = (from valore in this._IA.Scontrino.ElementiScontrino
+            List<HeaderSct> intestazioni = (from valore in this._IA.Scontrino.ElementiScontrino
                                   where (valore.GetType() == typeof(HeaderSct))
                                   select ((HeaderSct)valore)).ToList<HeaderSct>();
-            foreach (HeaderSct h in aa)
+            foreach (HeaderSct h in intestazioni)
             {
                 tipo = h.TipologiaTransazione;
             }
