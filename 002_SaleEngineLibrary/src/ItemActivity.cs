@@ -58,7 +58,7 @@ namespace SaleEngineLibrary
         /// </summary>
         public IDMsg OperazioneFIscale(TipoOperazioneFiscale op, ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (op)
             {
                 case TipoOperazioneFiscale.OperazionePositiva:
@@ -94,7 +94,7 @@ namespace SaleEngineLibrary
         /// </summary>
         protected IDMsg OperazionePositiva(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "ClienteSct":
@@ -318,7 +318,7 @@ namespace SaleEngineLibrary
                         // If the variant can't be read, err keeps the read error. The variant is
                         // still added, but without a description or price change.
                         _db.LeggiVariante(VarArtSct.CodiceVariante, ref varDb, ref err);
-                        if (err == 0)
+                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
                         {
                             VarArtSct.DescrizioneVariante = varDb.AlfaVariante;
                             VarArtSct.ModificatorePrezzo = varDb.ModificatorePrezzo;
@@ -427,7 +427,7 @@ namespace SaleEngineLibrary
         /// </summary>
         protected IDMsg Correzione(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "ArticoloSct":
@@ -453,7 +453,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg Reso(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "ResomerceSct":
@@ -473,12 +473,12 @@ namespace SaleEngineLibrary
         /// </summary>
         void IvaVenditaLibera(ref ArticoloSct artSct)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             decimal ValoreAliquota = 21;
             string DescrizioneAliquota = "ALIQUOTA 21";
             List<AliquoteIva> vatList = new List<AliquoteIva>();
             _db.ListaAliquote(ref vatList, ref err);
-            if (err == 0 && vatList.Count > 0)
+            if (err == IDMsg.OperazioneEseguitaCorrettamente && vatList.Count > 0)
             {
                 ValoreAliquota = (decimal)vatList.Select(i => i.Aliquota).Max();
                 DescrizioneAliquota = vatList.Where(i => i.Aliquota == (double)ValoreAliquota).Select(i => i.Descrizione).First();
@@ -592,7 +592,7 @@ namespace SaleEngineLibrary
                     _db.LeggiArticolo(artSct.CodiceArticolo, ref artDb, ref err);
 
 
-                    if (err == 0 && !artDb.Attivo)
+                    if (err == IDMsg.OperazioneEseguitaCorrettamente && !artDb.Attivo)
                         err = IDMsg.ArticoloDisabilitato;
 
 
@@ -1674,7 +1674,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg CashOut(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
@@ -1692,7 +1692,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg CashIn(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
@@ -1707,7 +1707,7 @@ namespace SaleEngineLibrary
 
         private IDMsg RecuperaCredito(ItemSct item)
         {
-            IDMsg err = 0;
+            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
