@@ -155,10 +155,10 @@ namespace SaleEngineLibrary
                         DateTime dt = DateTime.Now;
 
                         int prog = _scontrino.ProgressivoSCTAttuale; prog++;
-                        ((ItemSct)scontoSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)scontoSct).DataOraVendita = dt;
-                        ((ItemSct)scontoSct).Validita = FlagValidita.Valido;
-                        ItemToAdd.Add((ItemSct)scontoSct);
+                        scontoSct.ProgressivoNelloScontrino = prog;
+                        scontoSct.DataOraVendita = dt;
+                        scontoSct.Validita = FlagValidita.Valido;
+                        ItemToAdd.Add(scontoSct);
 
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
@@ -169,11 +169,11 @@ namespace SaleEngineLibrary
                             // A subtotal-level discount applies to every article entered before
                             // it, except VAT-exempt ones. The link is kept through LinkedItem on
                             // each article.
-                            if (_scontrino.ElementiScontrino[i].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[i].ProgressivoNelloScontrino < ((ItemSct)scontoSct).ProgressivoNelloScontrino)
+                            if (_scontrino.ElementiScontrino[i].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[i].ProgressivoNelloScontrino < scontoSct.ProgressivoNelloScontrino)
                             {
                                 ArticoloSct art = ((ArticoloSct)_scontrino.ElementiScontrino[i]);
                                 if (!CommonElements.EsenzioneIVA(art.AliquotaIva))
-                                    art.LinkedItem.Add(((ItemSct)scontoSct).ProgressivoNelloScontrino);
+                                    art.LinkedItem.Add(scontoSct.ProgressivoNelloScontrino);
                             }
                         }
                     }
@@ -183,10 +183,10 @@ namespace SaleEngineLibrary
                     DateTime dt = DateTime.Now;
 
                     int prog = _scontrino.ProgressivoSCTAttuale; prog++;
-                    ((ItemSct)scontoSct).ProgressivoNelloScontrino = prog;
-                    ((ItemSct)scontoSct).DataOraVendita = dt;
-                    ((ItemSct)scontoSct).Validita = FlagValidita.Valido;
-                    ItemToAdd.Add((ItemSct)scontoSct);
+                    scontoSct.ProgressivoNelloScontrino = prog;
+                    scontoSct.DataOraVendita = dt;
+                    scontoSct.Validita = FlagValidita.Valido;
+                    ItemToAdd.Add(scontoSct);
 
                     int i;
                     for (i = 0; i < ItemToAdd.Count; i++)
@@ -198,7 +198,7 @@ namespace SaleEngineLibrary
                         if (_scontrino.ElementiScontrino[x].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[x].ProgressivoNelloScontrino == art.ProgressivoNelloScontrino)
                         {
                             art = ((ArticoloSct)_scontrino.ElementiScontrino[x]);
-                            art.LinkedItem.Add(((ItemSct)scontoSct).ProgressivoNelloScontrino);
+                            art.LinkedItem.Add(scontoSct.ProgressivoNelloScontrino);
                         }
                 }
             }
@@ -231,10 +231,10 @@ namespace SaleEngineLibrary
                         DateTime dt = DateTime.Now;
 
                         int prog = _scontrino.ProgressivoSCTAttuale; prog++;
-                        ((ItemSct)maggiorazioneSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)maggiorazioneSct).DataOraVendita = dt;
-                        ((ItemSct)maggiorazioneSct).Validita = FlagValidita.Valido;
-                        ItemToAdd.Add((ItemSct)maggiorazioneSct);
+                        maggiorazioneSct.ProgressivoNelloScontrino = prog;
+                        maggiorazioneSct.DataOraVendita = dt;
+                        maggiorazioneSct.Validita = FlagValidita.Valido;
+                        ItemToAdd.Add(maggiorazioneSct);
 
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
@@ -244,11 +244,11 @@ namespace SaleEngineLibrary
                         {
                             // A subtotal surcharge links to every earlier article that is not
                             // VAT-exempt, in the same way as a subtotal discount.
-                            if (_scontrino.ElementiScontrino[i].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[i].ProgressivoNelloScontrino < ((ItemSct)maggiorazioneSct).ProgressivoNelloScontrino)
+                            if (_scontrino.ElementiScontrino[i].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[i].ProgressivoNelloScontrino < maggiorazioneSct.ProgressivoNelloScontrino)
                             {
                                 ArticoloSct art = ((ArticoloSct)_scontrino.ElementiScontrino[i]);
                                 if (!CommonElements.EsenzioneIVA(art.AliquotaIva))
-                                    art.LinkedItem.Add(((ItemSct)maggiorazioneSct).ProgressivoNelloScontrino);
+                                    art.LinkedItem.Add(maggiorazioneSct.ProgressivoNelloScontrino);
                             }
                         }
                     }
@@ -258,10 +258,10 @@ namespace SaleEngineLibrary
                     DateTime dt = DateTime.Now;
 
                     int prog = _scontrino.ProgressivoSCTAttuale; prog++;
-                    ((ItemSct)maggiorazioneSct).ProgressivoNelloScontrino = prog;
-                    ((ItemSct)maggiorazioneSct).DataOraVendita = dt;
-                    ((ItemSct)maggiorazioneSct).Validita = FlagValidita.Valido;
-                    ItemToAdd.Add((ItemSct)maggiorazioneSct);
+                    maggiorazioneSct.ProgressivoNelloScontrino = prog;
+                    maggiorazioneSct.DataOraVendita = dt;
+                    maggiorazioneSct.Validita = FlagValidita.Valido;
+                    ItemToAdd.Add(maggiorazioneSct);
 
                     int i;
                     for (i = 0; i < ItemToAdd.Count; i++)
@@ -273,7 +273,7 @@ namespace SaleEngineLibrary
                         if (_scontrino.ElementiScontrino[x].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[x].ProgressivoNelloScontrino == art.ProgressivoNelloScontrino)
                         {
                             art = ((ArticoloSct)_scontrino.ElementiScontrino[x]);
-                            art.LinkedItem.Add(((ItemSct)maggiorazioneSct).ProgressivoNelloScontrino);
+                            art.LinkedItem.Add(maggiorazioneSct.ProgressivoNelloScontrino);
                         }
                 }
             }
@@ -310,9 +310,9 @@ namespace SaleEngineLibrary
 
                         DateTime dt = DateTime.Now;
                         int prog = _scontrino.ProgressivoSCTAttuale + 1;
-                        ((ItemSct)VarArtSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)VarArtSct).DataOraVendita = dt;
-                        ((ItemSct)VarArtSct).Validita = FlagValidita.Valido;
+                        VarArtSct.ProgressivoNelloScontrino = prog;
+                        VarArtSct.DataOraVendita = dt;
+                        VarArtSct.Validita = FlagValidita.Valido;
 
                         vrcorelib.VariantiArticoli varDb = new vrcorelib.VariantiArticoli();
                         // If the variant can't be read, err keeps the read error. The variant is
@@ -323,7 +323,7 @@ namespace SaleEngineLibrary
                             VarArtSct.DescrizioneVariante = varDb.AlfaVariante;
                             VarArtSct.ModificatorePrezzo = varDb.ModificatorePrezzo;
                         }
-                        ItemToAdd.Add((ItemSct)VarArtSct);
+                        ItemToAdd.Add(VarArtSct);
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
 
@@ -335,7 +335,7 @@ namespace SaleEngineLibrary
                             if (_scontrino.ElementiScontrino[x].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[x].ProgressivoNelloScontrino == maxArtIdSct)
                             {
                                 ArticoloSct art = (ArticoloSct)_scontrino.ElementiScontrino[x];
-                                art.LinkedItem.Add(((ItemSct)VarArtSct).ProgressivoNelloScontrino);
+                                art.LinkedItem.Add(VarArtSct.ProgressivoNelloScontrino);
                                 // The variant's price modifier is added to the article's final
                                 // price. For example, 5.00 with a +0.50 variant becomes 5.50.
                                 art.PrezzoFinale += VarArtSct.ModificatorePrezzo;
@@ -381,11 +381,11 @@ namespace SaleEngineLibrary
 
                         DateTime dt = DateTime.Now;
                         int prog = _scontrino.ProgressivoSCTAttuale + 1;
-                        ((ItemSct)VarArtSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)VarArtSct).DataOraVendita = dt;
-                        ((ItemSct)VarArtSct).Validita = FlagValidita.Valido;
+                        VarArtSct.ProgressivoNelloScontrino = prog;
+                        VarArtSct.DataOraVendita = dt;
+                        VarArtSct.Validita = FlagValidita.Valido;
 
-                        ItemToAdd.Add((ItemSct)VarArtSct);
+                        ItemToAdd.Add(VarArtSct);
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
 
@@ -395,7 +395,7 @@ namespace SaleEngineLibrary
                             if (_scontrino.ElementiScontrino[i].GetType() == typeof(ArticoloSct) && _scontrino.ElementiScontrino[i].ProgressivoNelloScontrino == maxArtIdSct)
                             {
                                 ArticoloSct art = (ArticoloSct)_scontrino.ElementiScontrino[i];
-                                art.LinkedItem.Add(((ItemSct)VarArtSct).ProgressivoNelloScontrino);
+                                art.LinkedItem.Add(VarArtSct.ProgressivoNelloScontrino);
                                 art.PrezzoFinale += VarArtSct.ModificatorePrezzo;
                                 if (!art.DescrizioneArticolo.StartsWith("*") && VarArtSct.ModificatorePrezzo != 0)
                                     art.DescrizioneArticolo = "*" + art.DescrizioneArticolo;
@@ -524,9 +524,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)artSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)artSct).DataOraVendita = dt;
-                        ((ItemSct)artSct).Validita = FlagValidita.Valido;
+                        artSct.ProgressivoNelloScontrino = prog;
+                        artSct.DataOraVendita = dt;
+                        artSct.Validita = FlagValidita.Valido;
                         artSct.CodiceReparto = "0";
                         artSct.DescrizioneArticolo = "LIBERO";
 
@@ -537,7 +537,7 @@ namespace SaleEngineLibrary
 
                         artSct.TipoPlu = TipologieArticoli.PLU;
                         artSct.PrezzoFinale = artSct.PrezzoLordoUnitario * artSct.QuantitaVenduta;
-                        ItemToAdd.Add((ItemSct)artSct);
+                        ItemToAdd.Add(artSct);
 
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
@@ -566,9 +566,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)artSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)artSct).DataOraVendita = dt;
-                        ((ItemSct)artSct).Validita = FlagValidita.Valido;
+                        artSct.ProgressivoNelloScontrino = prog;
+                        artSct.DataOraVendita = dt;
+                        artSct.Validita = FlagValidita.Valido;
                         artSct.CodiceReparto = repDb.CodiceReparto;
                         artSct.DescrizioneArticolo = repDb.DescrizioneReparto;
                         artSct.TipoPlu = TipologieArticoli.PLU;
@@ -578,7 +578,7 @@ namespace SaleEngineLibrary
                             artSct.QuantitaVenduta = 1;
 
                         artSct.PrezzoFinale = artSct.PrezzoLordoUnitario * artSct.QuantitaVenduta;
-                        ItemToAdd.Add((ItemSct)artSct);
+                        ItemToAdd.Add(artSct);
 
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
@@ -692,9 +692,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)artSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)artSct).DataOraVendita = dt;
-                        ((ItemSct)artSct).Validita = FlagValidita.Valido;
+                        artSct.ProgressivoNelloScontrino = prog;
+                        artSct.DataOraVendita = dt;
+                        artSct.Validita = FlagValidita.Valido;
                         artSct.CodiceReparto = artDb.CodiceReparto;
                         artSct.DescrizioneArticolo = artDb.AlfaArticolo;
                         // Stock unloading is decided separately from the stock check above. See
@@ -828,13 +828,13 @@ namespace SaleEngineLibrary
 
                         // The article goes in first, then its containers. The progressive numbers
                         // must follow that same order.
-                        ItemToAdd.Add((ItemSct)artSct);
+                        ItemToAdd.Add(artSct);
 
                         foreach (VuotoSct vuot in VuotiArtLst)
-                            ItemToAdd.Add((ItemSct)vuot);
+                            ItemToAdd.Add(vuot);
 
                         foreach (ScontoSct sconto in ScontiArtLst)
-                            ItemToAdd.Add((ItemSct)sconto);
+                            ItemToAdd.Add(sconto);
                         if (err == IDMsg.OperazioneEseguitaCorrettamente)
                             for (int i = 0; i < ItemToAdd.Count; i++)
                                 _scontrino.AddItemSct(ItemToAdd[i]);
@@ -873,7 +873,7 @@ namespace SaleEngineLibrary
                                         ProgressivoNelloScontrino = _scontrino.ProgressivoSCTAttuale + 1,
                                         Validita = FlagValidita.Valido,
                                     };
-                                    if (!_scontrino.ElementiScontrino.Contains((ItemSct)alert))
+                                    if (!_scontrino.ElementiScontrino.Contains(alert))
                                     {
                                         _scontrino.AddItemSct(alert);
                                         // The article has already been added. The caller still
@@ -1013,7 +1013,7 @@ namespace SaleEngineLibrary
                     // A failed article read or a refused quantity leaves the receipt unchanged.
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
                     {
-                        if (!Scontrino.ElementiScontrino.Contains((ItemSct)artSct))
+                        if (!Scontrino.ElementiScontrino.Contains(artSct))
                             err = IDMsg.SceltaNonDisponibile;
                         else
                             Scontrino.CorrItemSct(artSct);
@@ -1056,9 +1056,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)resoSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)resoSct).DataOraVendita = dt;
-                        ((ItemSct)resoSct).Validita = FlagValidita.Valido;
+                        resoSct.ProgressivoNelloScontrino = prog;
+                        resoSct.DataOraVendita = dt;
+                        resoSct.Validita = FlagValidita.Valido;
                         resoSct.CodiceReparto = repDb.CodiceReparto;
                         resoSct.DescrizioneArticolo = repDb.DescrizioneReparto;
                         resoSct.DescrizioneReparto = repDb.DescrizioneReparto;
@@ -1067,7 +1067,7 @@ namespace SaleEngineLibrary
                             resoSct.QuantitaVenduta = 1;
 
                         resoSct.PrezzoFinale = resoSct.PrezzoLordoUnitario * resoSct.QuantitaVenduta;
-                        ItemToAdd.Add((ItemSct)resoSct);
+                        ItemToAdd.Add(resoSct);
 
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             _scontrino.AddItemSct(ItemToAdd[i]);
@@ -1099,9 +1099,9 @@ namespace SaleEngineLibrary
 
                             int prog = _scontrino.ProgressivoSCTAttuale;
                             prog++;
-                            ((ItemSct)resoSct).ProgressivoNelloScontrino = prog;
-                            ((ItemSct)resoSct).DataOraVendita = dt;
-                            ((ItemSct)resoSct).Validita = FlagValidita.Valido;
+                            resoSct.ProgressivoNelloScontrino = prog;
+                            resoSct.DataOraVendita = dt;
+                            resoSct.Validita = FlagValidita.Valido;
                             resoSct.CodiceReparto = artDb.CodiceReparto;
                             resoSct.DescrizioneArticolo = artDb.AlfaArticolo;
 
@@ -1200,13 +1200,13 @@ namespace SaleEngineLibrary
                                     });
                                     resoSct.LinkedItem.Add(prog);
                                 }
-                            ItemToAdd.Add((ItemSct)resoSct);
+                            ItemToAdd.Add(resoSct);
 
                             foreach (VuotoSct vuot in VuotiArtLst)
-                                ItemToAdd.Add((ItemSct)vuot);
+                                ItemToAdd.Add(vuot);
 
                             foreach (ScontoSct sconto in ScontiArtLst)
-                                ItemToAdd.Add((ItemSct)sconto);
+                                ItemToAdd.Add(sconto);
                             if (err == IDMsg.OperazioneEseguitaCorrettamente)
                                 for (int i = 0; i < ItemToAdd.Count; i++)
                                     _scontrino.AddItemSct(ItemToAdd[i]);
@@ -1478,11 +1478,11 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)PrelievoSct).ProgressivoNelloScontrino = prog;
+                        PrelievoSct.ProgressivoNelloScontrino = prog;
                         prog++;
-                        ((ItemSct)TenderSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)TenderSct).DataOraVendita = dt;
-                        ((ItemSct)TenderSct).Validita = FlagValidita.Valido;
+                        TenderSct.ProgressivoNelloScontrino = prog;
+                        TenderSct.DataOraVendita = dt;
+                        TenderSct.Validita = FlagValidita.Valido;
                         TenderSct.DescrizionePagamento = TenderDb.AlfaTender;
                         TenderSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
                         TenderSct.AmmontarePagamento = PrelievoSct.AmmontarePagamento;
@@ -1493,8 +1493,8 @@ namespace SaleEngineLibrary
                             err = IDMsg.TenderPrelievoCassaNonAbilitato;
                         else
                         {
-                            ItemToAdd.Add((ItemSct)PrelievoSct);
-                            ItemToAdd.Add((ItemSct)TenderSct);
+                            ItemToAdd.Add(PrelievoSct);
+                            ItemToAdd.Add(TenderSct);
                         }
                     }
                     if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
@@ -1528,9 +1528,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)PrelievoSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)PrelievoSct).DataOraVendita = dt;
-                        ((ItemSct)PrelievoSct).Validita = FlagValidita.Valido;
+                        PrelievoSct.ProgressivoNelloScontrino = prog;
+                        PrelievoSct.DataOraVendita = dt;
+                        PrelievoSct.Validita = FlagValidita.Valido;
                         PrelievoSct.DescrizionePagamento = TenderDb.AlfaTender;
                         PrelievoSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
 
@@ -1543,15 +1543,15 @@ namespace SaleEngineLibrary
                             // type.
                             prog++;
                             MovimentoCassettoSct MCFSct = new MovimentoCassettoSct();
-                            ((ItemSct)MCFSct).ProgressivoNelloScontrino = prog;
+                            MCFSct.ProgressivoNelloScontrino = prog;
                             MCFSct.CodicePagamento = PrelievoSct.CodicePagamento;
                             MCFSct.DescrizioneCausale = PrelievoSct.DescrizionePagamento;
                             MCFSct.Causale = "0";
                             MCFSct.AmmontarePagamento = PrelievoSct.AmmontarePagamento;
                             MCFSct.TipoPagamento = PrelievoSct.TipoPagamento;
                             MCFSct.TipoMCC = TipologiaMCC.MCCPrelievo;
-                            ItemToAdd.Add((ItemSct)PrelievoSct);
-                            ItemToAdd.Add((ItemSct)MCFSct);
+                            ItemToAdd.Add(PrelievoSct);
+                            ItemToAdd.Add(MCFSct);
                         }
                     }
                     if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
@@ -1589,9 +1589,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)PrelievoSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)PrelievoSct).DataOraVendita = dt;
-                        ((ItemSct)PrelievoSct).Validita = FlagValidita.Valido;
+                        PrelievoSct.ProgressivoNelloScontrino = prog;
+                        PrelievoSct.DataOraVendita = dt;
+                        PrelievoSct.Validita = FlagValidita.Valido;
                         PrelievoSct.DescrizionePagamento = TenderDb.AlfaTender;
                         PrelievoSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
 
@@ -1601,15 +1601,15 @@ namespace SaleEngineLibrary
                         {
                             prog++;
                             MovimentoCassettoSct MCFSct = new MovimentoCassettoSct();
-                            ((ItemSct)MCFSct).ProgressivoNelloScontrino = prog;
+                            MCFSct.ProgressivoNelloScontrino = prog;
                             MCFSct.CodicePagamento = PrelievoSct.CodicePagamento;
                             MCFSct.DescrizioneCausale = PrelievoSct.DescrizionePagamento;
                             MCFSct.Causale = "0";
                             MCFSct.AmmontarePagamento = PrelievoSct.AmmontarePagamento;
                             MCFSct.TipoPagamento = PrelievoSct.TipoPagamento;
                             MCFSct.TipoMCC = TipologiaMCC.MCCVersamento;
-                            ItemToAdd.Add((ItemSct)PrelievoSct);
-                            ItemToAdd.Add((ItemSct)MCFSct);
+                            ItemToAdd.Add(PrelievoSct);
+                            ItemToAdd.Add(MCFSct);
                         }
                     }
                     if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
@@ -1644,9 +1644,9 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)RecuperoSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)RecuperoSct).DataOraVendita = dt;
-                        ((ItemSct)RecuperoSct).Validita = FlagValidita.Valido;
+                        RecuperoSct.ProgressivoNelloScontrino = prog;
+                        RecuperoSct.DataOraVendita = dt;
+                        RecuperoSct.Validita = FlagValidita.Valido;
                         RecuperoSct.DescrizionePagamento = TenderDb.AlfaTender;
                         RecuperoSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
 
@@ -1655,7 +1655,7 @@ namespace SaleEngineLibrary
                         if (RecuperoSct.TipoPagamento == TipologiaPagamento.Resto || RecuperoSct.TipoPagamento == TipologiaPagamento.NonRiscosso)
                             err = IDMsg.TenderPrelievoCassaNonAbilitato;
                         else
-                            ItemToAdd.Add((ItemSct)RecuperoSct);
+                            ItemToAdd.Add(RecuperoSct);
                     }
                     if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
                     {
@@ -1758,7 +1758,7 @@ namespace SaleEngineLibrary
                             err = IDMsg.ClienteFatturaObbligatoMancante;
                         else
                         {
-                            ItemToAdd.Add((ItemSct)cliSct);
+                            ItemToAdd.Add(cliSct);
                             for (int i = 0; i < ItemToAdd.Count; i++)
                                 Scontrino.AddItemSct(ItemToAdd[i]);
                         }
@@ -1820,11 +1820,11 @@ namespace SaleEngineLibrary
 
                 int prog = _scontrino.ProgressivoSCTAttuale;
                 prog++;
-                ((ItemSct)subtotSct).ProgressivoNelloScontrino = prog;
-                ((ItemSct)subtotSct).DataOraVendita = dt;
-                ((ItemSct)subtotSct).Validita = FlagValidita.Valido;
+                subtotSct.ProgressivoNelloScontrino = prog;
+                subtotSct.DataOraVendita = dt;
+                subtotSct.Validita = FlagValidita.Valido;
                 subtotSct.SubTotaleTransazione = ValoreSubtotale();
-                ItemToAdd.Add((ItemSct)subtotSct);
+                ItemToAdd.Add(subtotSct);
 
                 for (int i = 0; i < ItemToAdd.Count; i++)
                     _scontrino.AddItemSct(ItemToAdd[i]);
@@ -1892,15 +1892,15 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        ((ItemSct)TenderSct).ProgressivoNelloScontrino = prog;
-                        ((ItemSct)TenderSct).DataOraVendita = dt;
-                        ((ItemSct)TenderSct).Validita = FlagValidita.Valido;
+                        TenderSct.ProgressivoNelloScontrino = prog;
+                        TenderSct.DataOraVendita = dt;
+                        TenderSct.Validita = FlagValidita.Valido;
                         TenderSct.DescrizionePagamento = TenderDb.AlfaTender;
                         TenderSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
                         foreach (ScontoSct sco in ScontiLst)
                             ItemToAdd.Add(sco);
 
-                        ItemToAdd.Add((ItemSct)TenderSct);
+                        ItemToAdd.Add(TenderSct);
                     }
 
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
@@ -1932,11 +1932,11 @@ namespace SaleEngineLibrary
                     err = IDMsg.OperazioneNonAbilitata;
                 else
                 {
-                    if (!Scontrino.ElementiScontrino.Contains((ItemSct)TenderSct))
+                    if (!Scontrino.ElementiScontrino.Contains(TenderSct))
                         err = IDMsg.SceltaNonDisponibile;
                     else
                     {
-                        int ind = Scontrino.ElementiScontrino.IndexOf((ItemSct)TenderSct);
+                        int ind = Scontrino.ElementiScontrino.IndexOf(TenderSct);
 
                         Scontrino.ElementiScontrino[ind].Validita = FlagValidita.NonValidoStorno;
                         foreach (ItemSct legato in Scontrino.ElementiScontrino.Where(e => ((PagamentoSct)Scontrino.ElementiScontrino[ind]).LinkedItem.Contains(e.ProgressivoNelloScontrino)))
