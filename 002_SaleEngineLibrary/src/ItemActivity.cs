@@ -622,7 +622,7 @@ namespace SaleEngineLibrary
                             // not kept for this code. The last argument tells ConteggiaQtaVenduta
                             // about that case.
                             qtaMag = QtaInMagazino(artSct.CodiceArticolo, artDb);
-                            decimal qtaVenduta = ConteggiaQtaVenduta(artSct.CodiceProdotto, artSct.CodiceArticolo, GesticiVariantiPerArticolo(artDb), (qtaMag == -1? true: false));
+                            decimal qtaVenduta = ConteggiaQtaVenduta(artSct.CodiceProdotto, artSct.CodiceArticolo, GesticiVariantiPerArticolo(artDb), qtaMag == -1);
 
                             // Available stock is the stock quantity minus what this receipt
                             // already holds for the same code. For example, stock 10 with 8
@@ -1245,7 +1245,7 @@ namespace SaleEngineLibrary
                                  select s;
 
                     if (areSos.Count() > 0)
-                        PrimoIdValido = ((SospensioneSct)areSos.Last()).ProgressivoNelloScontrino;
+                        PrimoIdValido = areSos.Last().ProgressivoNelloScontrino;
                 }
 
                 if (GestisciVarianti)
@@ -1302,13 +1302,8 @@ namespace SaleEngineLibrary
         /// </summary>
         private decimal ConteggiaQtaPrenotata(string CodiceProdotto, string CodiceVenduto, bool GestisciVarianti)
         {
-            decimal QtaPrenotata = 0;
-
-
             Tavolo tavola = _scontrino.TavoloAssociato;
-            QtaPrenotata = appoWorkDB.ContaArtMagazzinoTavoli(tavola.Sala, tavola.Numero, CodiceProdotto, CodiceVenduto, GestisciVarianti);
-
-            return QtaPrenotata;
+            return appoWorkDB.ContaArtMagazzinoTavoli(tavola.Sala, tavola.Numero, CodiceProdotto, CodiceVenduto, GestisciVarianti);
         }
         #endregion ACTIVITY DI LETTURA/GESTIONE DATI VENDITA
 
@@ -1362,7 +1357,7 @@ namespace SaleEngineLibrary
                 if (QtaMag != -1)
                 {
                     //cerco se ci sono altri articoli nello stesso tavolo prenotato
-                    decimal QtaTavoloContrario = ConteggiaQtaPrenotata(art.CodiceArticolo, CodiceVendita, (art.GestisciVarianti == true ? true : false));
+                    decimal QtaTavoloContrario = ConteggiaQtaPrenotata(art.CodiceArticolo, CodiceVendita, art.GestisciVarianti == true);
                     QtaMag -= QtaTavoloContrario;
                 }
             }
@@ -1519,7 +1514,6 @@ namespace SaleEngineLibrary
                 else
                 {
                     Tender TenderDb = new Tender();
-                    List<ScontoSct> ScontiLst = new List<ScontoSct>();
                     _db.LeggiTender(PrelievoSct.CodicePagamento, ref TenderDb, ref err);
 
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
@@ -1580,7 +1574,6 @@ namespace SaleEngineLibrary
                 else
                 {
                     Tender TenderDb = new Tender();
-                    List<ScontoSct> ScontiLst = new List<ScontoSct>();
                     _db.LeggiTender(PrelievoSct.CodicePagamento, ref TenderDb, ref err);
 
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
@@ -1744,11 +1737,11 @@ namespace SaleEngineLibrary
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
                     {
                         cliSct.Codice = cliDb.idCliente.ToString();
-                        cliSct.RagSoc = string.Concat(cliDb.CognomeRagSoc, " ", cliDb.Nome).Trim();
+                        cliSct.RagSoc = (cliDb.CognomeRagSoc + " " + cliDb.Nome).Trim();
                         cliSct.PartitaIVA = cliDb.PartitaIva;
                         // A null tax code here throws, and that ends in Eccezione.
                         cliSct.CodiceFiscale = cliDb.CodiceFiscale.ToUpper();
-                        cliSct.Indirizzo = string.Concat(cliDb.Indirizzo, " ", cliDb.Civico).Trim();
+                        cliSct.Indirizzo = (cliDb.Indirizzo + " " + cliDb.Civico).Trim();
                         cliSct.CAP = cliDb.CAP;
                         cliSct.Citta = cliDb.Citta;
                         cliSct.Provincia = cliDb.Provincia;
@@ -1847,7 +1840,6 @@ namespace SaleEngineLibrary
             try
             {
                 valore = _scontrino.SubTotale;
-                var scoMerLst = new List<ScontoSct>();
             }
             catch
             { }
@@ -1925,7 +1917,6 @@ namespace SaleEngineLibrary
         {
             IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
 
-            List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
                 if (!Scontrino.CanPay)
