@@ -1240,12 +1240,12 @@ namespace SaleEngineLibrary
                 // are counted. That is skipped when the full count is requested.
                 if (_Rete.CfgRete == CommonElements.TipoRete.RMSC && !ContatuttoSlave && _scontrino.TavoloAssociato.Tavolosettato && _scontrino.Articoli != null)
                 {
-                    var areSos = from s in _scontrino.ElementiScontrino
+                    var sospensioni = from s in _scontrino.ElementiScontrino
                                  where s.GetType() == typeof(SospensioneSct)
                                  select s;
 
-                    if (areSos.Count() > 0)
-                        PrimoIdValido = areSos.Last().ProgressivoNelloScontrino;
+                    if (sospensioni.Count() > 0)
+                        PrimoIdValido = sospensioni.Last().ProgressivoNelloScontrino;
                 }
 
                 if (GestisciVarianti)
@@ -1411,13 +1411,13 @@ namespace SaleEngineLibrary
         /// </summary>
         private bool ArticoloScaduto(vrcorelib.Articoli artDb)
         {
-            bool NonScaduto = false;
+            bool Scaduto = false;
             if (artDb.DataScadenza != null)
             {
                 if (artDb.DataScadenza < DateTime.Now)
-                    NonScaduto = true;
+                    Scaduto = true;
             }
-            return NonScaduto;
+            return Scaduto;
         }
 
         /// <summary>
@@ -1431,11 +1431,11 @@ namespace SaleEngineLibrary
             if (artDb.TimeRestrictedStart != null && artDb.TimeRestrictedStop != null)
             {
                 DateTime dt = DateTime.Now;
-                TimeSpan parziale = new TimeSpan(artDb.TimeRestrictedStart.Value.Hour, artDb.TimeRestrictedStart.Value.Minute, artDb.TimeRestrictedStart.Value.Second);
+                TimeSpan iniziale = new TimeSpan(artDb.TimeRestrictedStart.Value.Hour, artDb.TimeRestrictedStart.Value.Minute, artDb.TimeRestrictedStart.Value.Second);
                 TimeSpan finale = new TimeSpan(artDb.TimeRestrictedStop.Value.Hour, artDb.TimeRestrictedStop.Value.Minute, artDb.TimeRestrictedStop.Value.Second);
                 TimeSpan current = new TimeSpan(dt.Hour, dt.Minute, dt.Second);
 
-                if (current.TotalMilliseconds >= parziale.TotalMilliseconds && current.TotalMilliseconds <= finale.TotalMilliseconds)
+                if (current.TotalMilliseconds >= iniziale.TotalMilliseconds && current.TotalMilliseconds <= finale.TotalMilliseconds)
                     OutOfSell = false;
                 else
                     OutOfSell = true;
@@ -1563,7 +1563,7 @@ namespace SaleEngineLibrary
         /// A cash deposit is built the same way as a withdrawal, but passes through CanCashIN and
         /// AddCashIN.
         /// </summary>
-        private IDMsg CashInItem(PagamentoSct PrelievoSct)
+        private IDMsg CashInItem(PagamentoSct VersamentoSct)
         {
             IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
@@ -1574,7 +1574,7 @@ namespace SaleEngineLibrary
                 else
                 {
                     Tender TenderDb = new Tender();
-                    _db.LeggiTender(PrelievoSct.CodicePagamento, ref TenderDb, ref err);
+                    _db.LeggiTender(VersamentoSct.CodicePagamento, ref TenderDb, ref err);
 
                     if (err == IDMsg.OperazioneEseguitaCorrettamente)
                     {
@@ -1582,26 +1582,26 @@ namespace SaleEngineLibrary
 
                         int prog = _scontrino.ProgressivoSCTAttuale;
                         prog++;
-                        PrelievoSct.ProgressivoNelloScontrino = prog;
-                        PrelievoSct.DataOraVendita = dt;
-                        PrelievoSct.Validita = FlagValidita.Valido;
-                        PrelievoSct.DescrizionePagamento = TenderDb.AlfaTender;
-                        PrelievoSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
+                        VersamentoSct.ProgressivoNelloScontrino = prog;
+                        VersamentoSct.DataOraVendita = dt;
+                        VersamentoSct.Validita = FlagValidita.Valido;
+                        VersamentoSct.DescrizionePagamento = TenderDb.AlfaTender;
+                        VersamentoSct.TipoPagamento = ((TipologiaPagamento)TenderDb.Tipologia);
 
-                        if (PrelievoSct.TipoPagamento == TipologiaPagamento.Resto || PrelievoSct.TipoPagamento == TipologiaPagamento.ContantiDigitali || PrelievoSct.TipoPagamento == TipologiaPagamento.NonRiscosso)
+                        if (VersamentoSct.TipoPagamento == TipologiaPagamento.Resto || VersamentoSct.TipoPagamento == TipologiaPagamento.ContantiDigitali || VersamentoSct.TipoPagamento == TipologiaPagamento.NonRiscosso)
                             err = IDMsg.TenderPrelievoCassaNonAbilitato;
                         else
                         {
                             prog++;
                             MovimentoCassettoSct MCFSct = new MovimentoCassettoSct();
                             MCFSct.ProgressivoNelloScontrino = prog;
-                            MCFSct.CodicePagamento = PrelievoSct.CodicePagamento;
-                            MCFSct.DescrizioneCausale = PrelievoSct.DescrizionePagamento;
+                            MCFSct.CodicePagamento = VersamentoSct.CodicePagamento;
+                            MCFSct.DescrizioneCausale = VersamentoSct.DescrizionePagamento;
                             MCFSct.Causale = "0";
-                            MCFSct.AmmontarePagamento = PrelievoSct.AmmontarePagamento;
-                            MCFSct.TipoPagamento = PrelievoSct.TipoPagamento;
+                            MCFSct.AmmontarePagamento = VersamentoSct.AmmontarePagamento;
+                            MCFSct.TipoPagamento = VersamentoSct.TipoPagamento;
                             MCFSct.TipoMCC = TipologiaMCC.MCCVersamento;
-                            ItemToAdd.Add(PrelievoSct);
+                            ItemToAdd.Add(VersamentoSct);
                             ItemToAdd.Add(MCFSct);
                         }
                     }
