@@ -72,15 +72,15 @@ namespace Palmare.networking
             Protocollo.Add(95);
             Protocollo.Add(94);
 
-            Protocollo.Add(1);
-            Protocollo.Add(2);
-            Protocollo.Add(4);
-            Protocollo.Add(5);
-            Protocollo.Add(6);
-            Protocollo.Add(7);
-            Protocollo.Add(8);
-            Protocollo.Add(9);
-            Protocollo.Add(10);
+            Protocollo.Add((int)Documento.REGISTRAZIONE_NUOVO_SLAVE);
+            Protocollo.Add((int)Documento.RICHIESTA_FILE_DATABASE_SLAVE);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_MASTER_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_SLAVE_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.RICHIESTA_QTARESIDUA_IN_MAGAZZINO);
+            Protocollo.Add((int)Documento.INVIO_SCONTRINI_SLAVE_TO_MASTER);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_SLAVE_LIBERA_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.INVIO_COMANDO_UNISCI_TAVOLO);
+            Protocollo.Add((int)Documento.INVIO_COMANDO_MIGRA_TAVOLO);
 
             
 
