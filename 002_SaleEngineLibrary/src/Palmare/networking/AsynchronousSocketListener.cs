@@ -211,12 +211,12 @@ namespace Palmare.networking
 
                                         break;
                                     case 95:
-                                        String dch= Encoding.UTF8.GetString(Dati.V);
-                                        if (dch == string.Empty) {
+                                        String idTerminale = Encoding.UTF8.GetString(Dati.V);
+                                        if (idTerminale == string.Empty) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("ERRORE RICEZIONE ID TERMINALE."));
                                         } else if (RegistraPalmare == null) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("ERRORE INIZIALIZZAZIONE SERVER"));
-                                        } else if (RegistraPalmare(dch, out errMsg)!=0) {
+                                        } else if (RegistraPalmare(idTerminale, out errMsg)!=0) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes(errMsg));
                                         } else {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("OK"));
