@@ -1,4 +1,4 @@
-// Stand-in: sostituisce l'estensione AsDataSet() del pacchetto aggiuntivo di ExcelDataReader
+// Sostituisce: l'estensione AsDataSet() del pacchetto aggiuntivo di ExcelDataReader
 // (non servito dal registro). Legge con il lettore di ExcelDataReader 3.6.0 una tabella per foglio,
 // col nome del foglio, una riga per riga del foglio (intestazione compresa).
 using System;
@@ -6,7 +6,7 @@ using System.Data;
 
 namespace ExcelDataReader
 {
-    public static class ExcelDataReaderDataSetStandIn
+    public static class ExcelDataReaderExtensions
     {
         public static DataSet AsDataSet(this IExcelDataReader reader)
         {
