@@ -250,9 +250,9 @@ namespace StruttureDati
             }
         }
 
-        internal void ScriviAttivo(int a, int b)
+        internal void ScriviAttivo(int gruppo, int numero)
         {
-            File.WriteAllText(Path.Combine(Cartella, _fileAttivo), a.ToString() + ";" + b.ToString());
+            File.WriteAllText(Path.Combine(Cartella, _fileAttivo), gruppo.ToString() + ";" + numero.ToString());
         }
 
         internal void CancellaAttivo()
@@ -261,7 +261,7 @@ namespace StruttureDati
         }
 
         /// <summary>
-        /// Il luogo attivo {a, b}; {0, 0} se nessuno.
+        /// Il luogo attivo {gruppo, numero} (sala e tavolo o fila e ombrellone); {0, 0} se nessuno.
         /// </summary>
         internal int[] LeggiAttivo()
         {
