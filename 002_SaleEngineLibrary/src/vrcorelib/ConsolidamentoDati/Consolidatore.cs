@@ -18,11 +18,11 @@ namespace vrcorelib.ConsolidamentoDati
         {
             try
             {
-                IEnumerable<IGrouping<object, ArticoloSct>> gruppi = scontrini
+                var gruppi = scontrini
                     .SelectMany(s => s.Articoli ?? new ArticoloSct[0])
                     .Where(a => a.Validita == FlagValidita.Valido)
-                    .GroupBy(a => (object)new { Tipo = a.GetType(), a.CodiceArticolo, a.PrezzoLordoUnitario, a.AliquotaIva });
-                foreach (IGrouping<object, ArticoloSct> g in gruppi)
+                    .GroupBy(a => new { Tipo = a.GetType(), a.CodiceArticolo, a.PrezzoLordoUnitario, a.AliquotaIva });
+                foreach (var g in gruppi)
                 {
                     // la prima riga del gruppo diventa la riga della fattura, da mostrare e stampare
                     // (negli scontrini salvati è già stampata)
