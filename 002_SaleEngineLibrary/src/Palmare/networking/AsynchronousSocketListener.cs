@@ -72,15 +72,15 @@ namespace Palmare.networking
             Protocollo.Add(95);
             Protocollo.Add(94);
 
-            Protocollo.Add(1);
-            Protocollo.Add(2);
-            Protocollo.Add(4);
-            Protocollo.Add(5);
-            Protocollo.Add(6);
-            Protocollo.Add(7);
-            Protocollo.Add(8);
-            Protocollo.Add(9);
-            Protocollo.Add(10);
+            Protocollo.Add((int)Documento.REGISTRAZIONE_NUOVO_SLAVE);
+            Protocollo.Add((int)Documento.RICHIESTA_FILE_DATABASE_SLAVE);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_MASTER_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_SLAVE_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.RICHIESTA_QTARESIDUA_IN_MAGAZZINO);
+            Protocollo.Add((int)Documento.INVIO_SCONTRINI_SLAVE_TO_MASTER);
+            Protocollo.Add((int)Documento.INVIO_COMANDE_A_SLAVE_LIBERA_TAVOLO_SALA);
+            Protocollo.Add((int)Documento.INVIO_COMANDO_UNISCI_TAVOLO);
+            Protocollo.Add((int)Documento.INVIO_COMANDO_MIGRA_TAVOLO);
 
             
 
@@ -211,12 +211,12 @@ namespace Palmare.networking
 
                                         break;
                                     case 95:
-                                        String dch= Encoding.UTF8.GetString(Dati.V);
-                                        if (dch == string.Empty) {
+                                        String idTerminale = Encoding.UTF8.GetString(Dati.V);
+                                        if (idTerminale == string.Empty) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("ERRORE RICEZIONE ID TERMINALE."));
                                         } else if (RegistraPalmare == null) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("ERRORE INIZIALIZZAZIONE SERVER"));
-                                        } else if (RegistraPalmare(dch, out errMsg)!=0) {
+                                        } else if (RegistraPalmare(idTerminale, out errMsg)!=0) {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes(errMsg));
                                         } else {
                                             DatiX.AddRange(Encoding.UTF8.GetBytes("OK"));
