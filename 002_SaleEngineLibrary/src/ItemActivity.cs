@@ -58,7 +58,7 @@ namespace SaleEngineLibrary
         /// </summary>
         public IDMsg OperazioneFIscale(TipoOperazioneFiscale op, ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (op)
             {
                 case TipoOperazioneFiscale.OperazionePositiva:
@@ -94,7 +94,7 @@ namespace SaleEngineLibrary
         /// </summary>
         protected IDMsg OperazionePositiva(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "ClienteSct":
@@ -131,7 +131,7 @@ namespace SaleEngineLibrary
 
         private IDMsg ScontoItem(ScontoSct scontoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -150,7 +150,7 @@ namespace SaleEngineLibrary
                         err = IDMsg.ValoreScontoSuperioreSubtotale;
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -204,7 +204,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -212,7 +212,7 @@ namespace SaleEngineLibrary
 
         private IDMsg MaggioraItem(MaggiorazioneSct maggiorazioneSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -226,7 +226,7 @@ namespace SaleEngineLibrary
                     if (maggiorazioneSct.TotaleMaggiorazione == 0)
                         err = IDMsg.ImportoMaggiorazioneNonValido;
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -279,7 +279,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -287,7 +287,7 @@ namespace SaleEngineLibrary
 
         private IDMsg VarianteStandard(VarianteArtSct VarArtSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -318,7 +318,7 @@ namespace SaleEngineLibrary
                         // If the variant can't be read, err keeps the read error. The variant is
                         // still added, but without a description or price change.
                         _db.LeggiVariante(VarArtSct.CodiceVariante, ref varDb, ref err);
-                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                        if (err == IDMsg.OK)
                         {
                             VarArtSct.DescrizioneVariante = varDb.AlfaVariante;
                             VarArtSct.ModificatorePrezzo = varDb.ModificatorePrezzo;
@@ -351,7 +351,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -359,7 +359,7 @@ namespace SaleEngineLibrary
 
         private IDMsg VarianteLibera(VarianteArtSct VarArtSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -406,7 +406,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -427,7 +427,7 @@ namespace SaleEngineLibrary
         /// </summary>
         protected IDMsg Correzione(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "ArticoloSct":
@@ -453,7 +453,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg Reso(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "ResomerceSct":
@@ -473,12 +473,12 @@ namespace SaleEngineLibrary
         /// </summary>
         void IvaVenditaLibera(ref ArticoloSct artSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             decimal ValoreAliquota = 21;
             string DescrizioneAliquota = "ALIQUOTA 21";
             List<AliquoteIva> vatList = new List<AliquoteIva>();
             _db.ListaAliquote(ref vatList, ref err);
-            if (err == IDMsg.OperazioneEseguitaCorrettamente && vatList.Count > 0)
+            if (err == IDMsg.OK && vatList.Count > 0)
             {
                 ValoreAliquota = (decimal)vatList.Select(i => i.Aliquota).Max();
                 DescrizioneAliquota = vatList.Where(i => i.Aliquota == (double)ValoreAliquota).Select(i => i.Descrizione).First();
@@ -498,7 +498,7 @@ namespace SaleEngineLibrary
 
         private IDMsg SellItem(ArticoloSct artSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -518,7 +518,7 @@ namespace SaleEngineLibrary
                         err = IDMsg.PrezzoSuperiore;
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -553,10 +553,10 @@ namespace SaleEngineLibrary
 
                     // The department price limit applies only when the configuration enables it
                     // and the department read succeeded.
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && _tcfg.LimiteImpostaPrezzoReparti && artSct.PrezzoLordoUnitario > repDb.MaxImpostazionePrezzo)
+                    if (err == IDMsg.OK && _tcfg.LimiteImpostaPrezzoReparti && artSct.PrezzoLordoUnitario > repDb.MaxImpostazionePrezzo)
                         err = IDMsg.PrezzoSuperiore;
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         artSct.CodiceProdotto = "REP_" + repDb.CodiceReparto;
                         artSct.AliquotaIva = (decimal)repDb.AliquotaIva;
@@ -592,7 +592,7 @@ namespace SaleEngineLibrary
                     _db.LeggiArticolo(artSct.CodiceArticolo, ref artDb, ref err);
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && !artDb.Attivo)
+                    if (err == IDMsg.OK && !artDb.Attivo)
                         err = IDMsg.ArticoloDisabilitato;
 
 
@@ -614,7 +614,7 @@ namespace SaleEngineLibrary
                         artSct.QuantitaVenduta /= (decimal)Math.Pow(10.0, artDb.NumeroDecimali.Value);
 
                     decimal qtaMag = 0;
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         if (artDb.GestisciQta == true)
                         {
@@ -640,32 +640,32 @@ namespace SaleEngineLibrary
                             }
                         }
                     }
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         if (!VerificaMoltiplicazione(artDb, artSct.QuantitaVenduta))
                             err = IDMsg.UnitaAmmessaSuProdottoPesoVariabile;
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         if (!VerificaImpostazionePrezzo(artDb, artSct.PrezzoImpostatoManualmente))
                             err = IDMsg.ImpostazionePrezzoManuale;
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         if (ArticoloScaduto(artDb))
                             err = IDMsg.ArticoloScaduto;
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         if (ArticoloTimeRestricted(artDb))
                             err = IDMsg.ArticoloInFuoriVendita;
 
                     // A manual price above the department maximum is refused. Prices taken from a
                     // price list are exempt from this check.
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         if (_tcfg.LimiteImpostaPrezzoReparti && artSct.PrezzoImpostatoManualmente && !artSct.VendutoDaListino && artSct.PrezzoLordoUnitario > artDb.Reparti.MaxImpostazionePrezzo)
                         {
                             err = IDMsg.PrezzoSuperiore;
                         }
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         artSct.UM = artDb.UnitaMisura;
                         artSct.CodiceProdotto = artDb.CodiceArticolo;
@@ -835,14 +835,14 @@ namespace SaleEngineLibrary
 
                         foreach (ScontoSct sconto in ScontiArtLst)
                             ItemToAdd.Add(sconto);
-                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                        if (err == IDMsg.OK)
                             for (int i = 0; i < ItemToAdd.Count; i++)
                                 _scontrino.AddItemSct(ItemToAdd[i]);
 
                         // After the sale is added, the stock is counted again, now including this
                         // item. If the rest is at or below SottoScorta, a warning entry is added
                         // once.
-                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                        if (err == IDMsg.OK)
                             if (artDb.GestisciQta == true)
                             {
                                 decimal QtaVenduta = 0;
@@ -887,7 +887,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -900,7 +900,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VoidItem(ArticoloSct artSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             try
             {
                 if (!Scontrino.CanSellItem)
@@ -1011,7 +1011,7 @@ namespace SaleEngineLibrary
                     }
 
                     // A failed article read or a refused quantity leaves the receipt unchanged.
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         if (!Scontrino.ElementiScontrino.Contains(artSct))
                             err = IDMsg.SceltaNonDisponibile;
@@ -1022,7 +1022,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1034,7 +1034,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg ReturnItem(ResomerceSct resoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -1046,7 +1046,7 @@ namespace SaleEngineLibrary
                     Reparti repDb = new Reparti();
                     _db.LeggiReparto(resoSct.CodiceReparto, ref repDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         resoSct.CodiceArticolo = "REP_" + repDb.CodiceReparto;
                         resoSct.AliquotaIva = (decimal)repDb.AliquotaIva;
@@ -1081,7 +1081,7 @@ namespace SaleEngineLibrary
                     _db.LeggiArticolo(resoSct.CodiceArticolo, ref artDb, ref err);
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         if (!resoSct.PrezzoImpostatoManualmente)
                         {
@@ -1093,7 +1093,7 @@ namespace SaleEngineLibrary
                                 }
                         }
 
-                        if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                        if (err == IDMsg.OK)
                         {
                             DateTime dt = DateTime.Now;
 
@@ -1207,7 +1207,7 @@ namespace SaleEngineLibrary
 
                             foreach (ScontoSct sconto in ScontiArtLst)
                                 ItemToAdd.Add(sconto);
-                            if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                            if (err == IDMsg.OK)
                                 for (int i = 0; i < ItemToAdd.Count; i++)
                                     _scontrino.AddItemSct(ItemToAdd[i]);
                         }
@@ -1217,7 +1217,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1454,7 +1454,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg CashOutItem(MovimentoCassettoSct PrelievoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -1467,7 +1467,7 @@ namespace SaleEngineLibrary
                     Tender TenderDb = new Tender();
                     _db.LeggiTender(PrelievoSct.CodicePagamento, ref TenderDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -1492,20 +1492,20 @@ namespace SaleEngineLibrary
                             ItemToAdd.Add(TenderSct);
                         }
                     }
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
+                    if (err == IDMsg.OK && ItemToAdd.Count > 0)
                         Scontrino.AddCashOUT(ItemToAdd.ToArray());
                 }
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
         }
         private IDMsg CashOutItem(PagamentoSct PrelievoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -1516,7 +1516,7 @@ namespace SaleEngineLibrary
                     Tender TenderDb = new Tender();
                     _db.LeggiTender(PrelievoSct.CodicePagamento, ref TenderDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -1548,13 +1548,13 @@ namespace SaleEngineLibrary
                             ItemToAdd.Add(MCFSct);
                         }
                     }
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
+                    if (err == IDMsg.OK && ItemToAdd.Count > 0)
                         Scontrino.AddCashOUT(ItemToAdd.ToArray());
                 }
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1565,7 +1565,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg CashInItem(PagamentoSct VersamentoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -1576,7 +1576,7 @@ namespace SaleEngineLibrary
                     Tender TenderDb = new Tender();
                     _db.LeggiTender(VersamentoSct.CodicePagamento, ref TenderDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -1605,13 +1605,13 @@ namespace SaleEngineLibrary
                             ItemToAdd.Add(MCFSct);
                         }
                     }
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
+                    if (err == IDMsg.OK && ItemToAdd.Count > 0)
                         Scontrino.AddCashIN(ItemToAdd.ToArray());
                 }
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1619,7 +1619,7 @@ namespace SaleEngineLibrary
 
         private IDMsg RecuperoCreditiItem(PagamentoSct RecuperoSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -1631,7 +1631,7 @@ namespace SaleEngineLibrary
                     Tender TenderDb = new Tender();
                     _db.LeggiTender(RecuperoSct.CodicePagamento, ref TenderDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -1650,7 +1650,7 @@ namespace SaleEngineLibrary
                         else
                             ItemToAdd.Add(RecuperoSct);
                     }
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente && ItemToAdd.Count > 0)
+                    if (err == IDMsg.OK && ItemToAdd.Count > 0)
                     {
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             Scontrino.AddRecuperoCrediti((PagamentoSct)ItemToAdd[i]);
@@ -1659,7 +1659,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1667,7 +1667,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg CashOut(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
@@ -1685,7 +1685,7 @@ namespace SaleEngineLibrary
 
         protected IDMsg CashIn(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
@@ -1700,7 +1700,7 @@ namespace SaleEngineLibrary
 
         private IDMsg RecuperaCredito(ItemSct item)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             switch (item.Tipo)
             {
                 case "PagamentoSct":
@@ -1722,7 +1722,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg AttivaClienteFattura(ClienteSct cliSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -1734,7 +1734,7 @@ namespace SaleEngineLibrary
                     Clienti cliDb = new Clienti();
                     _db.LeggiCliente(Convert.ToInt32(cliSct.Codice), ref cliDb, ref err);
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         cliSct.Codice = cliDb.idCliente.ToString();
                         cliSct.RagSoc = (cliDb.CognomeRagSoc + " " + cliDb.Nome).Trim();
@@ -1760,7 +1760,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1805,7 +1805,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg SubTotalItem(SubTotaleSct subtotSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
             {
@@ -1824,7 +1824,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1849,7 +1849,7 @@ namespace SaleEngineLibrary
 
         private IDMsg PaymentItem(PagamentoSct TenderSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             List<ItemSct> ItemToAdd = new List<ItemSct>();
             try
@@ -1878,7 +1878,7 @@ namespace SaleEngineLibrary
                         _db.LeggiTender(TenderSct.CodicePagamento, ref TenderDb, ref err);
 
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                     {
                         DateTime dt = DateTime.Now;
 
@@ -1895,7 +1895,7 @@ namespace SaleEngineLibrary
                         ItemToAdd.Add(TenderSct);
                     }
 
-                    if (err == IDMsg.OperazioneEseguitaCorrettamente)
+                    if (err == IDMsg.OK)
                         for (int i = 0; i < ItemToAdd.Count; i++)
                             Scontrino.AddItemSct(ItemToAdd[i]);
 
@@ -1903,7 +1903,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;
@@ -1915,7 +1915,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VoidPaymentItem(PagamentoSct TenderSct)
         {
-            IDMsg err = IDMsg.OperazioneEseguitaCorrettamente;
+            IDMsg err = IDMsg.OK;
 
             try
             {
@@ -1947,7 +1947,7 @@ namespace SaleEngineLibrary
             }
             catch (Exception ex)
             {
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 CommonElements.LogErrori(ex.ToString());
             }
             return err;

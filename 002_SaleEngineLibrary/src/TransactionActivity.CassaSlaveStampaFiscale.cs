@@ -281,7 +281,7 @@ namespace SaleEngineLibrary
                 {
                     // Only one split may be added; otherwise message 99998 is shown.
                     if (!_IA.Scontrino.CanAddContoAllaRomana)
-                        VisualizzaErrore(IDMsg.OPERAZIONE_NON_CONSENTITA, true);
+                        VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
                     else
                     {
                         ContoAllaRomana eRomana = new ContoAllaRomana();
@@ -293,7 +293,7 @@ namespace SaleEngineLibrary
                         eRomana.Divisore = Convert.ToInt32(idRomana);
                         if (eRomana.Divisore == 0)
                         {
-                            VisualizzaErrore(IDMsg.DATO_NON_VALIDO, true);
+                            VisualizzaErrore(IDMsg.Formato_dati_errato, true);
                             return;
                         }
                         _IA.Scontrino.AddItemSct(eRomana);
@@ -304,7 +304,7 @@ namespace SaleEngineLibrary
             catch (Exception e)
             {
                 CommonElements.LogErrori(e.ToString());
-                VisualizzaErrore(IDMsg.ERRORE_GENERICO, true);
+                VisualizzaErrore(IDMsg.ErroreGenerico, true);
             }
         }
         private FPU.TipoPagamento paytype(TipologiaPagamento tipo)

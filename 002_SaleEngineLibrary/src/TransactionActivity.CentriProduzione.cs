@@ -375,7 +375,7 @@ namespace SaleEngineLibrary
 
                 List<CPBox> elenco = new List<CPBox>();
                 string outfilename = string.Empty;
-                IDMsg idmsg = IDMsg.NO_ERROR;
+                IDMsg idmsg = IDMsg.OK;
                 foreach (ArticoloSct art in collSct)
                 {
                     Articolo av = new Articolo();
@@ -410,7 +410,7 @@ namespace SaleEngineLibrary
                     _db.LeggiArticolo(art.CodiceArticolo, ref a, ref idmsg);
 
                     // Articles that cannot be read from the database are left off every ticket.
-                    if (idmsg == IDMsg.NO_ERROR)
+                    if (idmsg == IDMsg.OK)
                     {
                         // se articolo che può essere inviato in uscita...
                         if (a.Reparti.CodiceCProd != null)

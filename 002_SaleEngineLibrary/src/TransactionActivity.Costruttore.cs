@@ -164,7 +164,7 @@ namespace SaleEngineLibrary
             {
                 string st = string.Empty;
                 IDMsg e = (IDMsg)_sf.Output.driverFPU.Software_Reset(ref st);
-                if (e == IDMsg.Nessun_errore)
+                if (e == IDMsg.OK)
                 {
                     _FpuNeedReset = false;
                 }
@@ -178,7 +178,7 @@ namespace SaleEngineLibrary
 
         private IDMsg AccettaTasto(ElencoTastiComando t)
         {              
-            IDMsg ret = IDMsg.Nessun_errore;
+            IDMsg ret = IDMsg.OK;
 
             // In the error state, only no-key, Clear, keyboard disable, pax stamping and reversal, and
             // the table and bill splitting commands get through; every other key is refused.
@@ -192,11 +192,11 @@ namespace SaleEngineLibrary
                     || (t == ElencoTastiComando.FRAZIONA_UN_PRODOTTO)
                     || ((t == ElencoTastiComando.AnnullaPartizioneConto) || (t == ElencoTastiComando.SPOSTA_CONSUMAZIONI_A_NUOVO_TAVOLO)))
                 {
-                    ret = IDMsg.Nessun_errore;
+                    ret = IDMsg.OK;
                 }
                 else
                 {
-                    ret = IDMsg.Operazione_non_consentita;
+                    ret = IDMsg.OperazioneNonConsentita;
                 }
             }
             else
@@ -232,13 +232,13 @@ namespace SaleEngineLibrary
                                 case ElencoTastiComando.TslContanti:
                                 case ElencoTastiComando.TslvMovimentoCassetto:
                                     {
-                                        ret = IDMsg.Nessun_errore;
+                                        ret = IDMsg.OK;
 
                                         break;
                                     }
                                 default:
                                     {
-                                        ret = IDMsg.Operazione_non_consentita;
+                                        ret = IDMsg.OperazioneNonConsentita;
 
                                         break;
                                     }
@@ -249,7 +249,7 @@ namespace SaleEngineLibrary
                     // Every other sequence accepts any key.
                     default:
 
-                        ret = IDMsg.Nessun_errore;
+                        ret = IDMsg.OK;
                         break;
                 }
             }

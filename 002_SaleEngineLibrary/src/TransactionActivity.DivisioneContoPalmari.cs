@@ -154,11 +154,11 @@ namespace SaleEngineLibrary
             errMsg = String.Empty ;
             try
             {
-                IDMsg idMsg = IDMsg.Success;
+                IDMsg idMsg = IDMsg.OK;
                 if (String.IsNullOrEmpty(idTerminale))
                 {
                     esito = -1;
-                    errMsg = _messaggi.Messaggio(IDMsg.TERMINALE_NOT_EXIST);
+                    errMsg = _messaggi.Messaggio(IDMsg.PalmareNonTrovato);
                 }
                 else
                 {
@@ -168,7 +168,7 @@ namespace SaleEngineLibrary
                         esito = -1;
                         errMsg = _messaggi.Messaggio(idMsg);
                     }
-                    else if (idMsg != IDMsg.Success)
+                    else if (idMsg != IDMsg.OK)
                     {
                         esito = -1;
                         errMsg = _messaggi.Messaggio(idMsg);
@@ -251,10 +251,10 @@ namespace SaleEngineLibrary
                        else
                        {
                           Articoli appoart = new Articoli();
-                           IDMsg messaggio = IDMsg.Success;
+                           IDMsg messaggio = IDMsg.OK;
                            if (db.LeggiArticolo(artliberodaControllare.ean , ref appoart, ref messaggio) == InterfacciaDB.RisultatiDB.Ok)
                            {
-                               if (messaggio == IDMsg.Success)
+                               if (messaggio == IDMsg.OK)
                                    if (appoart.NumeroDecimali != null && appoart.NumeroDecimali > 0)
                                    {
 
@@ -359,13 +359,13 @@ namespace SaleEngineLibrary
                             artAppo.CodiceArticolo = art.Codice;
                             artAppo.DescrizioneArticolo = art.Alfa;
                             artAppo.QuantitaVenduta = int.Parse(art.Qta);
-                            IDMsg messaggio = IDMsg.Success;
+                            IDMsg messaggio = IDMsg.OK;
                             Articoli dettArt = new Articoli();
                             db.LeggiArticolo(art.Codice, ref dettArt, ref messaggio);
                             // A code that is not in the article table is taken as a free article.
                             // Its price and VAT come from the terminal, in hundredths: a price of
                             // "250" becomes 2.50.
-                            if (messaggio != IDMsg.Success) //può essre un articolo libero
+                            if (messaggio != IDMsg.OK) //può essre un articolo libero
                             {
                                 //Articolo Libero!
                                 artAppo.UM = "Pz";
@@ -392,7 +392,7 @@ namespace SaleEngineLibrary
                                 // the article's department even for lines priced in this branch.
                                 artAppo.AliquotaIva = (decimal)dettArt.Reparti.AliquoteIva.Aliquota;
 
-                                if (messaggio == IDMsg.Success)
+                                if (messaggio == IDMsg.OK)
                                     artAppo.DescrizioneAliquota = dettArt.Reparti.AliquoteIva.Descrizione;
 
                                 //*** qta venduta non può essere a zero
@@ -471,10 +471,10 @@ namespace SaleEngineLibrary
                         int numeroCoperti = Convert.ToInt32(dati.info.coperti);
                         if (numeroCoperti > 0)
                         {
-                            IDMsg idMsg = IDMsg.Success;
+                            IDMsg idMsg = IDMsg.OK;
                             List<Articoli> artAppoList = new List<Articoli>();
                             db.ListaArticoli(ref artAppoList, ref idMsg);
-                            if (idMsg == IDMsg.Success)
+                            if (idMsg == IDMsg.OK)
                             {
                                 var clist = artAppoList.Where(item => item.Tipologia == (int)TipologieItems.Coperto);
                                 foreach (Articoli dettArtCoperto in clist)
@@ -575,7 +575,7 @@ namespace SaleEngineLibrary
             errMsg = String.Empty;
             try
             {
-                IDMsg msg = IDMsg.Success;
+                IDMsg msg = IDMsg.OK;
                 Palmari pAppo = new Palmari();
                 InterfacciaDB.RisultatiDB ris = _db.LeggiPalmare(idPalmare, ref pAppo, ref msg);
                 if (ris == InterfacciaDB.RisultatiDB.Errore && msg != IDMsg.PalmareNonTrovato)
@@ -584,7 +584,7 @@ namespace SaleEngineLibrary
 
                     errMsg = _messaggi.Messaggio(IDMsg.ErroreTerminaleNonRegistrato);
                 }
-                else if (msg == IDMsg.Success)
+                else if (msg == IDMsg.OK)
                 {
                     esito = -1;
 
@@ -657,7 +657,7 @@ namespace SaleEngineLibrary
             errMsg = String.Empty;
             try
             {
-                IDMsg msg = IDMsg.Success;
+                IDMsg msg = IDMsg.OK;
                 Casse_SLAVE ss = new Casse_SLAVE();
 
                 InterfacciaDB.RisultatiDB ris = _db.LeggiCassaSlave(dati.SN, ref ss, ref msg);
@@ -668,7 +668,7 @@ namespace SaleEngineLibrary
                     esito = -1;
                     errMsg = _messaggi.Messaggio(msg);
                 }
-                else if (msg == IDMsg.Success)
+                else if (msg == IDMsg.OK)
                 {
                     esito = -1;
                     errMsg = _messaggi.Messaggio(IDMsg.SLAVE_REGISTRATA);

@@ -53,7 +53,7 @@ namespace SaleEngineLibrary
 
         private void CaricaScontriniDaFatturare()
         {
-            StruttureDati.IDMsg esito = StruttureDati.IDMsg.SUCCESSO;
+            StruttureDati.IDMsg esito = StruttureDati.IDMsg.OK;
             List<StruttureDati.ItemSct> elementiFattura = new List<StruttureDati.ItemSct>();
             StruttureDati.ClienteSct cliente = null;
             List<StruttureDati.Scontrino> scontrini = new List<StruttureDati.Scontrino>();
@@ -64,7 +64,7 @@ namespace SaleEngineLibrary
             // progress.
             if (!CanPrinFatturaFineMese())
             {
-                esito = StruttureDati.IDMsg.OPERAZIONE_NON_CONSENTITA;
+                esito = StruttureDati.IDMsg.OperazioneNonConsentita;
             }
             else
             {
@@ -72,23 +72,23 @@ namespace SaleEngineLibrary
                 string codiceCliente;
                 esito = ElaboraSequenzaNumerica(out codiceCliente);
 
-                if (esito == StruttureDati.IDMsg.SUCCESSO)
+                if (esito == StruttureDati.IDMsg.OK)
                 {
                     string dirFatturazione = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Fatturazione");
                     string prefisso = "CLI_" + codiceCliente + "_";
                     fileFatture.AddRange(Directory.GetFiles(dirFatturazione, prefisso + "*.fat"));
                 }
 
-                if (esito == StruttureDati.IDMsg.SUCCESSO && fileFatture.Count == 0)
+                if (esito == StruttureDati.IDMsg.OK && fileFatture.Count == 0)
                     esito = StruttureDati.IDMsg.NESSUNA_FATTURA_DA_EMETTERE;
 
-                if (esito == StruttureDati.IDMsg.SUCCESSO)
+                if (esito == StruttureDati.IDMsg.OK)
                 {
                     // The typed code must be numeric; Convert.ToInt32 throws otherwise.
                     vrcorelib.Clienti anagrafica = new vrcorelib.Clienti() { idCliente = Convert.ToInt32(codiceCliente) };
                     _db.LeggiCliente(anagrafica.idCliente, ref anagrafica, ref esito);
 
-                    if (esito == StruttureDati.IDMsg.SUCCESSO)
+                    if (esito == StruttureDati.IDMsg.OK)
                     {
                         cliente = new StruttureDati.ClienteSct() { Codice = codiceCliente };
                         cliente.Codice = anagrafica.idCliente.ToString();
@@ -102,7 +102,7 @@ namespace SaleEngineLibrary
 
                         if (!cliente.CanFattura)
                         {
-                            esito = StruttureDati.IDMsg.CLIENTE_NON_FATTURABILE;
+                            esito = StruttureDati.IDMsg.ClienteFatturaObbligatoMancante;
                         }
                         else
                         {
@@ -114,7 +114,7 @@ namespace SaleEngineLibrary
                                 // is paid.
                                 if (CaricaFileFatturaInWorkingDir(fileFattura, out errMsg) != 0)
                                 {
-                                    esito = StruttureDati.IDMsg.ERRORE_GENERICO;
+                                    esito = StruttureDati.IDMsg.ErroreGenerico;
                                     StruttureDati.CommonElements.LogErrori(errMsg);
                                     break;
                                 }
@@ -131,13 +131,13 @@ namespace SaleEngineLibrary
                     }
                 }
 
-                if (esito == StruttureDati.IDMsg.SUCCESSO)
+                if (esito == StruttureDati.IDMsg.OK)
                 {
                     List<StruttureDati.ArticoloSct> articoli = new List<StruttureDati.ArticoloSct>();
                     string errConsolidamento = string.Empty;
                     if (vrcorelib.ConsolidamentoDati.Consolidatore.ConsolidaArticoliPerFatturaFinemese(scontrini.ToArray(), ref articoli, ref errConsolidamento) != 0)
                     {
-                        esito = StruttureDati.IDMsg.ERRORE_GENERICO;
+                        esito = StruttureDati.IDMsg.ErroreGenerico;
                         StruttureDati.CommonElements.LogErrori(errConsolidamento);
                     }
 
@@ -150,7 +150,7 @@ namespace SaleEngineLibrary
                 }
             }
 
-            if (esito == StruttureDati.IDMsg.SUCCESSO && elementiFattura.Count > 0 && cliente != null)
+            if (esito == StruttureDati.IDMsg.OK && elementiFattura.Count > 0 && cliente != null)
             {
                 _IA.Scontrino.AddItemSct(cliente);
                 for (int i = 0; i < elementiFattura.Count; i++)
@@ -165,7 +165,7 @@ namespace SaleEngineLibrary
                 EffettuaPagamento();
             }
 
-            if (esito != StruttureDati.IDMsg.SUCCESSO)
+            if (esito != StruttureDati.IDMsg.OK)
                 VisualizzaErrore(esito, true);
         }
 
@@ -246,10 +246,10 @@ namespace SaleEngineLibrary
 
                 // Only received files whose name matches an expected destination file are applied;
                 // others stay in the receive folder.
-                IEnumerable<j<FileInfo, FileInfo>> elencoFile =
+                var elencoFile =
                     from fdest in vrcorelib.StruttureDati.Rete_MASTER_SLAVE.InvioDBSlave.elencoFiles.Select(f => new FileInfo(f)).ToList()
                     join fsource in Directory.GetFiles(pathRicevuti).Select(f => new FileInfo(f)).ToList() on fdest.Name equals fsource.Name
-                    select new j<FileInfo, FileInfo>(fsource, fdest);
+                    select new { fsource, fdest };
 
                 Parallel.ForEach(elencoFile.Where(row => row.fsource.Exists), row =>
                 {
@@ -321,11 +321,11 @@ namespace SaleEngineLibrary
             StruttureDati.IDMsg esito = ElaboraSequenzaNumerica(out sequenza);
             StruttureDati.Tavolo tavolo = new StruttureDati.Tavolo();
 
-            if (esito == StruttureDati.IDMsg.SUCCESSO)
+            if (esito == StruttureDati.IDMsg.OK)
             {
                 if (sequenza == string.Empty || !StruttureDati.CommonElements.isNumeric(sequenza))
                 {
-                    esito = StruttureDati.IDMsg.DATO_NON_VALIDO;
+                    esito = StruttureDati.IDMsg.Formato_dati_errato;
                 }
                 else if (sequenza.Length < 8)
                 {
@@ -333,7 +333,7 @@ namespace SaleEngineLibrary
                     // rejected.
                     if (int.Parse(sequenza) <= 0)
                     {
-                        esito = StruttureDati.IDMsg.DATO_NON_VALIDO;
+                        esito = StruttureDati.IDMsg.Formato_dati_errato;
                     }
                     else
                     {
@@ -351,7 +351,7 @@ namespace SaleEngineLibrary
                 }
             }
 
-            if (esito != StruttureDati.IDMsg.SUCCESSO)
+            if (esito != StruttureDati.IDMsg.OK)
             {
                 VisualizzaErrore(esito, true);
                 return;
@@ -361,7 +361,7 @@ namespace SaleEngineLibrary
             // operator.
             if (!_IA.Scontrino.CanSellItem || _operatore.Attivo != true)
             {
-                VisualizzaErrore(StruttureDati.IDMsg.OPERAZIONE_NON_CONSENTITA, true);
+                VisualizzaErrore(StruttureDati.IDMsg.OperazioneNonConsentita, true);
                 return;
             }
 
@@ -476,7 +476,7 @@ namespace SaleEngineLibrary
         {
             if (_OmbrelloneAttivo != null && _OmbrelloneAttivo.Numero != 0)
             {
-                VisualizzaErrore(StruttureDati.IDMsg.OPERAZIONE_NON_CONSENTITA, true);
+                VisualizzaErrore(StruttureDati.IDMsg.OperazioneNonConsentita, true);
                 return;
             }
 
@@ -514,7 +514,7 @@ namespace SaleEngineLibrary
         {
             if (_OmbrelloneAttivo != null && _OmbrelloneAttivo.Numero != 0)
             {
-                VisualizzaErrore(StruttureDati.IDMsg.OPERAZIONE_NON_CONSENTITA, true);
+                VisualizzaErrore(StruttureDati.IDMsg.OperazioneNonConsentita, true);
                 return;
             }
 
@@ -611,7 +611,7 @@ namespace SaleEngineLibrary
             // receipt is ready, closed or cancelled.
             if (!ScontrinoInattivo())
             {
-                VisualizzaErrore(StruttureDati.IDMsg.OPERAZIONE_NON_CONSENTITA, true);
+                VisualizzaErrore(StruttureDati.IDMsg.OperazioneNonConsentita, true);
                 return;
             }
 

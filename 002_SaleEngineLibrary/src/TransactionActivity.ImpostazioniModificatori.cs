@@ -36,14 +36,14 @@ namespace SaleEngineLibrary
             }
             // The same card code can be used only once per receipt. A second swipe of a card
             // already present as a CartaPrepagataSct item is refused before the database is read.
-            if (idmsg == IDMsg.Ok && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == codice).Count<ItemSct>() > 0)
+            if (idmsg == IDMsg.OK && this._IA.Scontrino.ElementiScontrino.Where((ItemSct p) => p.GetType() == typeof(CartaPrepagataSct)).Where((ItemSct i) => ((CartaPrepagataSct)i).CodiceCarta == codice).Count<ItemSct>() > 0)
             {
                 idmsg = IDMsg.CartaPrepagataGiaUtilizzata;
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 this._db.LeggiCartaPrepagata(codice, ref cartePrepagate, ref idmsg);
-                if (idmsg == IDMsg.Ok)
+                if (idmsg == IDMsg.OK)
                 {
                     List<string> articoliCollegati = (from s in cartePrepagate.LinkCartePrepagate_Articoli
                                          select s.CodiceArticolo).ToList<string>();
@@ -82,7 +82,7 @@ namespace SaleEngineLibrary
                         // 30.00 due, it pays 20.00.
                         this._PrezzoImpostato = ((cartePrepagate.Saldo >= this._IA.Scontrino.RimanenzaDaPagare) ? this._IA.Scontrino.RimanenzaDaPagare : cartePrepagate.Saldo);
                     }
-                    if (idmsg == IDMsg.Ok)
+                    if (idmsg == IDMsg.OK)
                     {
                         if (this._PrezzoImpostato == 0m)
                         {
@@ -133,7 +133,7 @@ namespace SaleEngineLibrary
                             })).ToList<string>());
                             // The item is added only if an equal item is not already on the
                             // receipt.
-                            if (idmsg == IDMsg.Ok && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
+                            if (idmsg == IDMsg.OK && !this._IA.Scontrino.ElementiScontrino.Contains(cartaPrepagataSct))
                             {
                                 this._IA.Scontrino.AddItemSct(cartaPrepagataSct);
                             }
@@ -149,7 +149,7 @@ namespace SaleEngineLibrary
                     }
                 }
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -215,7 +215,7 @@ namespace SaleEngineLibrary
         {
             string quantita = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out quantita);
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 // An empty or non-positive quantity is rejected. int.Parse throws on non-numeric
                 // text or text too long for an int, and that exception is not caught here.
@@ -224,7 +224,7 @@ namespace SaleEngineLibrary
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
                 return;
@@ -240,14 +240,14 @@ namespace SaleEngineLibrary
         {
             string prezzo = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out prezzo);
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 if (prezzo == string.Empty || int.Parse(prezzo) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 // The price is keyed in cents, so "1250" becomes 12.50.
                 this._PrezzoImpostato = Convert.ToDecimal(prezzo) / 100m;
@@ -259,7 +259,7 @@ namespace SaleEngineLibrary
             }
             else if (AccettaValoreZero && idmsg == IDMsg.Formato_dati_errato)
             {
-                idmsg = IDMsg.Ok;
+                idmsg = IDMsg.OK;
             }
             else
             {
@@ -276,14 +276,14 @@ namespace SaleEngineLibrary
         {
             string percentuale = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out percentuale);
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 if (percentuale == string.Empty || int.Parse(percentuale) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 this._PercScontoImpostata = Convert.ToDecimal(percentuale) / 100m;
                 // Input is keyed in hundredths. "1500" becomes 15.00%, and "15" becomes 0.15,
@@ -309,14 +309,14 @@ namespace SaleEngineLibrary
         {
             string valore = string.Empty;
             IDMsg idmsg = this.ElaboraSequenzaNumerica(out valore);
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 if (valore == string.Empty || int.Parse(valore) <= 0)
                 {
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 this._ModificatoreImpostato = Convert.ToDecimal(valore) / 100m;
                 // An amount modifier keyed in cents is multiplied by the pending quantity: "150"
@@ -372,7 +372,7 @@ namespace SaleEngineLibrary
                     idmsg = IDMsg.Formato_dati_errato;
                 }
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 // While the correction sequence is active, the same modifier is sent as a
                 // correction instead of a positive operation.
@@ -446,7 +446,7 @@ namespace SaleEngineLibrary
                         }
                         break;
                 }
-                if (idmsg == IDMsg.Ok)
+                if (idmsg == IDMsg.OK)
                 {
                     // The sign decides whether a ScontoSct or a MaggiorazioneSct is built, so a
                     // discount is stored as a positive amount with its own item type.
@@ -478,7 +478,7 @@ namespace SaleEngineLibrary
                     this.VisualizzaOutput();
                 }
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -501,7 +501,7 @@ namespace SaleEngineLibrary
             {
                 idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 ScontoSct scontoSct = new ScontoSct
                 {
@@ -544,7 +544,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, scontoSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -566,7 +566,7 @@ namespace SaleEngineLibrary
             {
                 idmsg = IDMsg.MSG_SCONTRINO_FORCE_PRC;
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 MaggiorazioneSct maggiorazioneSct = new MaggiorazioneSct
                 {
@@ -608,7 +608,7 @@ namespace SaleEngineLibrary
                 idmsg = this._IA.OperazioneFIscale(tipoOperazioneFiscale, maggiorazioneSct);
                 this.VisualizzaOutput();
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -633,7 +633,7 @@ namespace SaleEngineLibrary
             {
                 this._db.LeggiCausaleMovimento(Convert.ToInt32(codiceCausale), ref causaliCassetto, ref idmsg);
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 // With cents disabled, a value below 1 is read as having been keyed in whole units
                 // and is scaled up: 0.05 becomes 5.00. The factor is only 10 when a remaining
@@ -656,7 +656,7 @@ namespace SaleEngineLibrary
                     this._PrezzoImpostato *= this._qtaImpostata;
                 }
             }
-            if (idmsg == IDMsg.Ok)
+            if (idmsg == IDMsg.OK)
             {
                 MovimentoCassettoSct movimentoCassettoSct = new MovimentoCassettoSct
                 {
@@ -671,7 +671,7 @@ namespace SaleEngineLibrary
                 this.VisualizzaOutput();
                 // A receipt is printed only for cash-in and cash-out; other operation kinds print
                 // nothing here. A movement refused by the fiscal call prints nothing.
-                if (idmsg == IDMsg.Ok)
+                if (idmsg == IDMsg.OK)
                     switch (tipoOperazioneFiscale)
                     {
                         case ItemActivity.TipoOperazioneFiscale.CashIN:
@@ -682,7 +682,7 @@ namespace SaleEngineLibrary
                             break;
                     }
             }
-            if (idmsg != IDMsg.Ok)
+            if (idmsg != IDMsg.OK)
             {
                 this.VisualizzaErrore(idmsg, true);
             }
@@ -696,7 +696,7 @@ namespace SaleEngineLibrary
                 return;
             }
             Operatori operatoreLetto = this._operatore;
-            IDMsg idmsg = IDMsg.Ok;
+            IDMsg idmsg = IDMsg.OK;
             Operatori operatori;
             // Barcode sign-in and sign-out are allowed only when no sequence is active. With no
             // operator in the transaction, the scan signs one in; otherwise the scan must match
@@ -742,7 +742,7 @@ namespace SaleEngineLibrary
                 operatori = new Operatori();
                 if (this._db.LeggiOperatore(CodiceOperatore, ref operatori, ref idmsg) == InterfacciaDB.RisultatiDB.OK)
                 {
-                    if (idmsg != IDMsg.Ok)
+                    if (idmsg != IDMsg.OK)
                     {
                         this.VisualizzaErrore(idmsg, true);
                         return;

@@ -89,7 +89,7 @@ namespace SaleEngineLibrary
 
             
             IDMsg idmsg;
-            idmsg = IDMsg.Nessun_Messaggio;
+            idmsg = IDMsg.OK;
            bool pezziPresenti = false;
                     // Tells the touch screen, on channel 3, whether the current receipt already
                     // holds at least one piece. This is sent before either display is written.
@@ -102,7 +102,7 @@ namespace SaleEngineLibrary
                     idmsg = (IDMsg)this._sf.Output.driverDplCliente.SendToDisplay(1, builder.ToString(), false);
                     // If the customer display reports an error, the cashier display and the touch
                     // screen keep their previous content.
-                    if (idmsg != IDMsg.Nessun_Messaggio)
+                    if (idmsg != IDMsg.OK)
                     {
                         this.VisualizzaErrore(idmsg, true);
                         
@@ -128,12 +128,12 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaClienteFattura(bool VisuCLi, ClienteSct cli)
         {
-            IDMsg idmsg = IDMsg.Nessun_Messaggio;
+            IDMsg idmsg = IDMsg.OK;
             
 
                 if (!(this._sf.Output.driverDplCliente.CanaleDisplayAperto && this._sf.Output.driverDplCliente.CavoDisplayConnesso))
                 {
-                    idmsg = IDMsg.Display_cliente_non_correttamente_inizializzato;
+                    idmsg = IDMsg.Errore_MancanzaComunicazioneDisplay;
                    
                 }
                 else
@@ -201,7 +201,7 @@ namespace SaleEngineLibrary
             string sequenza = string.Empty;
             IDMsg esito = ElaboraSequenzaNumerica(out sequenza);
             Ombrellone ombrellone = new Ombrellone();
-            if (esito == IDMsg.Nessun_Messaggio)
+            if (esito == IDMsg.OK)
             {
                 if ((string.IsNullOrEmpty(sequenza) || !CommonElements.isNumeric(sequenza)))
                 {
@@ -227,7 +227,7 @@ namespace SaleEngineLibrary
                     ombrellone.Numero = Int32.Parse(sequenza.Substring(4, 4));
                 }
             }
-            if (esito != IDMsg.Nessun_Messaggio)
+            if (esito != IDMsg.OK)
             {
                 VisualizzaErrore(esito, true);
             }
@@ -407,7 +407,7 @@ namespace SaleEngineLibrary
             {
                 this.VisualizzaErrore(IDMsg.OperazioneNonConsentita, true);
             }
-            else if (UltimoMsg == IDMsg.Nessun_Messaggio)
+            else if (UltimoMsg == IDMsg.OK)
             {
                 // operatori starts as the current operator and is passed by reference, so the
                 // database read can replace it with the stored record.

@@ -185,7 +185,7 @@ namespace SaleEngineLibrary
                 VisualizzaErrore(IDMsg.RapportoConScontrinoInCorso, true);
                 return;
             }
-            if (IDerr == IDMsg.NoError)
+            if (IDerr == IDMsg.OK)
             {
                 // A report cannot start while another numeric sequence is in progress.
                 if (_sequenzaAttiva != Sequenze.Nulla)
@@ -193,7 +193,7 @@ namespace SaleEngineLibrary
                     VisualizzaErrore(IDMsg.SequenzaProgrammaErrata, true);
                     return;
                 }
-                IDMsg esito = IDMsg.NoError;
+                IDMsg esito = IDMsg.OK;
                 string msg = string.Empty;
                 VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.AttenderePrego) }, true, false);
                 // The sequence is the digits typed, in order. For example, keys 0 then 1 select
@@ -203,23 +203,23 @@ namespace SaleEngineLibrary
                     case "99": // Azzeramento stat ecr
                         RapportoZ = true;
                         esito = (IDMsg)_sf.Output.driverFPU.AzzeraStatistiche(TagClearStats.StampaStat, out msg);
-                        if (esito == IDMsg.NoError)
+                        if (esito == IDMsg.OK)
                             LogAzzeraStatECR();
                         break;                    
                     // Each optional report runs only if every earlier step succeeded. The daily
                     // closing comes last and is skipped if any report failed.
                     case "01": // Rapporto zeta
-                        if (esito == IDMsg.NoError && _tcfg.StampaStatRepartiInChiusura)
+                        if (esito == IDMsg.OK && _tcfg.StampaStatRepartiInChiusura)
                             esito = (IDMsg)RapportoVenditeReparti(out msg);
-                        if (esito == IDMsg.NoError && _tcfg.StampaStatPagamentiInChiusura)
+                        if (esito == IDMsg.OK && _tcfg.StampaStatPagamentiInChiusura)
                             esito = (IDMsg)RapportoPagamenti(out msg);
-                        if (esito == IDMsg.NoError && _tcfg.StampaStatRiepilogoIncassiInChiusura)
+                        if (esito == IDMsg.OK && _tcfg.StampaStatRiepilogoIncassiInChiusura)
                             esito = (IDMsg)RapportoRiepilogativo(out msg);
-                        if (esito == IDMsg.NoError && _tcfg.StampaStatSuddivisioneIncassiInChiusura)
+                        if (esito == IDMsg.OK && _tcfg.StampaStatSuddivisioneIncassiInChiusura)
                             esito = (IDMsg)RapportoSuddivisioneIncassi(out msg);
-                        if (esito == IDMsg.NoError && _tcfg.StampaStatEcrInChiusura)
+                        if (esito == IDMsg.OK && _tcfg.StampaStatEcrInChiusura)
                             esito = (IDMsg)_sf.Output.driverFPU.StampaStatistiche(out msg);
-                        if (esito == IDMsg.NoError)
+                        if (esito == IDMsg.OK)
                         {
                             // The setting is read before the closing. Suspended tables and
                             // umbrellas are cleared further down, only when the closing also
@@ -254,7 +254,7 @@ namespace SaleEngineLibrary
                     default:
                         break;
                 }
-                if (esito != IDMsg.NoError)
+                if (esito != IDMsg.OK)
                 {
                     VisualizzaErrore(esito, true);
                     return;
@@ -312,7 +312,7 @@ namespace SaleEngineLibrary
             VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.AperturaCassetto) }, true, false);
             // The printer driver opens the drawer, and its return code is read as an IDMsg.
             IDMsg risCassetto = (IDMsg)_sf.Output.driverFPU.AperturaCassetto(ref msg);
-            if (risCassetto != IDMsg.NoError)
+            if (risCassetto != IDMsg.OK)
                 VisualizzaErrore(risCassetto, true);
         }
 
@@ -323,7 +323,7 @@ namespace SaleEngineLibrary
         /// <returns>Ritorna se tutto è andato bene o un'errore</returns>
         private IDMsg ElaboraSequenzaNumerica(out string SequenzaNumerica)
         {
-            IDMsg retVal = IDMsg.NoError;
+            IDMsg retVal = IDMsg.OK;
             // 40 is only the starting capacity. Longer sequences still grow the builder.
             StringBuilder sb = new StringBuilder(String.Empty, 40);
             SequenzaNumerica = string.Empty;
@@ -373,7 +373,7 @@ namespace SaleEngineLibrary
                     }
                     // The output is updated only while every key so far has been a digit. For
                     // example, keys 0, 1, X, 5 give "01" and SequenzaProgrammaErrata.
-                    if (sb.Length > 0 && retVal == IDMsg.NoError)
+                    if (sb.Length > 0 && retVal == IDMsg.OK)
                         SequenzaNumerica = sb.ToString();
                 }
             }
@@ -598,8 +598,8 @@ namespace SaleEngineLibrary
         /// </summary>
         private void SuspendTransaction()
         {
-            IDMsg ris = IDMsg.NoError;
-            if (ris == IDMsg.NoError)
+            IDMsg ris = IDMsg.OK;
+            if (ris == IDMsg.OK)
             {
                 if (_TavoloAttivo.Tavolosettato)
                 {
@@ -662,7 +662,7 @@ namespace SaleEngineLibrary
                     ris = elementiGestioneOmbrelloni.CreaFileSCTSospeso(Scontrino.FileScontrin, fileName);
                 }
             }
-            if (ris != IDMsg.NoError)
+            if (ris != IDMsg.OK)
             {
                 VisualizzaErrore(ris, true);
                 return;
@@ -716,7 +716,7 @@ namespace SaleEngineLibrary
         public void EffettuaNotaDiCredito()
         {
             VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.AttivitàEseguita, (byte)VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.TipoMsg.CassaChiusa, BitConverter.GetBytes(true));
-            IDMsg ris = IDMsg.NoError;
+            IDMsg ris = IDMsg.OK;
             // A credit note can be made only from a receipt in a state other than Nuovo,
             // RigheInserite or Pagamenti.
             if (_IA.Scontrino.StatoScontrinoFiscale == StatiScontrino.Nuovo ||
@@ -767,7 +767,7 @@ namespace SaleEngineLibrary
                     EffettuaPagamento();
                 }
             }
-            if (ris != IDMsg.NoError)
+            if (ris != IDMsg.OK)
                 VisualizzaErrore(ris, true);
         }
 

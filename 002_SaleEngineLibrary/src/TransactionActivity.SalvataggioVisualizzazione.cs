@@ -541,7 +541,7 @@ namespace SaleEngineLibrary
 
                 if (!_IA.Scontrino.ElementiScontrino[i].Visualizzato)
                 {
-                    IDMsg retval = IDMsg.Messaggio_OK;
+                    IDMsg retval = IDMsg.OK;
                     bool first = true;
                     do
                     {
@@ -587,7 +587,7 @@ namespace SaleEngineLibrary
                                     break;
                             }
                         }
-                        if (retval != IDMsg.Messaggio_OK)
+                        if (retval != IDMsg.OK)
                         {
                             // first tells VisualizzaErrore which attempt is the first of a run of
                             // failures for this element.
@@ -602,7 +602,7 @@ namespace SaleEngineLibrary
                             _IA.Scontrino.ElementiScontrino[i].Visualizzato = true;
                         }
 
-                    } while (retval != IDMsg.Messaggio_OK);
+                    } while (retval != IDMsg.OK);
                 }
             }
             // The flag is reset right after the line of 40 asterisks is sent, so the line appears
@@ -621,7 +621,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaTastiSequenza(VisualRetail.DriverPeriferiche.Tastiere.ElencoTastiComando[] tasti)
         {
-            IDMsg retVal = IDMsg.Messaggio_OK;
+            IDMsg retVal = IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -709,7 +709,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaImpostazionePrezzo()
         {
-            IDMsg retVal = IDMsg.Messaggio_OK;
+            IDMsg retVal = IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -740,7 +740,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaImpostazioneScontoPerc()
         {
-            IDMsg retVal = IDMsg.Messaggio_OK;
+            IDMsg retVal = IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -764,7 +764,7 @@ namespace SaleEngineLibrary
 
         private IDMsg VisualizzaMoltiplicazione()
         {
-            IDMsg retVal = IDMsg.Messaggio_OK;
+            IDMsg retVal = IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {
@@ -795,7 +795,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaCorrezione()
         {
-            IDMsg retVal = IDMsg.Messaggio_OK;
+            IDMsg retVal = IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
             {

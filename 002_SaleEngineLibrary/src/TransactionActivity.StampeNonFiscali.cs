@@ -212,7 +212,7 @@ namespace SaleEngineLibrary
                         sbRiga.Clear();
                         // The remaining amount due closes the pre-bill body. The last argument to
                         // RigaDaStampare is true here, as it is for the recall reason.
-                        sbRiga.Append((_messaggi.Messaggio(IDMsg.RimanenzaDaPagare) + ":").PadRight(26));
+                        sbRiga.Append((_messaggi.Messaggio(IDMsg.DaPagare) + ":").PadRight(26));
                         sbRiga.Append(_IA.Scontrino.RimanenzaDaPagare.ToString("###,##0.00").PadLeft(_sf.Output.driverSlipPrinter.ColonneDiStampa - 26));
                         result = _sf.Output.driverSlipPrinter.RigaDaStampare(sbRiga.ToString(), true, ref MsgErr);
                     }

@@ -66,14 +66,14 @@ namespace SaleEngineLibrary
                     && (tasto != ElencoTastiComando.TslvSospendiScontrinoDopoPrecontoAttiva)
                     && (tasto != ElencoTastiComando.TslvSospendiScontrinoDopoPrecontoDisattiva))
                 {
-                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                 }
                 else
                 {
                     // AccettaTasto can veto any key. On a non-zero answer, the key's action does
                     // not run, but AzzeraImpostazioni still does.
                     IDMsg risposta = this.AccettaTasto(tasto);
-                    if (risposta != IDMsg.Nessuno)
+                    if (risposta != IDMsg.OK)
                     {
                         this.VisualizzaErrore(risposta, true);
                     }
@@ -186,7 +186,7 @@ namespace SaleEngineLibrary
                                 // is shown and the pending values are then cleared.
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -198,7 +198,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslImpPrezzo:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -210,7 +210,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslvScansionePLU:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -222,7 +222,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslvImpPrezzoNeg:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -234,7 +234,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslImpSconto:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -246,7 +246,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslPayMax:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -261,7 +261,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslMult:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -274,7 +274,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslContanti:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -335,7 +335,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslvMovimentoCassetto:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -374,7 +374,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.Tsl_sconto_A:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -387,7 +387,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.Tsl_sconto_B:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -400,7 +400,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.Tsl_maggiorazione_A:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -413,7 +413,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.Tsl_maggiorazione_B:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -426,7 +426,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslvImpVoceButtonMod:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -438,7 +438,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslvImpostaModificatore:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -514,7 +514,7 @@ namespace SaleEngineLibrary
                             case ElencoTastiComando.TslPlu:
                                 if (!this._operatore.AttivoInTransazione)
                                 {
-                                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                                 }
                                 else
                                 {
@@ -549,11 +549,11 @@ namespace SaleEngineLibrary
             // A null Attivo counts as not active.
             if (!(this._operatore.Attivo.HasValue && this._operatore.Attivo.GetValueOrDefault()))
             {
-                this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
             }
             else if (!File.Exists(CommonElements.FilePorzioneConto))
             {
-                this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
             }
             else
             {
@@ -634,7 +634,7 @@ namespace SaleEngineLibrary
             this.PopolaCodaTasti(dati);
             if (!this._operatore.AttivoInTransazione)
             {
-                this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
             }
             else
             {
@@ -669,7 +669,7 @@ namespace SaleEngineLibrary
                 this.PopolaCodaTasti(dati);
                 if (!this._operatore.AttivoInTransazione)
                 {
-                    this.VisualizzaErrore(IDMsg.Errore_generico, true);
+                    this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
                 }
                 else if (tipoBarcode == typeof(Articoli))
                 {

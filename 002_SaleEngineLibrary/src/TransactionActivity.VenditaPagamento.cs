@@ -93,13 +93,13 @@ namespace SaleEngineLibrary
         private void InitFPU()
         {
             // operazione lenta, resterà sul display fino alla pressione del prossimo basto
-            this.VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.MSG_VATTENDERE) }, true, true);
+            this.VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.AttenderePrego) }, true, true);
             string riStrat = string.Empty;
-            IDMsg errBase = IDMsg.Ok;
+            IDMsg errBase = IDMsg.OK;
 
             // The receipt header is programmed only when it has lines, and settings are
             // initialised only if that step succeeded.
-            if (errBase == IDMsg.Ok)
+            if (errBase == IDMsg.OK)
             {
                 RagSocCfg rsc = new RagSocCfg(true);
 
@@ -107,12 +107,12 @@ namespace SaleEngineLibrary
                     errBase = (IDMsg)_sf.Output.driverFPU.ProgrammazioneRagioneSociale(rsc.ArrayRigheIntestazione, ref riStrat);
             }
 
-            if (errBase == IDMsg.Ok)
+            if (errBase == IDMsg.OK)
             {
                 errBase = (IDMsg)_sf.Output.driverFPU.InizializzaSettaggi(ref riStrat);
             }
 
-            if (errBase != IDMsg.Ok)
+            if (errBase != IDMsg.OK)
                 this.VisualizzaErrore(errBase, true);
             else
                 this.VisualizzaMsg(new string[] { _messaggi.Messaggio(IDMsg.MSG_BENVENUTO) }, true, true);
@@ -140,41 +140,41 @@ namespace SaleEngineLibrary
 
         private void AttivaCodiceFiscaleCliente(bool VisuCLi, String Appo)
         {
-            IDMsg err = IDMsg.Ok;
+            IDMsg err = IDMsg.OK;
 
             if(!VerificaDatiFiscali.CheckCodiceFiscale(Appo))
                 err = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ClienteSct appo = new ClienteSct();
 
                 appo.CodiceFiscale = Appo;
                 _IA.Scontrino.AddItemSct(appo);
-                if (this.VisualizzaCodiceFiscale(false, appo) == IDMsg.Ok)
+                if (this.VisualizzaCodiceFiscale(false, appo) == IDMsg.OK)
                     appo.Visualizzato = true;
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 
         private void AttivaPartitaIvaCliente(string Appo, string Nazionalita)
         {
-            IDMsg err = IDMsg.Ok;
+            IDMsg err = IDMsg.OK;
 
             if (!VerificaDatiFiscali.ControllaPartitaIva(Appo, Nazionalita))
                 err = IDMsg.MSG_FUNZIONE_NON_DISPONIBILE;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ClienteSct appo = new ClienteSct();
 
                 appo.PartitaIVA = Appo;
                 _IA.Scontrino.AddItemSct(appo);
-                if (this.VisualizzaPartitaIVA(false, appo) == IDMsg.Ok)
+                if (this.VisualizzaPartitaIVA(false, appo) == IDMsg.OK)
                     appo.Visualizzato = true;
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);                
         }
 
@@ -199,11 +199,11 @@ namespace SaleEngineLibrary
                 tipooper = ItemActivity.TipoOperazioneFiscale.Correzione;
 
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
                 err = _IA.OperazioneFIscale(tipooper, appo);
             this.VisualizzaOutput();
 
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
         
@@ -239,7 +239,7 @@ namespace SaleEngineLibrary
             if(s_EAN == string.Empty && !VenditaAReparto)
                 s_EAN = this._UltimoEAN;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ArticoloSct appo = new ArticoloSct();
 
@@ -287,18 +287,18 @@ namespace SaleEngineLibrary
 
                 err = _IA.OperazioneFIscale(tipooper, appo);
 
-                // A dissociated-item result is only a warning: it is shown with a beep and then
+                // A low-stock result is only a warning: it is shown with a beep and then
                 // treated as success.
-                if(err == IDMsg.MSG_ARTICOLO_DISSOCIATO)
+                if(err == IDMsg.AvvisoQtaNonDisponibile110)
                 {
                     this.VisualizzaMsg(new string[] {_messaggi.Messaggio(err)}, true,false);
                     StratoFisico.ErroreAcustico();
-                    err = IDMsg.Ok;
+                    err = IDMsg.OK;
                 }
 
                 this.VisualizzaOutput();
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 
@@ -314,7 +314,7 @@ namespace SaleEngineLibrary
             if (varPLU == string.Empty)
                 err = IDMsg.MSG_NULL;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ItemActivity.TipoOperazioneFiscale tipooper = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
 
@@ -325,12 +325,12 @@ namespace SaleEngineLibrary
                 appo.CodiceVariante = varPLU;
 
                 err = _IA.OperazioneFIscale(tipooper, appo);
-                if (err == IDMsg.Ok)
+                if (err == IDMsg.OK)
                     VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.Bottone, (byte)TipoBottone.BottoneLibero, BitConverter.GetBytes(true));
                 
                 this.VisualizzaOutput(false, true);
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 
@@ -350,7 +350,7 @@ namespace SaleEngineLibrary
             if (appoVariante == string.Empty)
                 err = IDMsg.MSG_NULL;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ItemActivity.TipoOperazioneFiscale tipooper = ItemActivity.TipoOperazioneFiscale.OperazionePositiva;
 
@@ -365,12 +365,12 @@ namespace SaleEngineLibrary
 
                 err = _IA.OperazioneFIscale(tipooper, appo);
                 
-                if (err == IDMsg.Ok)
+                if (err == IDMsg.OK)
                     VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.Bottone, (byte)TipoBottone.BottoneLibero, BitConverter.GetBytes(true));
 
                 this.VisualizzaOutput(false, true);
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 
@@ -390,7 +390,7 @@ namespace SaleEngineLibrary
             if (VenditaAReparto && s_EAN == string.Empty)
                 err = IDMsg.MSG_CODICE_PLU_ERRATO;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 ResomerceSct appo = new ResomerceSct();
 
@@ -419,7 +419,7 @@ namespace SaleEngineLibrary
                 err = _IA.OperazioneFIscale(tipooper, appo);
                 this.VisualizzaOutput();
             }
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 
@@ -448,7 +448,7 @@ namespace SaleEngineLibrary
             catch (Exception a)
             {
                 CommonElements.LogErrori(a.ToString());
-                this.VisualizzaErrore(IDMsg.MSG_GENERICO, true);
+                this.VisualizzaErrore(IDMsg.ErroreGenerico, true);
             }
         }
 
@@ -516,16 +516,16 @@ namespace SaleEngineLibrary
             if(codPAG == string.Empty)
                 codPAG = "1";
 
-            if(err == IDMsg.Ok)
+            if(err == IDMsg.OK)
             {
                 this._db.LeggiTender(codPAG, ref pagmDB, ref err);
             }
 
             // controllo se il codice pagamento è palese oppure si deve definire il prezzo
-            if(err == IDMsg.Ok && _PrezzoImpostato == 0 && !this.TenderCanHaveZeroValue(pagmDB))
+            if(err == IDMsg.OK && _PrezzoImpostato == 0 && !this.TenderCanHaveZeroValue(pagmDB))
                 err = IDMsg.MSG_SCONTRINO_FORCE_PRC;
 
-            if (err == IDMsg.Ok)
+            if (err == IDMsg.OK)
             {
                 // A tender given without an amount pays the whole remaining balance.
                 if (_PrezzoImpostato == 0)  // passato pagamento palese
@@ -546,7 +546,7 @@ namespace SaleEngineLibrary
                     err = IDMsg.MSG_BUONO_TROPPO_CASH;
             }
 
-            if(err == IDMsg.Ok)
+            if(err == IDMsg.OK)
             {
                 PagamentoSct appo = new PagamentoSct();
                 appo.CodicePagamento = codPAG;
@@ -560,11 +560,11 @@ namespace SaleEngineLibrary
                 switch(tipooper)
                 {
                     case ItemActivity.TipoOperazioneFiscale.CashIN:
-                        if (err == IDMsg.Ok)
+                        if (err == IDMsg.OK)
                             this.StampaVersamento();
                         break;
                     case ItemActivity.TipoOperazioneFiscale.CashOUT:
-                        if (err == IDMsg.Ok)
+                        if (err == IDMsg.OK)
                             this.StampaPrelievo();
                         break;
                     case ItemActivity.TipoOperazioneFiscale.RecuperoCrediti:
@@ -577,7 +577,7 @@ namespace SaleEngineLibrary
                 }
             }
 
-            if (err != IDMsg.Ok)
+            if (err != IDMsg.OK)
                 this.VisualizzaErrore(err, true);
         }
 

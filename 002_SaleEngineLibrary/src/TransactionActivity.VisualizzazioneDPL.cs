@@ -19,9 +19,9 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaCodiceFiscale(bool VisuCLi, ClienteSct cli)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-            { ret = StruttureDati.IDMsg.ErrPeriferica; }
+            { ret = StruttureDati.IDMsg.Errore_MancanzaComunicazioneDisplay; }
             else
             {
                 string btn = string.Empty, strValTot = string.Empty;
@@ -47,10 +47,10 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaPartitaIVA(bool VisuCLi, ClienteSct cli)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-            { ret = StruttureDati.IDMsg.ErrPeriferica; }
+            { ret = StruttureDati.IDMsg.Errore_MancanzaComunicazioneDisplay; }
             else
             {
                 string btn = string.Empty, strValTot = string.Empty;
@@ -79,10 +79,10 @@ namespace SaleEngineLibrary
         private IDMsg VisualizzaVenditaVuoto(bool VisuCLi, VuotoSct vuoto, int ContatorePezzi, decimal TotaleTransazione)
         {
 
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-            { ret = StruttureDati.IDMsg.ErrPeriferica; }
+            { ret = StruttureDati.IDMsg.Errore_MancanzaComunicazioneDisplay; }
             else
             {
                 string btn = vuoto.DescrizioneVuoto, strValTot = '€' + " " + vuoto.ValoreFinale.ToString("###,##0.00");
@@ -138,10 +138,10 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaPagamento(PagamentoSct pagam)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-            { ret = StruttureDati.IDMsg.ErrPeriferica; }
+            { ret = StruttureDati.IDMsg.Errore_MancanzaComunicazioneDisplay; }
             else
             {
 
@@ -279,10 +279,10 @@ namespace SaleEngineLibrary
         /// </summary>
         private IDMsg VisualizzaSubtotale(bool VisuCLi, SubTotaleSct subtot)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
 
             if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-            { ret = StruttureDati.IDMsg.ErrPeriferica; }
+            { ret = StruttureDati.IDMsg.Errore_MancanzaComunicazioneDisplay; }
             else
             {
                 string btn1 = string.Empty, strValTot = string.Empty;
@@ -350,7 +350,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private StruttureDati.IDMsg VisualizzaRiferimentoSCT(RiferimentoASct riferimento)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
             try
             {
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
@@ -359,7 +359,7 @@ namespace SaleEngineLibrary
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("ORA DI VENDITA : " + riferimento.DataOraVendita.ToString("HH:mm:ss")));
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
             }
-            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErrGenerico; }
+            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErroreGenerico; }
             return ret;
 
         }
@@ -369,7 +369,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private StruttureDati.IDMsg VisualizzaNoteSCT(NoteFineScontrino note)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
             try
             {
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
@@ -381,7 +381,7 @@ namespace SaleEngineLibrary
                 }
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
             }
-            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErrGenerico; }
+            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErroreGenerico; }
             return ret;
         }
         /// <summary>
@@ -389,7 +389,7 @@ namespace SaleEngineLibrary
         /// </summary>
         private StruttureDati.IDMsg VisualizzaContoAllaRomana(ContoAllaRomana spartizione)
         {
-            StruttureDati.IDMsg ret = StruttureDati.IDMsg.ExNumero;
+            StruttureDati.IDMsg ret = StruttureDati.IDMsg.OK;
             try
             {
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
@@ -398,7 +398,7 @@ namespace SaleEngineLibrary
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("DIVISONE PER " + spartizione.Divisore.ToString()));
                 TouchScreen.InviaAlTouch(EnumTipo.EventoMacchina, (byte)EnumStatoMacchina.MOSTRA_MSG_LIVELLO_2, Encoding.UTF8.GetBytes("*".PadRight(40, '*')));
             }
-            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErrGenerico; }
+            catch (Exception ex) { CommonElements.LogErrori(ex.ToString()); ret = IDMsg.ErroreGenerico; }
             return ret;
         }
         /// <summary>

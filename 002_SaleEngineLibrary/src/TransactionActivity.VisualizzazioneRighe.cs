@@ -18,9 +18,9 @@ namespace SaleEngineLibrary
         /// </summary>
         private StruttureDati.IDMsg VisualizzaReso(bool VisuCLi, ResomerceSct reso, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         //Preparo la visualizzazione per il CLIENTE
@@ -151,9 +151,9 @@ namespace SaleEngineLibrary
             /// </summary>
             private StruttureDati.IDMsg VisualizzaRichiamoScontrino(RichiamoSct richiamoSct, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         string dplClienteR1 = _messaggi.Messaggio(IDMsg.RICHIAMO_SCONTRINO);
@@ -212,9 +212,9 @@ namespace SaleEngineLibrary
                 /// </summary>
                 private StruttureDati.IDMsg VisualizzaUnioneTavoli(CommentoUnioneTavoliSct C_U_T, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         //Preparo la visualizzazione dello scontrino fiscale
@@ -254,9 +254,9 @@ namespace SaleEngineLibrary
                 /// </summary>
                 private StruttureDati.IDMsg VisualizzaVenditaPLU(bool VisuCLi, ArticoloSct art, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         string dplClienteR1 = art.DescrizioneArticolo;
@@ -382,10 +382,10 @@ namespace SaleEngineLibrary
                 /// </summary>
                 private StruttureDati.IDMsg VisualizzaSconto(bool VisuCLi, StruttureDati.ScontoSct scontoSct, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     // verifica la presenza dei display
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         // For example, a TotaleSconto of 5 gives -5.00 on a normal line. Flipping
@@ -484,10 +484,10 @@ namespace SaleEngineLibrary
                 /// </summary>
                 private StruttureDati.IDMsg VisualizzaMaggiorazione(bool VisuCLi, StruttureDati.MaggiorazioneSct maggioraSct, int ContatorePezzi, decimal TotaleTransazione)
                 {
-                    StruttureDati.IDMsg e = IDMsg.NESSUNO;
+                    StruttureDati.IDMsg e = IDMsg.OK;
                     // verifica la presenza dei display true and false
                     if (!_sf.Output.driverDplCliente.CanaleDisplayAperto || !_sf.Output.driverDplCliente.CavoDisplayConnesso)
-                        e = IDMsg.ERRORE_DIS_CLI;
+                        e = IDMsg.Errore_MancanzaComunicazioneDisplay;
                     else
                     {
                         decimal totaleMaggiorazione = maggioraSct.TotaleMaggiorazione;

@@ -29,7 +29,7 @@ namespace SaleEngineLibrary
 
                 List<Palmare.FromAndroid.CPBox> lstBox = new List<Palmare.FromAndroid.CPBox>();
                 String ErrMsg = string.Empty;
-                IDMsg vid = IDMsg.TuttoOK;
+                IDMsg vid = IDMsg.OK;
 
                 // per ogni articolo
                 foreach (ArticoloSct art in lstArt)
@@ -75,7 +75,7 @@ namespace SaleEngineLibrary
                     _db.LeggiArticolo(art.CodiceArticolo, ref art_app, ref vid);
 
                     // se il reparto è abikitato alla centro di produzione
-                    if (vid == IDMsg.TuttoOK && art_app.Reparti.CodiceCProd != null)
+                    if (vid == IDMsg.OK && art_app.Reparti.CodiceCProd != null)
                     {
                         // preparo la CPBox
                         Palmare.FromAndroid.CPBox nCPBox = new Palmare.FromAndroid.CPBox()
@@ -621,7 +621,7 @@ namespace SaleEngineLibrary
                         preconto.Clear();
                         // The amount still due is printed with the label padded to 26 columns, the
                         // same as the item lines.
-                        preconto.Append((_messaggi.Messaggio(IDMsg.RimanenzaDaPagare) + ":").PadRight(26));
+                        preconto.Append((_messaggi.Messaggio(IDMsg.DaPagare) + ":").PadRight(26));
                         preconto.Append(_IA.Scontrino.RimanenzaDaPagare.ToString("###,##0.00").PadLeft(_sf.Output.driverFPU.ColonneFPUSctNonFiscale - 26));
                         res = _sf.Output.driverFPU.RigaSctNonFiscale(preconto.ToString(), ref MsgErr);
                     }

@@ -65,7 +65,7 @@ namespace SaleEngineLibrary.Tests
             CaricaArticolo("T901", TipologieArticoli.EAN13Pr, false, "212345", 0);
 
             Articoli art = new Articoli();
-            IDMsg err = IDMsg.Eccezione;
+            IDMsg err = IDMsg.ErroreGenerico;
             Assert.Equal(typeof(Articoli), _db.IdentificaBarcode("2123450125005\r\n", false));
             Assert.Equal(InterfacciaDB.RisultatiDB.OK, _db.LeggiArticolo("2123450125005", ref art, ref err));
             Assert.Equal(IDMsg.OK, err);
@@ -102,7 +102,7 @@ namespace SaleEngineLibrary.Tests
             Assert.Equal(InterfacciaDB.RisultatiDB.OK, _db.ScaricaSaldoPrepagata("T9CARTA", 30.5m, ref msg));
 
             CartePrepagate carta = new CartePrepagate();
-            IDMsg err = IDMsg.Eccezione;
+            IDMsg err = IDMsg.ErroreGenerico;
             _db.LeggiCartaPrepagata("T9CARTA", ref carta, ref err);
             Assert.Equal(IDMsg.OK, err);
             Assert.Equal(19.5m, carta.Saldo);

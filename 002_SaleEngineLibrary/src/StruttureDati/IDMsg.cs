@@ -3,27 +3,12 @@ namespace StruttureDati
     /// <summary>
     /// Codici dei messaggi e degli esiti. 0 = nessun errore; il testo di ogni codice sta in Messaggi.txt (FileMessaggi).
     /// I codici restituiti dai driver delle periferiche (int) sono convertiti direttamente in IDMsg.
-    /// Più nomi per lo stesso valore sono grafie diverse dello stesso messaggio usate dai vari file.
     /// </summary>
     public enum IDMsg
     {
         #region Nessun errore
 
         OK = 0,
-        Ok = OK,
-        NoError = OK,
-        Nessun_errore = OK,
-        Nessuno = OK,
-        NESSUNO = OK,
-        Nessun_Messaggio = OK,
-        Messaggio_OK = OK,
-        Success = OK,
-        SUCCESSO = OK,
-        NO_ERROR = OK,
-        TuttoOK = OK,
-        OperazioneEseguitaCorrettamente = OK,
-        /// <summary>Esito delle visualizzazioni riuscite (TransactionActivity.VisualizzazioneDPL).</summary>
-        ExNumero = OK,
 
         #endregion
 
@@ -35,7 +20,6 @@ namespace StruttureDati
         RapportoConScontrinoInCorso = 5,
         /// <summary>Numero impostato vuoto, non numerico o non positivo.</summary>
         Formato_dati_errato = 6,
-        DATO_NON_VALIDO = Formato_dati_errato,
         EMAN_Errore_32_bit = 7,
         ScontrinoNonAttivo = 8,
         OperazioneNonAbilitata = 9,
@@ -58,7 +42,6 @@ namespace StruttureDati
         PrezzoSuperiore = 109,
         /// <summary>Avviso: l'articolo è stato venduto ma la giacenza è sotto scorta.</summary>
         AvvisoQtaNonDisponibile110 = 110,
-        MSG_ARTICOLO_DISSOCIATO = AvvisoQtaNonDisponibile110,
         VarianteNonApplicabile = 111,
         VarianteGiaApplicata = 112,
         SceltaNonDisponibile = 113,
@@ -68,7 +51,6 @@ namespace StruttureDati
         OperazioneNonAbilitataSubtZero = 117,
         TenderPrelievoCassaNonAbilitato = 118,
         ClienteFatturaObbligatoMancante = 119,
-        CLIENTE_NON_FATTURABILE = ClienteFatturaObbligatoMancante,
         ImpossibileScriverRecord = 120,
         NESSUNA_FATTURA_DA_EMETTERE = 121,
         ERR_LETTURA_SCONTRINO = 122,
@@ -96,11 +78,9 @@ namespace StruttureDati
         MSG_BENVENUTO = 400,
         MSG_INSERIREARTICOLO = 401,
         AttenderePrego = 402,
-        MSG_VATTENDERE = AttenderePrego,
         InizioSct = 403,
         Tot_Pagato = 404,
         DaPagare = 405,
-        RimanenzaDaPagare = DaPagare,
         Resto = 406,
         Righe = 407,
         IntestarsiAl = 408,
@@ -133,9 +113,6 @@ namespace StruttureDati
 
         /// <summary>Display cliente non aperto o non collegato.</summary>
         Errore_MancanzaComunicazioneDisplay = 500,
-        ERRORE_DIS_CLI = Errore_MancanzaComunicazioneDisplay,
-        ErrPeriferica = Errore_MancanzaComunicazioneDisplay,
-        Display_cliente_non_correttamente_inizializzato = Errore_MancanzaComunicazioneDisplay,
 
         #endregion
 
@@ -148,7 +125,6 @@ namespace StruttureDati
         ERR_INVIO_SOSPENSIONE = 604,
         ERR_RICEZIONE_DATI = 605,
         PalmareNonTrovato = 610,
-        TERMINALE_NOT_EXIST = PalmareNonTrovato,
         ErroreTerminaleNonRegistrato = 611,
         LicenzaRistoranteInsufficienteTerminali = 612,
         SLAVE_NON_REGISTRATA = 613,
@@ -174,15 +150,8 @@ namespace StruttureDati
 
         MSG_FUNZIONE_NON_DISPONIBILE = 99997,
         OperazioneNonConsentita = 99998,
-        Operazione_non_consentita = OperazioneNonConsentita,
-        OPERAZIONE_NON_CONSENTITA = OperazioneNonConsentita,
         /// <summary>Errore imprevisto (eccezione).</summary>
         ErroreGenerico = 99999,
-        Errore_generico = ErroreGenerico,
-        ERRORE_GENERICO = ErroreGenerico,
-        ErrGenerico = ErroreGenerico,
-        MSG_GENERICO = ErroreGenerico,
-        Eccezione = ErroreGenerico,
 
         #endregion
     }

@@ -209,19 +209,19 @@ namespace StruttureDati
                 string altro = Altro(destinazione);
                 if (altro != null)
                     File.Delete(altro);
-                return IDMsg.NoError;
+                return IDMsg.OK;
             }
             catch (Exception ex)
             {
                 CommonElements.LogErrori("CreaFileSospeso: " + ex.ToString());
-                return IDMsg.Errore_generico;
+                return IDMsg.ErroreGenerico;
             }
         }
 
         internal IDMsg CreaFileSospesoConDelta(string sorgente, string destinazione)
         {
             IDMsg esito = CreaFileSospeso(sorgente, destinazione);
-            if (esito != IDMsg.NoError || !File.Exists(CommonElements.FileDeltaSctConto))
+            if (esito != IDMsg.OK || !File.Exists(CommonElements.FileDeltaSctConto))
                 return esito;
             try
             {
@@ -232,7 +232,7 @@ namespace StruttureDati
                     || Scontrino.LeggiFileScontrin(CommonElements.FileDeltaSctConto, ref delta, ref errMsg) != 0)
                 {
                     CommonElements.LogErrori("CreaFileSospesoConDelta: " + errMsg);
-                    return IDMsg.Errore_generico;
+                    return IDMsg.ErroreGenerico;
                 }
                 // Come nell'unione dei tavoli: senza chiusure, le righe della rimanenza seguono quelle
                 // del conto con i progressivi successivi e i loro collegamenti (varianti, vuoti).
@@ -241,12 +241,12 @@ namespace StruttureDati
                 conto.AddItems(righeConto.Concat(delta.ElementiScontrino).ToArray(), true);
                 conto.ScriviFileScontrin(destinazione);
                 File.Delete(CommonElements.FileDeltaSctConto);
-                return IDMsg.NoError;
+                return IDMsg.OK;
             }
             catch (Exception ex)
             {
                 CommonElements.LogErrori("CreaFileSospesoConDelta: " + ex.ToString());
-                return IDMsg.Errore_generico;
+                return IDMsg.ErroreGenerico;
             }
         }
 

@@ -21,7 +21,7 @@ namespace vrdbInterface
                 CodiceTender = Convert.ToString(dr["CodiceTender"]),
                 AlfaTender = Convert.ToString(dr["AlfaTender"]),
                 Tipologia = Convert.ToByte(dr["Tipologia"])
-            }, "SELECT * FROM Tender WHERE CodiceTender = @p0", codiceTender), ref tender, ref err, IDMsg.DATO_NON_VALIDO);
+            }, "SELECT * FROM Tender WHERE CodiceTender = @p0", codiceTender), ref tender, ref err, IDMsg.Formato_dati_errato);
         }
 
         public RisultatiDB LeggiModificatore(string codice, ref Modificatori mod, ref IDMsg err)
@@ -33,7 +33,7 @@ namespace vrdbInterface
                 Tipologia = Convert.ToInt32(dr["Tipologia"]),
                 Segno = Convert.ToString(dr["Segno"]),
                 ValorePredefinito = Convert.ToDecimal(dr["ValorePredefinito"])
-            }, "SELECT * FROM Modificatori WHERE Codice = @p0", codice), ref mod, ref err, IDMsg.DATO_NON_VALIDO);
+            }, "SELECT * FROM Modificatori WHERE Codice = @p0", codice), ref mod, ref err, IDMsg.Formato_dati_errato);
         }
 
         public RisultatiDB LeggiCausaleMovimento(int idCausale, ref CausaliCassetto causale, ref IDMsg err)
@@ -44,7 +44,7 @@ namespace vrdbInterface
                 AlfaCausale = Convert.ToString(dr["AlfaCausale"]),
                 CodiceTender = Convert.ToString(dr["CodiceTender"]),
                 TipoCausale = Convert.ToByte(dr["TipoCausale"])
-            }, "SELECT * FROM CausaliCassetto WHERE id = @p0", idCausale), ref causale, ref err, IDMsg.DATO_NON_VALIDO);
+            }, "SELECT * FROM CausaliCassetto WHERE id = @p0", idCausale), ref causale, ref err, IDMsg.Formato_dati_errato);
         }
 
         public RisultatiDB LeggiCliente(int idCliente, ref Clienti cliente, ref IDMsg err)
@@ -62,7 +62,7 @@ namespace vrdbInterface
                 Citta = dr["Citta"] as string,
                 Provincia = dr["Provincia"] as string,
                 Nazionalita = dr["Nazionalita"] as string
-            }, "SELECT * FROM Clienti WHERE idCliente = @p0", idCliente), ref cliente, ref err, IDMsg.DATO_NON_VALIDO);
+            }, "SELECT * FROM Clienti WHERE idCliente = @p0", idCliente), ref cliente, ref err, IDMsg.Formato_dati_errato);
         }
 
         private static Operatori RigaOperatore(IDataRecord dr)
@@ -90,7 +90,7 @@ namespace vrdbInterface
         /// </summary>
         public RisultatiDB LeggiOperatore(string codice, ref Operatori operatore, ref IDMsg err)
         {
-            return Leggi(() => Riga(RigaOperatore, "SELECT * FROM Operatori WHERE Codice = @p0", codice), ref operatore, ref err, IDMsg.DATO_NON_VALIDO);
+            return Leggi(() => Riga(RigaOperatore, "SELECT * FROM Operatori WHERE Codice = @p0", codice), ref operatore, ref err, IDMsg.Formato_dati_errato);
         }
 
         /// <summary>
@@ -99,7 +99,7 @@ namespace vrdbInterface
         public RisultatiDB LeggiOperatore(string codice, string pwd, ref Operatori operatore, ref IDMsg err)
         {
             return Leggi(() => Riga(RigaOperatore, "SELECT * FROM Operatori WHERE Codice = @p0 AND IFNULL(PWD, '') = IFNULL(@p1, '')", codice, pwd),
-                ref operatore, ref err, IDMsg.DATO_NON_VALIDO);
+                ref operatore, ref err, IDMsg.Formato_dati_errato);
         }
 
         #endregion
@@ -131,7 +131,7 @@ namespace vrdbInterface
         /// </summary>
         public RisultatiDB LeggiCartaPrepagata(string barcode, ref CartePrepagate carta, ref IDMsg err)
         {
-            return Leggi(() => CartaCompleta(barcode), ref carta, ref err, IDMsg.DATO_NON_VALIDO);
+            return Leggi(() => CartaCompleta(barcode), ref carta, ref err, IDMsg.Formato_dati_errato);
         }
 
         /// <summary>
@@ -143,7 +143,7 @@ namespace vrdbInterface
             ref Dictionary<string, decimal> residuo, ref IDMsg err)
         {
             CartePrepagate letta = null;
-            RisultatiDB ris = Leggi(() => CartaCompleta(carta.CodiceCarta), ref letta, ref err, IDMsg.DATO_NON_VALIDO);
+            RisultatiDB ris = Leggi(() => CartaCompleta(carta.CodiceCarta), ref letta, ref err, IDMsg.Formato_dati_errato);
             if (ris == RisultatiDB.OK)
             {
                 saldo = letta.Saldo - carta.ImportoPagato;
@@ -297,7 +297,7 @@ namespace vrdbInterface
             catch (Exception ex)
             {
                 CommonElements.LogErrori(ex.ToString());
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 return RisultatiDB.Errore;
             }
         }

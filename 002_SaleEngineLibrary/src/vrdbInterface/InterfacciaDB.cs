@@ -135,7 +135,7 @@ namespace vrdbInterface
             catch (Exception ex)
             {
                 CommonElements.LogErrori(ex.ToString());
-                err = IDMsg.Eccezione;
+                err = IDMsg.ErroreGenerico;
                 return RisultatiDB.Errore;
             }
         }

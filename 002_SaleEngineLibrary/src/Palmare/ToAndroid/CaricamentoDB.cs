@@ -22,9 +22,9 @@ namespace Palmare.ToAndroid
             try
             {
                 InterfacciaDB db = new InterfacciaDB();
-                IDMsg msg = IDMsg.Success;
+                IDMsg msg = IDMsg.OK;
                 Palmari palmare = new Palmari();
-                if (db.LeggiPalmare(idTerminale, ref palmare, ref msg) != InterfacciaDB.RisultatiDB.Ok || msg != IDMsg.Success)
+                if (db.LeggiPalmare(idTerminale, ref palmare, ref msg) != InterfacciaDB.RisultatiDB.Ok || msg != IDMsg.OK)
                 {
                     ErroreCaricamento = true;
                     AlfaErroreCaricamento = new FileMessaggi().Messaggio(msg);
@@ -33,9 +33,9 @@ namespace Palmare.ToAndroid
                 List<Reparti> reparti = new List<Reparti>();
                 List<Articoli> articoli = new List<Articoli>();
                 db.ListaReparti(ref reparti, ref msg);
-                if (msg == IDMsg.Success)
+                if (msg == IDMsg.OK)
                     db.ListaArticoli(ref articoli, ref msg);
-                if (msg != IDMsg.Success)
+                if (msg != IDMsg.OK)
                 {
                     ErroreCaricamento = true;
                     AlfaErroreCaricamento = new FileMessaggi().Messaggio(msg);
