@@ -1236,9 +1236,9 @@ namespace SaleEngineLibrary
             {
                 int PrimoIdValido = 0;
 
-                // On an RMSC network, when a table is set, only items after the last suspension
+                // On a slave till, when a table is set, only items after the last suspension
                 // are counted. That is skipped when the full count is requested.
-                if (_Rete.CfgRete == CommonElements.TipoRete.RMSC && !ContatuttoSlave && _scontrino.TavoloAssociato.Tavolosettato && _scontrino.Articoli != null)
+                if (_Rete.CfgRete == CommonElements.TipoRete.SLAVE && !ContatuttoSlave && _scontrino.TavoloAssociato.Tavolosettato && _scontrino.Articoli != null)
                 {
                     var sospensioni = from s in _scontrino.ElementiScontrino
                                  where s.GetType() == typeof(SospensioneSct)
@@ -1315,7 +1315,7 @@ namespace SaleEngineLibrary
 
         #region CONTROLLO LOGICO DATI
         /// <summary>
-        /// On an RMSC network the remaining stock is asked from the first slave in DatiSlave. While
+        /// On a slave till the remaining stock is asked from the master in DatiSlave[0]. While
         /// waiting, a notice is shown on the virtual touch screen. If the request fails, the reply
         /// is logged and -1 is returned.
         /// </summary>
@@ -1323,7 +1323,7 @@ namespace SaleEngineLibrary
         {
             decimal QtaMag = 0;
 
-            if (_Rete.CfgRete == CommonElements.TipoRete.RMSC)
+            if (_Rete.CfgRete == CommonElements.TipoRete.SLAVE)
             {
                 string RispostaServer = string.Empty,
                     LineaUno = "ATTENDERE PREGO".PadRight(35, ' '),

@@ -28,7 +28,7 @@ namespace SaleEngineLibrary
                 ProgressivoNelloScontrino = listaIndicatori.Count + 1,
                 DataOraVendita = DateTime.Now,
                 Validita = FlagValidita.Modificabile | FlagValidita.Memorizzabile | FlagValidita.profilo_DGFE_NO | FlagValidita.Solo_Non_Fiscale,
-                Cassa = (_Rete.CfgRete == CommonElements.TipoRete.CassaPrincipaleConClientVenditaInRemoto) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
+                Cassa = (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
                 TipologiaTransazione = TipoTransazione.VenditaDalBanco
             });
             listaIndicatori.Add(new TrailerSct()

@@ -40,7 +40,7 @@ namespace SaleEngineLibrary
                         ProgressivoNelloScontrino = listToTrace.Count + 1,
                         DataOraVendita = DateTime.Now,
                         Validita = FlagValidita.Valido,
-                        Cassa = _Rete.CfgRete == CommonElements.TipoRete.SlaveMode ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
+                        Cassa = _Rete.CfgRete == CommonElements.TipoRete.SLAVE ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
                         TipologiaTransazione = TipoTransazione.AzzeramentoFPU,
                     });
                     listToTrace.Add(new TrailerSct()
@@ -143,7 +143,7 @@ namespace SaleEngineLibrary
                     ProgressivoNelloScontrino = listToTrace.Count + 1,
                     DataOraVendita = DateTime.Now,
                     Validita = FlagValidita.Valido,
-                    Cassa = _Rete.CfgRete == CommonElements.TipoRete.SlaveMode ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
+                    Cassa = _Rete.CfgRete == CommonElements.TipoRete.SLAVE ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
                     TipologiaTransazione = TipoTransazione.AzzeramentoStatECR,
                 });
                 listToTrace.Add(new TrailerSct()
@@ -397,7 +397,7 @@ namespace SaleEngineLibrary
             VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(CommonLibrary.EnumTipo.AttivitàEseguita, (byte)VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.TipoMsg.CassaChiusa, BitConverter.GetBytes(true));
             HeaderSct _mySct = new HeaderSct()
             {
-                Cassa = _Rete.CfgRete == CommonElements.TipoRete.SlaveMode ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
+                Cassa = _Rete.CfgRete == CommonElements.TipoRete.SLAVE ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1",
                 CodiceOperatore = _operatore.Codice,
                 DescrizioneOperatore = _operatore.Descrizione,
                 DataOraVendita = DateTime.Now,
@@ -444,7 +444,7 @@ namespace SaleEngineLibrary
             errMsg = string.Empty;
             try
             {
-                if (_Rete.CfgRete == CommonElements.TipoRete.SlaveMode)
+                if (_Rete.CfgRete == CommonElements.TipoRete.SLAVE)
                 {
                     // Table number 0 means no table is active. No remote request is sent and ris
                     // stays 0, so the local reset still runs.

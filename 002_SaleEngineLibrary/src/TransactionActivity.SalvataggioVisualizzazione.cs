@@ -105,7 +105,7 @@ namespace SaleEngineLibrary
             HeaderSct hsct = new HeaderSct();
             // A slave register takes its register number from the first slave entry; any other
             // setup is register "1".
-            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.Slave) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
+            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
             hsct.CodiceOperatore = _operatore.Codice;
             hsct.DescrizioneOperatore = _operatore.Descrizione;
             hsct.DataOraVendita = DateTime.Now;
@@ -128,7 +128,7 @@ namespace SaleEngineLibrary
             VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 2, BitConverter.GetBytes(true));
 
             HeaderSct hsct = new HeaderSct();
-            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.Slave) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
+            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
             hsct.CodiceOperatore = _operatore.Codice;
             hsct.DescrizioneOperatore = _operatore.Descrizione;
             hsct.DataOraVendita = DateTime.Now;
@@ -152,7 +152,7 @@ namespace SaleEngineLibrary
             VisualRetail.DriverPeriferiche.TOUCH.TouchScreen.InviaAlTouch(EnumTipo.ModPluVendApertura, 2, BitConverter.GetBytes(true));
 
             HeaderSct hsct = new HeaderSct();
-            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.Slave) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
+            hsct.Cassa = (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) ? _Rete.DatiSlave[0].LastECRNumber.ToString() : "1";
             hsct.CodiceOperatore = _operatore.Codice;
 
             

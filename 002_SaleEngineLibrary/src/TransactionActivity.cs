@@ -131,7 +131,7 @@ namespace SaleEngineLibrary {
         // AccodaDatiVenditeDaInviare, so the pending-receipts file is never read and rewritten at
         // the same time. The name is system-wide, so other processes using it are serialized too.
         _mInvioVendite.WaitOne();
-        if (_Rete.CfgRete == CommonElements.TipoRete.CassaSLAVE) {
+        if (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) {
           DataCollection dc = new DataCollection();
           string error_msg = string.Empty;
           // An early return still passes through finally, so the mutex is released on this path as
@@ -170,7 +170,7 @@ namespace SaleEngineLibrary {
         }
         _mInvioVendite.WaitOne();
         // On any till other than a secondary one, nothing is queued.
-        if (_Rete.CfgRete == CommonElements.TipoRete.CassaSLAVE) {
+        if (_Rete.CfgRete == CommonElements.TipoRete.SLAVE) {
           DataCollection dc = new DataCollection();
           string error_msg = string.Empty;
           if (dc.Carica(CommonElements.FileScontriniDaInviare, ref error_msg) != 0) {

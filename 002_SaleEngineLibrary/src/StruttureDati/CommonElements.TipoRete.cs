@@ -3,8 +3,8 @@ namespace StruttureDati
     public static partial class CommonElements
     {
         /// <summary>
-        /// Ruolo della cassa in rete (ConfigurazioneRETE.CfgRete). Tutti i nomi della cassa slave indicano lo stesso ruolo:
-        /// la cassa principale a cui rivolgersi è in DatiSlave[0].
+        /// Ruolo della cassa in rete (ConfigurazioneRETE.CfgRete). Per una cassa slave la cassa principale a cui rivolgersi è in DatiSlave[0].
+        /// Gli altri nomi della cassa slave sono lo stesso valore: restano perché TransactionCfg.cfg salva il ruolo per nome.
         /// </summary>
         public enum TipoRete
         {
