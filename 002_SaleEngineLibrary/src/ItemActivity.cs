@@ -297,7 +297,7 @@ namespace SaleEngineLibrary
                 else
                 {
                     // A variant always targets the article with the highest progressive number.
-                    // Max throws on an empty list, and that ends in the Eccezione result.
+                    // Max throws on an empty list, and that ends in the ErroreGenerico result.
                     int maxArtIdSct = _scontrino.Articoli.Select(art => art.ProgressivoNelloScontrino).Max();
                     ArticoloSct artSct = _scontrino.Articoli.Where(art => art.ProgressivoNelloScontrino == maxArtIdSct).First();
 
@@ -1717,7 +1717,7 @@ namespace SaleEngineLibrary
         #region ACTIVITY TENDERMEDIA, SUBTOTALE, CLIENTEFATTURA
         /// <summary>
         /// The customer code must convert to an integer. Otherwise Convert throws and the result is
-        /// Eccezione. The stored data replaces what was sent, and the customer is added only if
+        /// ErroreGenerico. The stored data replaces what was sent, and the customer is added only if
         /// CanFattura holds afterwards.
         /// </summary>
         private IDMsg AttivaClienteFattura(ClienteSct cliSct)
@@ -1739,7 +1739,7 @@ namespace SaleEngineLibrary
                         cliSct.Codice = cliDb.idCliente.ToString();
                         cliSct.RagSoc = (cliDb.CognomeRagSoc + " " + cliDb.Nome).Trim();
                         cliSct.PartitaIVA = cliDb.PartitaIva;
-                        // A null tax code here throws, and that ends in Eccezione.
+                        // A null tax code here throws, and that ends in ErroreGenerico.
                         cliSct.CodiceFiscale = cliDb.CodiceFiscale.ToUpper();
                         cliSct.Indirizzo = (cliDb.Indirizzo + " " + cliDb.Civico).Trim();
                         cliSct.CAP = cliDb.CAP;

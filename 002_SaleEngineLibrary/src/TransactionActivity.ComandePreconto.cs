@@ -70,7 +70,7 @@ namespace SaleEngineLibrary
                     // - dal reparto ho le informazioni riguardanti il centro di produzione
                     Articoli art_app = new Articoli();
                     // The article record gives the department, and the department gives the
-                    // production station. If the lookup fails, vid is not TuttoOK and the article
+                    // production station. If the lookup fails, vid is not OK and the article
                     // is left out of every box.
                     _db.LeggiArticolo(art.CodiceArticolo, ref art_app, ref vid);
 

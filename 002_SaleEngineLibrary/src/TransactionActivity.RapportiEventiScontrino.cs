@@ -249,7 +249,7 @@ namespace SaleEngineLibrary
                     case "08":// Rapporto suddivisione incassi per reparto
                         esito = (IDMsg)RapportoSuddivisioneIncassi(out msg);
                         break; 
-                    // An unknown sequence does nothing. esito stays NoError, so the normal
+                    // An unknown sequence does nothing. esito stays OK, so the normal
                     // end-of-report message is still shown.
                     default:
                         break;

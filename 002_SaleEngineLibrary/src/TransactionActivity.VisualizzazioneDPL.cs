@@ -15,7 +15,7 @@ namespace SaleEngineLibrary
         /// <summary>
         /// Shows the customer's tax code on the cashier display and the touch screen only. The
         /// customer display is checked but never written here; when it is unavailable, nothing is
-        /// shown and ErrPeriferica is returned.
+        /// shown and Errore_MancanzaComunicazioneDisplay is returned.
         /// </summary>
         private IDMsg VisualizzaCodiceFiscale(bool VisuCLi, ClienteSct cli)
         {
@@ -134,7 +134,7 @@ namespace SaleEngineLibrary
         /// <summary>
         /// Shows a payment according to the active sequence. The customer display must have an open
         /// channel and a connected cable even when that display is not written, otherwise
-        /// ErrPeriferica is returned and nothing is shown anywhere.
+        /// Errore_MancanzaComunicazioneDisplay is returned and nothing is shown anywhere.
         /// </summary>
         private IDMsg VisualizzaPagamento(PagamentoSct pagam)
         {

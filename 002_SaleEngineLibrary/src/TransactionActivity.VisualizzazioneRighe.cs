@@ -12,7 +12,7 @@ namespace SaleEngineLibrary
     {
         /// <summary>
         /// Shows a return line on the customer display, the cashier display, the fiscal printer's
-        /// display and the touch receipt view. It returns ERRORE_DIS_CLI only when the customer
+        /// display and the touch receipt view. It returns Errore_MancanzaComunicazioneDisplay only when the customer
         /// display channel is closed or its cable is disconnected. In that case nothing is sent to
         /// any device, including the cashier display and the touch screen.
         /// </summary>
@@ -208,7 +208,7 @@ namespace SaleEngineLibrary
                 /// <summary>
                 /// Sends only the merged-tables block to the touch receipt view. The counters, the
                 /// customer display, the cashier display and the printer display are not touched,
-                /// but a closed customer display still returns ERRORE_DIS_CLI and sends nothing.
+                /// but a closed customer display still returns Errore_MancanzaComunicazioneDisplay and sends nothing.
                 /// </summary>
                 private StruttureDati.IDMsg VisualizzaUnioneTavoli(CommentoUnioneTavoliSct C_U_T, int ContatorePezzi, decimal TotaleTransazione)
                 {

@@ -114,7 +114,7 @@ namespace vrdbInterface
         }
 
         /// <summary>
-        /// Schema comune delle letture: record trovato (OK, err = OK), non trovato (Errore, err = nonTrovato) o eccezione (Errore, err = Eccezione).
+        /// Schema comune delle letture: record trovato (OK, err = OK), non trovato (Errore, err = nonTrovato) o eccezione (Errore, err = ErroreGenerico).
         /// </summary>
         private RisultatiDB Leggi<T>(Func<T> lettura, ref T record, ref IDMsg err, IDMsg nonTrovato) where T : class
         {
